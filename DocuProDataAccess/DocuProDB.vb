@@ -1,7 +1,9 @@
+Imports System.ComponentModel.DataAnnotations
 Imports System.Data.Common
 Imports System.Data.Entity.Infrastructure
 Imports System.Data.Entity.Migrations.History
 Imports DocuProCommon.Entities
+Imports DocuProCommon.Entities.DocuproAuditing
 Imports DocuProCommon.POCO
 Imports DocuProDataAccess.Entities
 Imports MySql.Data.Entity
@@ -30,16 +32,51 @@ Namespace DocuProDataAccess
             MyBase.New(connection, contextOwnsConnection)
         End Sub
 
+        Public Property AuditRecords As DbSet(Of AuditRecordEntity)
         Public Property BusinessRegistrations As DbSet(Of BusinessRegistrationEntity)
+        Public Property DocumentClasses As DbSet(Of DocumentClassEntity)
         Public Property ErrorLogs As DbSet(Of ErrorLogEntity)
+        Public Property EventLogs As DbSet(Of EventLogEntity)
+        Public Property ExportProfiles As DbSet(Of ExportProfileEntity)
+        Public Property FeeInputs As DbSet(Of FeeInputEntity)
         Public Property FieldOptions As DbSet(Of FieldOption)
+        Public Property Instruments As DbSet(Of InstrumentEntity)
+        Public Property Licenses As DbSet(Of LicenseEntity)
+        Public Property MenuItems As DbSet(Of MenuItemEntity)
+        Public Property Options As DbSet(Of OptionEntity)
+        Public Property Registrars As DbSet(Of RegistrarEntity)
+        Public Property RolePermissions As DbSet(Of RolePermissionEntity)
+        Public Property ServerInfo As DbSet(Of ServerInfoEntity)
+        Public Property States As DbSet(Of StateEntity)
+        Public Property UserRoles As DbSet(Of UserRoleEntity)
+        Public Property Users As DbSet(Of UserEntity)
+        Public Property WorkstationDetails As DbSet(Of WorkstationDetailEntity)
+        Public Property ZipCodes As DbSet(Of ZipCodeEntity)
 
         Protected Overrides Sub OnModelCreating(modelBuilder As DbModelBuilder)
             ' MySql.Data cannot read the utf8mb3 columns that nvarchar would give on MariaDB.
             modelBuilder.Properties(Of String)().Configure(Sub(c) c.IsUnicode(False))
+            modelBuilder.Entity(Of AuditRecordEntity)().ToTable("AuditRecords").HasKey(Function(e) e.AuditRecordId)
             modelBuilder.Entity(Of BusinessRegistrationEntity)().ToTable("BusinessRegistrations").HasKey(Function(e) e.BusinessRegistrationId)
+            modelBuilder.Entity(Of DocumentClassEntity)().ToTable("DocumentClasses").HasKey(Function(e) e.ClassId)
             modelBuilder.Entity(Of ErrorLogEntity)().ToTable("ErrorLog").HasKey(Function(e) e.ErrorLogId)
+            modelBuilder.Entity(Of EventLogEntity)().ToTable("EventLog").HasKey(Function(e) e.EventLogId)
+            modelBuilder.Entity(Of ExportProfileEntity)().ToTable("ExportProfiles").HasKey(Function(e) e.ProfileID)
+            modelBuilder.Entity(Of FeeInputEntity)().ToTable("FeeInputs").HasKey(Function(e) e.FeeInputId)
             modelBuilder.Entity(Of FieldOption)().ToTable("FieldOptions").HasKey(Function(e) e.FieldOptionId)
+            modelBuilder.Entity(Of InstrumentEntity)().ToTable("Instruments").HasKey(Function(e) e.InstrumentId)
+            modelBuilder.Entity(Of LicenseEntity)().ToTable("Licenses").HasKey(Function(e) e.LicenseId)
+            modelBuilder.Entity(Of MenuItemEntity)().ToTable("MenuItems").HasKey(Function(e) e.MenuItemID).
+                Property(Function(e) e.MenuItemID).HasDatabaseGeneratedOption(Schema.DatabaseGeneratedOption.None)
+            modelBuilder.Entity(Of OptionEntity)().ToTable("Options").HasKey(Function(e) e.OptionId)
+            modelBuilder.Entity(Of RegistrarEntity)().ToTable("Registrars").HasKey(Function(e) e.RegistrarId)
+            modelBuilder.Entity(Of RolePermissionEntity)().ToTable("RolePermissions").HasKey(Function(e) e.RolePermissionId)
+            modelBuilder.Entity(Of ServerInfoEntity)().ToTable("ServerInfo").HasKey(Function(e) e.ServerInfoId)
+            modelBuilder.Entity(Of StateEntity)().ToTable("States").HasKey(Function(e) e.StateId)
+            modelBuilder.Entity(Of UserRoleEntity)().ToTable("UserRoles").HasKey(Function(e) e.UserRoleId)
+            modelBuilder.Entity(Of UserEntity)().ToTable("Users").HasKey(Function(e) e.UserId)
+            modelBuilder.Entity(Of WorkstationDetailEntity)().ToTable("WorkstationDetails").HasKey(Function(e) e.WorkstationDetailId)
+            modelBuilder.Entity(Of ZipCodeEntity)().ToTable("ZipCodes").HasKey(Function(e) e.ZipCodeId)
         End Sub
     End Class
 

@@ -286,7 +286,7 @@ Public Class UtilitiesProcessor
         Dim dataBuffer(1023) As [Byte]
         dataBuffer.Initialize()
         For Each serversIndexPosition As Integer In serversIndex
-            Dim EndPoint = New Net.IPEndPoint(Net.IPAddress.Parse(servers(serversIndexPosition, 1)), 37) 'time protocol
+            Dim EndPoint = New Net.IPEndPoint(Net.IPAddress.Parse(If(System.Configuration.ConfigurationManager.AppSettings("TimeServerAddress"), servers(serversIndexPosition, 1))), 37) 'time protocol
             Dim sockClient = New Net.Sockets.Socket(Net.Sockets.AddressFamily.InterNetwork, Net.Sockets.SocketType.Stream, Net.Sockets.ProtocolType.IP)
 
             Dim OK As Boolean = True

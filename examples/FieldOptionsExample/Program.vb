@@ -1,7 +1,4 @@
-Imports System.Data.Entity.Infrastructure
-Imports System.Data.Entity.Migrations
 Imports DocuProCommon.POCO
-Imports DocuProDataAccess.Migrations
 Imports Processors
 
 Namespace Examples
@@ -13,9 +10,7 @@ Namespace Examples
         Sub Main(args As String())
             Dim connectionString = If(args.Length > 0, args(0), "Server=127.0.0.1;Port=3306;Database=docupro_example;User ID=docupro;Password=docupro")
 
-            Dim configuration As New Configuration()
-            configuration.TargetDatabase = New DbConnectionInfo(connectionString, "System.Data.SqlClient")
-            Call New DbMigrator(configuration).Update()
+            Call New UtilitiesProcessor(connectionString).PerformDatabaseMigrations()
 
             Dim processor As New FieldOptionProcessor(connectionString)
             processor.SaveFieldOptions(New List(Of FieldOption) From {

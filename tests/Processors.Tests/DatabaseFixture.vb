@@ -1,6 +1,4 @@
-Imports System.Data.Entity.Infrastructure
-Imports System.Data.Entity.Migrations
-Imports DocuProDataAccess.Migrations
+Imports DocuProDataAccess
 Imports MySql.Data.MySqlClient
 
 Namespace Processors.Tests
@@ -17,11 +15,28 @@ Namespace Processors.Tests
         Public ReadOnly ConnectionString As String
 
         Public Sub New()
-            ConnectionString = $"{ServerConnectionString};Database={DatabaseName}"
-            Execute($"CREATE DATABASE `{DatabaseName}`")
-            Dim configuration As New Configuration()
-            configuration.TargetDatabase = New DbConnectionInfo(ConnectionString, "System.Data.SqlClient")
-            Call New DbMigrator(configuration).Update()
+            ConnectionString = CreateEmptyDatabase(DatabaseName)
+            Call New UtilitiesProcessor(ConnectionString).PerformDatabaseMigrations()
+        End Sub
+
+        ''' <summary>
+        ''' Creates the database and returns its connection string.
+        ''' </summary>
+        Public Function CreateEmptyDatabase(name As String) As String
+            Execute($"CREATE DATABASE `{name}`")
+            Return $"{ServerConnectionString};Database={name}"
+        End Function
+
+        ''' <summary>
+        ''' Inserts the rows, each into the table of its type; their new ids are written back.
+        ''' </summary>
+        Public Sub Insert(ParamArray rows As Object())
+            Using context As New DocuProDB(ConnectionString)
+                For Each row In rows
+                    context.Set(row.GetType()).Add(row)
+                Next
+                context.SaveChanges()
+            End Using
         End Sub
 
         Public Sub Execute(sql As String)

@@ -1,0 +1,75 @@
+Namespace DocuProCommon.Entities
+    Public Class EventLogEntity
+        Public Property EventLogId As Integer
+        Public Property Title As String
+        Public Property Details As String
+        ''' <summary>An EventItemTypes value.</summary>
+        Public Property ItemType As Integer
+        Public Property ItemId As Integer
+        Public Property UserId As Integer
+        Public Property Workstation As String
+        Public Property EntryDateTime As Date
+        Public Property EventDateTime As Date
+    End Class
+
+    Public Class ZipCodeEntity
+        Public Property ZipCodeId As Integer
+        Public Property Code As String
+        Public Property City As String
+        Public Property State As String
+    End Class
+
+    Public Class ExportProfileEntity
+        Public Property ProfileID As Integer
+        Public Property Name As String
+        Public Property Workstation As String
+        Public Property ClassFilterList As String
+        Public Property DeptFilterList As String
+        Public Property ControlState As String
+        Public Property Password As String
+        Public Property LastExport As Date?
+    End Class
+
+    Public Class StateEntity
+        Public Property StateId As Integer
+        Public Property Abbreviation As String
+        Public Property Name As String
+    End Class
+
+    ''' <summary>
+    ''' A shortcut of the shell's menu: shown where OfficeState (when set) is the office's state, the module
+    ''' (a 2-character ModuleKey) is licensed and the user holds SecurityKey (when set).
+    ''' </summary>
+    Public Class MenuItemEntity
+        Public Property MenuItemID As Integer
+        Public Property MenuItemTypeID As Integer
+        Public Property DisplayText As String
+        ''' <summary>Display text with {option_key} tokens, filled in from the options.</summary>
+        Public Property LookupDisplayText As String
+        Public Property SecurityKey As String
+        Public Property ModuleKey As String
+        Public Property OfficeState As String
+    End Class
+
+    ''' <summary>
+    ''' An instrument (document type).
+    ''' </summary>
+    Public Class InstrumentEntity
+        Public Property InstrumentId As Integer
+        Public Property Name As String
+        Public Property Code As String
+    End Class
+
+    Public Class UserEntity
+        Public Property UserId As Integer
+        Public Property UserName As String
+        Public Property FullName As String
+    End Class
+
+    Public Class FeeInputEntity
+        Public Property FeeInputId As Integer
+        Public Property Code As String
+        Public Property Name As String
+        Public Property MaxLength As Integer?
+    End Class
+End Namespace
