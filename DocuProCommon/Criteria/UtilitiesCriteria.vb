@@ -48,3 +48,23 @@ Namespace DocuProCommon.Criteria
         Public Property Name As String
     End Class
 End Namespace
+
+Namespace DocuProCommon.Criteria
+    Public Class UserCriteria
+        Public Property IncludeAllUserEntry As Boolean?
+    End Class
+
+    Public Class CustomerCriteria
+        Public Property IncludeBlankItemAtTop As Boolean
+        Public Property IncludeInactive As Boolean
+    End Class
+
+    Public Class DepartmentCriteria
+        Public Property IncludeAdditionalItemFirst As Boolean
+        Public Property AdditionalFirstItemText As String
+    End Class
+
+    Public Class DashboardCriteria
+        Public Property IncludeAllCategory As Boolean
+    End Class
+End Namespace

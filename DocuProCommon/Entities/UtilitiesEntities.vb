@@ -64,6 +64,7 @@ Namespace DocuProCommon.Entities
         Public Property UserId As Integer
         Public Property UserName As String
         Public Property FullName As String
+        Public Property IsPublicPrintingUser As Boolean
     End Class
 
     Public Class FeeInputEntity

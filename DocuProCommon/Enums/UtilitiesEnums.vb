@@ -62,3 +62,11 @@ Namespace DocuProCommon
         DocuProHI = 2
     End Enum
 End Namespace
+
+Namespace DocuProCommon.Enums
+    Public Enum AccountTypes
+        None = 0
+        Cash = 1
+        Charge = 2
+    End Enum
+End Namespace

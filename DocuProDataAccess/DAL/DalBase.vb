@@ -27,5 +27,30 @@ Namespace DocuProDataAccess.DAL
         Protected Function CreateContext() As DocuProDB
             Return New DocuProDB(ConnectionString)
         End Function
+
+        ''' <summary>
+        ''' Adds, updates or deletes the row; an added row's new id is written back into the entity.
+        ''' </summary>
+        Protected Sub SaveEntity(Of T As Class)(entity As T, state As EntityState)
+            Using context = CreateContext()
+                context.Entry(entity).State = state
+                context.SaveChanges()
+            End Using
+        End Sub
+
+        ''' <summary>
+        ''' Copies each property of the source into the target's property of the same name, where it has one;
+        ''' an empty value goes into a non-nullable property as its default.
+        ''' </summary>
+        Protected Shared Function CopyProperties(Of T)(source As Object, target As T) As T
+            For Each sourceProperty In source.GetType().GetProperties()
+                Dim targetProperty = GetType(T).GetProperty(sourceProperty.Name)
+                If targetProperty Is Nothing OrElse Not targetProperty.CanWrite Then Continue For
+                Dim value = sourceProperty.GetValue(source)
+                If value Is Nothing AndAlso targetProperty.PropertyType.IsValueType Then value = Activator.CreateInstance(targetProperty.PropertyType)
+                targetProperty.SetValue(target, value)
+            Next
+            Return target
+        End Function
     End Class
 End Namespace

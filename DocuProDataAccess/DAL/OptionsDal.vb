@@ -50,6 +50,13 @@ Namespace DocuProDataAccess.DAL
             End Using
         End Sub
 
+        Public Sub DeleteOptionsForDepartment(departmentId As Integer)
+            Using context = CreateContext()
+                context.Options.RemoveRange(context.Options.Where(Function(o) o.DepartmentId = departmentId))
+                context.SaveChanges()
+            End Using
+        End Sub
+
         Private Shared Function _FindOption(context As DocuProDB, criteria As OptionCriteria) As OptionEntity
             Dim key = criteria.OptionKey
             Dim workstation = If(String.IsNullOrWhiteSpace(criteria.WorkstationName), Nothing, criteria.WorkstationName)

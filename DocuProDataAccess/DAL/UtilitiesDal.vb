@@ -39,15 +39,15 @@ Namespace DocuProDataAccess.DAL
 
 #Region "Zip codes"
         Public Sub AddZipCode(zipCode As ZipCodeEntity)
-            _Save(zipCode, EntityState.Added)
+            SaveEntity(zipCode, EntityState.Added)
         End Sub
 
         Public Sub UpdateZipCode(zipCode As ZipCodeEntity)
-            _Save(zipCode, EntityState.Modified)
+            SaveEntity(zipCode, EntityState.Modified)
         End Sub
 
         Public Sub DeleteZipCode(zipCode As ZipCodeEntity)
-            _Save(zipCode, EntityState.Deleted)
+            SaveEntity(zipCode, EntityState.Deleted)
         End Sub
 
         ''' <summary>
@@ -84,7 +84,7 @@ Namespace DocuProDataAccess.DAL
         ''' Inserts the profile; its new ProfileID is written back.
         ''' </summary>
         Public Sub AddExportProfile(profile As ExportProfileEntity)
-            _Save(profile, EntityState.Added)
+            SaveEntity(profile, EntityState.Added)
         End Sub
 
         Public Sub DeleteExportProfile(profileId As Integer)
@@ -361,12 +361,6 @@ Namespace DocuProDataAccess.DAL
 #End Region
 
 #Region "Helpers"
-        Private Sub _Save(Of T As Class)(entity As T, state As EntityState)
-            Using context = CreateContext()
-                context.Entry(entity).State = state
-                context.SaveChanges()
-            End Using
-        End Sub
 
         Private Shared Function _CopyServerInfo(args As DPServerInfoArgs, row As ServerInfoEntity) As ServerInfoEntity
             row.CountyID = args.CountyID
@@ -377,9 +371,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Private Shared Function _CopyWorkstationDetails(args As UpdateWorkstationDetailsArgs, row As WorkstationDetailEntity) As WorkstationDetailEntity
-            For Each source In GetType(UpdateWorkstationDetailsArgs).GetProperties()
-                GetType(WorkstationDetailEntity).GetProperty(source.Name).SetValue(row, source.GetValue(args))
-            Next
+            CopyProperties(args, row)
             row.UpdatedDate = Date.Now
             Return row
         End Function

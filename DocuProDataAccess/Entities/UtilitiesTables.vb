@@ -8,6 +8,8 @@ Namespace DocuProDataAccess.Entities
         Public Property OptionValue As String
         Public Property WorkstationName As String
         Public Property UserId As Long?
+        ''' <summary>Set on the options of one department.</summary>
+        Public Property DepartmentId As Integer?
     End Class
 
     Public Class DocumentClassEntity
@@ -61,6 +63,61 @@ Namespace DocuProDataAccess.Entities
         Public Property MaxDotNetVersion As String
         Public Property ShellVersion As String
         Public Property UpdatedDate As Date
+    End Class
+
+    Public Class UserDepartmentEntity
+        Public Property UserDepartmentId As Integer
+        Public Property UserId As Integer
+        Public Property DepartmentId As Integer
+    End Class
+
+    ''' <summary>
+    ''' An address in a user's e-mail address book.
+    ''' </summary>
+    Public Class UserEmailAddressEntity
+        Public Property UserEmailAddressId As Integer
+        Public Property UserId As Integer
+        Public Property EmailAddress As String
+        Public Property LastUsed As Date
+    End Class
+
+    Public Class UserEmailSignatureEntity
+        Public Property UserId As Integer
+        Public Property Signature As String
+    End Class
+
+    Public Class CustomerGroupEntity
+        Public Property GroupId As Integer
+        Public Property Name As String
+    End Class
+
+    Public Class CustomerGroupMemberEntity
+        Public Property CustomerGroupMemberId As Integer
+        Public Property CustomerId As Integer
+        Public Property GroupId As Integer
+    End Class
+
+    ''' <summary>
+    ''' A charge (positive) or payment (negative) on a customer's account.
+    ''' </summary>
+    Public Class CustomerLedgerEntity
+        Public Property CustomerLedgerId As Integer
+        Public Property CustomerId As Integer
+        Public Property EntryDate As Date
+        Public Property Amount As Decimal
+    End Class
+
+    ''' <summary>
+    ''' An item (of a type) that a user holds open in an application on a workstation.
+    ''' </summary>
+    Public Class CheckoutEntity
+        Public Property CheckoutId As Integer
+        Public Property ItemId As Integer
+        Public Property ItemType As Integer
+        Public Property UserId As Integer
+        Public Property Workstation As String
+        Public Property ApplicationId As String
+        Public Property CheckoutDate As Date
     End Class
 
     Public Class UserRoleEntity

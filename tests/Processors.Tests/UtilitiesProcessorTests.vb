@@ -241,7 +241,7 @@ Namespace Processors.Tests
 
         <Fact>
         Public Sub MenuItemsFollowOfficeStateLicenceAndUserRights()
-            _db.Insert(New UserRoleEntity With {.UserId = 301, .RoleId = 9}, New RolePermissionEntity With {.RoleId = 9, .SecurityKey = "receipts"},
+            _db.Insert(New UserRoleEntity With {.UserId = 9301, .RoleId = 9}, New RolePermissionEntity With {.RoleId = 9, .SecurityKey = "receipts"},
                 New InstrumentEntity With {.Name = "PAY ORDER", .Code = "PO"})
             _processor.SetOption(New OptionCriteria("office_state") With {.OptionValue = "IL"})
             _processor.SetOption(New OptionCriteria("clerk_name") With {.OptionValue = "Jane Roe"})
@@ -257,7 +257,7 @@ Namespace Processors.Tests
                 New MenuItemEntity With {.MenuItemID = 1007, .MenuItemTypeID = 3, .DisplayText = "Pay order", .LookupDisplayText = "New {pay_order_inst}"},
                 New MenuItemEntity With {.MenuItemID = 1008, .MenuItemTypeID = 3, .DisplayText = "Seat", .LookupDisplayText = "{county_seat} office"})
 
-            Dim shortcuts = _processor.GetAvailableMenuItemsText(301, "server1", "docupro")
+            Dim shortcuts = _processor.GetAvailableMenuItemsText(9301, "server1", "docupro")
             Assert.Equal({"Search", "Receipts", "Clerk Jane Roe", "New Pay Order", "Seat"}, shortcuts.Select(Function(s) s.DisplayText))
             Assert.Equal(MenuItemTypes.Utility, shortcuts.Last().MenuItemTypeID)
             Assert.Equal(MenuItemTypes.Report, _processor.GetMenuItemTypeFromDescription("eRecording"))
