@@ -74,6 +74,8 @@ Namespace DocuProDataAccess
         Protected Overrides Sub OnModelCreating(modelBuilder As DbModelBuilder)
             ' MySql.Data cannot read the utf8mb3 columns that nvarchar would give on MariaDB.
             modelBuilder.Properties(Of String)().Configure(Sub(c) c.IsUnicode(False))
+            ' Tables can also be mapped by an EntityTypeConfiguration(Of T) class anywhere in this assembly.
+            modelBuilder.Configurations.AddFromAssembly(GetType(DocuProDB).Assembly)
             modelBuilder.Entity(Of AuditRecordEntity)().ToTable("AuditRecords").HasKey(Function(e) e.AuditRecordId)
             modelBuilder.Entity(Of BusinessRegistrationEntity)().ToTable("BusinessRegistrations").HasKey(Function(e) e.BusinessRegistrationId)
             modelBuilder.Entity(Of CheckoutEntity)().ToTable("Checkouts").HasKey(Function(e) e.CheckoutId)
