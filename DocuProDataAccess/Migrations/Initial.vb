@@ -2,7 +2,7 @@ Imports DocuProCommon.POCO
 
 Namespace DocuProDataAccess.Migrations
     ''' <summary>
-    ''' Creates the whole schema of the current model on an empty database.
+    ''' Creates the whole schema of the current model on an empty database, then the stored procedures.
     ''' </summary>
     Public Class Initial
         Inherits ModelMigration
@@ -21,6 +21,9 @@ Namespace DocuProDataAccess.Migrations
 
         Public Overrides Sub Up()
             Sql(CreateSchemaScript())
+            For Each script In GetSchemaObjectScripts()
+                Sql(script)
+            Next
         End Sub
 
         Public Overrides Sub Down()

@@ -55,6 +55,20 @@ Namespace DocuProDataAccess.Migrations
         End Function
 
         ''' <summary>
+        ''' The schema's other objects (stored procedures): the SQL files under Schema/, embedded, one statement
+        ''' each, by file name.
+        ''' </summary>
+        Protected Shared Function GetSchemaObjectScripts() As List(Of String)
+            Dim assembly = GetType(ModelMigration).Assembly
+            Return assembly.GetManifestResourceNames().Where(Function(n) n.EndsWith(".sql", StringComparison.OrdinalIgnoreCase)).
+                OrderBy(Function(n) n, StringComparer.Ordinal).Select(Function(n)
+                                                                          Using reader As New StreamReader(assembly.GetManifestResourceStream(n))
+                                                                              Return reader.ReadToEnd()
+                                                                          End Using
+                                                                      End Function).ToList()
+        End Function
+
+        ''' <summary>
         ''' The tables of the current model.
         ''' </summary>
         Protected Shared Function GetModelTables() As List(Of String)
