@@ -96,7 +96,8 @@ Namespace DocuProDataAccess
             modelBuilder.Entity(Of FeeStructure)().ToTable("FeeStructures").HasKey(Function(e) e.FeeStructureId).
                 HasMany(Function(e) e.FeeItems).WithRequired().HasForeignKey(Function(e) e.FeeStructureId)
             modelBuilder.Entity(Of FieldOption)().ToTable("FieldOptions").HasKey(Function(e) e.FieldOptionId)
-            modelBuilder.Entity(Of InstrumentEntity)().ToTable("Instruments").HasKey(Function(e) e.InstrumentId)
+            modelBuilder.Entity(Of InstrumentEntity)().ToTable("Instruments").HasKey(Function(e) e.InstrumentId).
+                Ignore(Function(e) e.DepartmentInstruments).Ignore(Function(e) e.InstrumentGroups)
             modelBuilder.Entity(Of LicenseEntity)().ToTable("Licenses").HasKey(Function(e) e.LicenseId)
             modelBuilder.Entity(Of MenuItemEntity)().ToTable("MenuItems").HasKey(Function(e) e.MenuItemID).
                 Property(Function(e) e.MenuItemID).HasDatabaseGeneratedOption(Schema.DatabaseGeneratedOption.None)

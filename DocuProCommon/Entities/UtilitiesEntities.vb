@@ -52,12 +52,54 @@ Namespace DocuProCommon.Entities
     End Class
 
     ''' <summary>
-    ''' An instrument (document type).
+    ''' An instrument (document type), with the tabs and labels its documents show. DepartmentInstruments and
+    ''' InstrumentGroups are its links, saved by the instrument DAL.
     ''' </summary>
     Public Class InstrumentEntity
         Public Property InstrumentId As Integer
         Public Property Name As String
         Public Property Code As String
+        Public Property IsDocumentType As Boolean?
+        Public Property Active As Boolean?
+        Public Property BookTypeId As Integer?
+        Public Property FieldGroupId As Integer?
+        Public Property WorkflowSchemaId As Integer?
+        Public Property ERecordingSchemaId As Integer?
+        Public Property ERecord As Boolean?
+        Public Property CanRelease As Boolean?
+        Public Property Restricted As Boolean?
+        Public Property ExportToiDoc As Boolean?
+        Public Property HasLabelsDefined As Boolean?
+        Public Property DocLabel As String
+        Public Property DocumentLabel2 As String
+        Public Property Party1 As String
+        Public Property Party2 As String
+        Public Property ShowMainTab As Boolean?
+        Public Property ShowFeeTab As Boolean?
+        Public Property ShowRelatingTab As Boolean?
+        Public Property ShowExtendedTab As Boolean?
+        Public Property ShowAssessorTab As Boolean?
+        Public Property ShowCollateralTab As Boolean?
+        Public Property ShowLegalsTab As Boolean?
+        Public Property ShowBirthTab As Boolean?
+        Public Property ShowDeathTab As Boolean?
+        Public Property ShowCPLTab As Boolean?
+        Public Property ShowBusinessRegistrationTab As Boolean?
+        Public Property LienSearch As Boolean?
+        Public Property SalesReport As Boolean?
+        Public Property MortgageRegistration As Boolean?
+        Public Property PT55 As Boolean?
+        Public Property DepartmentInstruments As New List(Of POCO.DepartmentInstrument)
+        Public Property InstrumentGroups As New List(Of InstrumentGroupInstrumentEntity)
+    End Class
+
+    ''' <summary>
+    ''' The membership of an instrument in an instrument group.
+    ''' </summary>
+    Public Class InstrumentGroupInstrumentEntity
+        Public Property InstrumentGroupInstrumentId As Integer
+        Public Property InstrumentGroupId As Integer
+        Public Property InstrumentId As Integer
     End Class
 
     Public Class UserEntity

@@ -51,7 +51,7 @@ Namespace DocuProDataAccess.DAL
             Using context = CreateContext()
                 Return (From d In context.Departments
                         Group Join link In context.DepartmentInstruments.Where(Function(l) l.InstrumentId = instrumentId)
-                            On d.DepartmentId Equals link.DepartmentId Into links = Group
+                            On CType(d.DepartmentId, Integer?) Equals link.DepartmentId Into links = Group
                         From link In links.DefaultIfEmpty()
                         Order By d.Name
                         Select New With {d.DepartmentId, d.Name, .Selected = link IsNot Nothing, .FeeStructureId = link.FeeStructureId}).ToList()
