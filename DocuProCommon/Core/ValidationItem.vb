@@ -9,6 +9,9 @@ Namespace DocuProCommon.Core
         Public Property Severity As ErrorSeverity
         Public Property ItemId As Integer
 
+        Public Sub New()
+        End Sub
+
         Public Sub New(message As String, severity As ErrorSeverity, Optional itemId As Integer = 0)
             Me.Message = message
             Me.Severity = severity
