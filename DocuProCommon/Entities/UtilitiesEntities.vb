@@ -72,5 +72,13 @@ Namespace DocuProCommon.Entities
         Public Property Code As String
         Public Property Name As String
         Public Property MaxLength As Integer?
+        ''' <summary>The kind of value: a type code (b, d, i, n, t, tm, p) that ConvertFeeInputCodeToName names.</summary>
+        Public Property Type As String
+        Public Property InternalType As String
+        ''' <summary>The custom-field group whose values the input offers, if any.</summary>
+        Public Property LookupGroup As Integer?
+        Public Property SortOrder As Integer?
+        ''' <summary>The custom field the value is taken from, if any.</summary>
+        Public Property CustomFieldID As Integer?
     End Class
 End Namespace
