@@ -17,9 +17,9 @@ Namespace DocuProDataAccess.DAL
         Inherits DalBase
 
         ''' <summary>The option that holds the receipt number the next receipt gets.</summary>
-        Public Const NextReceiptNumberKey As String = "next_receipt_number"
-        Public Const AdjustmentReceiptType As String = "Adjustment"
-        Public Const PagesInputCode As String = "pages"
+        Private Const NextReceiptNumberKey As String = "next_receipt_number"
+        Private Const AdjustmentReceiptType As String = "Adjustment"
+        Private Const PagesInputCode As String = "pages"
 
         Public Sub New()
         End Sub
