@@ -621,7 +621,7 @@ Public Class InstrumentProcessor
 
         For Each cItem In itemsToSave
             Dim cArg As New SaveInstrumentArgs()
-            cArg.BusinessRegistrationFormFormat = cItem.BusinessRegistrationRenewalFormFormatId
+            cArg.BusinessRegistrationFormFormat = cItem.BusinessRegistrationFormFormatId
             cArg.BusinessRegistrationRenewalFormat = cItem.BusinessRegistrationRenewalFormFormatId
             cArg.CPLRenewalFormat = cItem.ConcealedPistolLicenseRenewalFormatId
             ' Starts from the stored entity and overlays the list values, so fields the list item

@@ -4,6 +4,8 @@ Namespace DocuProCommon.Enums
         [Error]
         Warning
         UserError
+        BlockSave
+        Information
     End Enum
 
     ''' <summary>

@@ -89,6 +89,12 @@ Namespace DocuProDataAccess.DAL
             End Using
         End Function
 
+        Public Function IsInstrumentAssociatedWithReceipts(instrumentId As Integer) As Boolean
+            Using context = CreateContext()
+                Return context.Set(Of ReceiptItemEntity)().Any(Function(r) r.InstrumentId = instrumentId)
+            End Using
+        End Function
+
         Public Function IsInstrumentAssociatedWithDocuments(instrumentId As Integer) As Boolean
             Using context = CreateContext()
                 Return context.Set(Of DocumentInstrumentEntity)().Any(Function(d) d.InstrumentId = instrumentId)
@@ -293,6 +299,17 @@ Namespace DocuProDataAccess.DAL
             Using context = CreateContext()
                 Return context.DepartmentInstruments.Where(Function(l) l.DepartmentId = departmentId AndAlso l.InstrumentId = instrumentId).
                     Join(context.FeeItems, Function(l) l.FeeStructureId, Function(f) CType(f.FeeStructureId, Integer?), Function(l, f) f).Any()
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' The fee items of the fee structure the instrument is charged by in the department.
+        ''' </summary>
+        Public Function GetFeeItemsForDepartmentAndInstrument(instrumentId As Integer, departmentId As Integer) As List(Of FeeItemEntity)
+            Using context = CreateContext()
+                Return context.DepartmentInstruments.Where(Function(l) l.DepartmentId = departmentId AndAlso l.InstrumentId = instrumentId).
+                    Join(context.FeeItems, Function(l) l.FeeStructureId, Function(f) CType(f.FeeStructureId, Integer?), Function(l, f) f).
+                    OrderBy(Function(f) f.FeeItemId).AsEnumerable().Select(Function(f) CopyProperties(f, New FeeItemEntity())).ToList()
             End Using
         End Function
 

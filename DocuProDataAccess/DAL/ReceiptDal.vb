@@ -383,14 +383,14 @@ Namespace DocuProDataAccess.DAL
 
         Public Function GetCustomFieldsForSelection() As List(Of StandardComboBoxItem)
             Using context = CreateContext()
-                Return context.Set(Of CustomFieldEntity)().OrderBy(Function(f) f.FieldName).AsEnumerable().
+                Return context.Set(Of CustomField)().OrderBy(Function(f) f.FieldName).AsEnumerable().
                     Select(Function(f) New StandardComboBoxItem(f.CustomFieldId, f.FieldName)).ToList()
             End Using
         End Function
 
         Public Function GetCustomFieldGroupsForSelection() As List(Of StandardComboBoxItem)
             Using context = CreateContext()
-                Return context.Set(Of CustomFieldGroupEntity)().OrderBy(Function(g) g.GroupName).AsEnumerable().
+                Return context.Set(Of CustomFieldGroup)().OrderBy(Function(g) g.GroupName).AsEnumerable().
                     Select(Function(g) New StandardComboBoxItem(g.FieldGroupId, g.GroupName)).ToList()
             End Using
         End Function

@@ -10,6 +10,7 @@ Namespace DocuProDataAccess.Entities
         Public Property ReceiptItemId As Integer
         Public Property ReceiptId As Integer
         Public Property DocumentId As Integer?
+        Public Property InstrumentId As Integer?
         Public Property FeeStructureId As Integer?
         Public Property Description As String
         Public Property Amount As Decimal
@@ -38,17 +39,6 @@ Namespace DocuProDataAccess.Entities
         Public Property Name As String
         Public Property Layout As String
         Public Property IsActive As Boolean
-    End Class
-
-    Public Class CustomFieldGroupEntity
-        Public Property FieldGroupId As Integer
-        Public Property GroupName As String
-    End Class
-
-    Public Class CustomFieldEntity
-        Public Property CustomFieldId As Integer
-        Public Property FieldGroupId As Integer
-        Public Property FieldName As String
     End Class
 
     Public Class CashDrawerConfiguration
@@ -144,22 +134,6 @@ Namespace DocuProDataAccess.Entities
         Public Sub New()
             ToTable("CustomReceiptReports")
             HasKey(Function(e) e.CustomReceiptReportId)
-        End Sub
-    End Class
-
-    Public Class CustomFieldGroupConfiguration
-        Inherits EntityTypeConfiguration(Of CustomFieldGroupEntity)
-        Public Sub New()
-            ToTable("CustomFieldGroups")
-            HasKey(Function(e) e.FieldGroupId)
-        End Sub
-    End Class
-
-    Public Class CustomFieldConfiguration
-        Inherits EntityTypeConfiguration(Of CustomFieldEntity)
-        Public Sub New()
-            ToTable("CustomFields")
-            HasKey(Function(e) e.CustomFieldId)
         End Sub
     End Class
 End Namespace

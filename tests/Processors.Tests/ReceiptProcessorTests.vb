@@ -251,9 +251,9 @@ Namespace Processors.Tests
                          {"b", "d", "i", "n", "t", "tm", "p", "TM", "x"}.Select(Function(c) _processor.ConvertFeeInputCodeToName(c)))
             Assert.Throws(Of ArgumentException)(Function() _processor.ConvertFeeInputCodeToName(" "))
 
-            Dim group As New CustomFieldGroupEntity With {.GroupName = "Parcel 7"}
+            Dim group As New CustomFieldGroup With {.GroupName = "Parcel 7", .TabName = "Parcel 7"}
             _db.Insert(group)
-            _db.Insert(New CustomFieldEntity With {.FieldGroupId = group.FieldGroupId, .FieldName = "Parcel number 7"})
+            _db.Insert(New CustomField With {.FieldGroupId = group.FieldGroupId, .FieldName = "Parcel number 7"})
             Dim fields = _processor.GetCustomFieldsForSelection(True)
             Assert.Equal((0, ""), (fields(0).Value, fields(0).DisplayText))
             Assert.Contains(fields, Function(f) f.DisplayText = "Parcel number 7")
