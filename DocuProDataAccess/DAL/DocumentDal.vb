@@ -1,4 +1,5 @@
 Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
 Imports DocuProCommon.Enums
 
 Namespace DocuProDataAccess.DAL
@@ -22,6 +23,16 @@ Namespace DocuProDataAccess.DAL
             Using context = CreateContext()
                 Return context.Checkouts.Any(Function(c) c.ItemId = documentId AndAlso c.ItemType = documentType AndAlso
                     (Not userId.HasValue OrElse c.UserId <> userId.Value))
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' The image rows of the document, by page.
+        ''' </summary>
+        Public Function GetImagesForDocument(documentId As Integer) As List(Of ImageEntity)
+            Using context = CreateContext()
+                Return context.Set(Of ImageEntity)().AsNoTracking().Where(Function(i) i.DocumentId = documentId).
+                    OrderBy(Function(i) i.PageNumber).ThenBy(Function(i) i.ImageId).ToList()
             End Using
         End Function
     End Class
