@@ -297,7 +297,7 @@ Public Class ImageProcessor
                                     ' The burned copy keeps the source file name with .IXROLIA
                                     ' appended. It is written to burnedFilePath when one is given,
                                     ' otherwise beside the source.
-                                    pdfFileName = String.Format("{0}\{1}{2}", burnedFilePath, tiffFile.Name, ".IXROLIA")
+                                    pdfFileName = Path.Combine(burnedFilePath, tiffFile.Name & ".IXROLIA")
                                 Else
                                     pdfFileName = String.Format("{0}{1}", tiffFile.FullName, ".IXROLIA")
                                 End If
@@ -328,7 +328,7 @@ Public Class ImageProcessor
                                         Dim layerAnnotation As LayerAnnotation = originalTiffLayers(i)
                                         burnAnnotationViewer.Images.Add(atalaImage)
                                         burnAnnotationViewer.Image = atalaImage
-                                        burnAnnotationViewer.Annotations.Layers.Insert(i, layerAnnotation)
+                                        burnAnnotationViewer.Annotations.Layers.Insert(0, layerAnnotation)
                                         burnAnnotationViewer.Annotations.CurrentLayer = layerAnnotation
                                         burnAnnotationViewer.Burn()
                                     Next
