@@ -17,6 +17,10 @@ Namespace DocuProDataAccess.DAL
             MyBase.New(connectionString)
         End Sub
 
+        Public Sub AddEventLogEntity(entry As EventLogEntity)
+            SaveEntity(entry, EntityState.Added)
+        End Sub
+
         Public Sub AddEventLogEntities(eventLogs As List(Of EventLogEntity))
             Using context = CreateContext()
                 context.EventLogs.AddRange(eventLogs)
