@@ -314,6 +314,8 @@ Public Class HistoricalIndexProcessor
             If parent Is Nothing = False Then
                 pid = parent.ParentId
                 fullpath = Path.Combine(parent.Name, fullpath)
+            Else
+                Exit Do
             End If
         Loop
 
