@@ -312,6 +312,7 @@ Namespace Processors
                 End If
             Next
 
+            criteria.ParentIdFilter = parentFilter
             Dim bookVaultImageEntities = _bookVaultDal.Value.GetImagesByParent(criteria)
 
             ' For a single-entry export with nothing found by parent, that entry's own images are
@@ -404,6 +405,7 @@ Namespace Processors
                 End If
             Next
 
+            criteria.ParentIdFilter = parentFilter
             Dim bookVaultImageEntities = _bookVaultDal.Value.GetImagesByParent(criteria)
 
             If bookVaultImageEntities.Count = 0 AndAlso parentId IsNot Nothing Then
