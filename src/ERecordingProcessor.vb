@@ -257,6 +257,7 @@ Public Class ERecordingProcessor
             Dim errorFileName As String = String.Format("{0}_Errors.txt", Now.ToString("yyyyMMdd"))
             Dim errorFolder As String = Path.Combine(args.ResponseFolder.Replace("/", "//"), subDirectory.Name)
             _WriteEventLogEntry("G2G eRecording Plugin", String.Format("Began processing folder {0}", subDirectory.FullName), EventLogEntryType.Information)
+            errorBuilder.Clear()
 
             constructedPackageName = subDirectory.Name
             ' The folder name must be exactly "<instrument>_<vendor>". "DEED_ABC" works, while

@@ -17,6 +17,16 @@ Namespace DocuProCommon.Core.Extensions
             End Using
         End Function
 
+        ''' <summary>
+        ''' The object of type T that the XML text holds (XmlSerializer).
+        ''' </summary>
+        <Extension>
+        Public Function FromXml(Of T)(xml As String) As T
+            Using reader As New StringReader(xml)
+                Return CType(New XmlSerializer(GetType(T)).Deserialize(reader), T)
+            End Using
+        End Function
+
         Private Class Utf8StringWriter
             Inherits StringWriter
 

@@ -6,6 +6,8 @@ Namespace DocuProCommon.Enums
         UserError
         BlockSave
         Information
+        ''' <summary>A problem that stops the save or delete.</summary>
+        Blocker
     End Enum
 
     ''' <summary>

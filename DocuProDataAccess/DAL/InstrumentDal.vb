@@ -385,5 +385,16 @@ Namespace DocuProDataAccess.DAL
             End Using
         End Function
 #End Region
+
+#Region "eRecording"
+        ''' <summary>
+        ''' The name of the instrument with the code, Nothing when there is none.
+        ''' </summary>
+        Public Function GetInstrumentName(instrumentCode As String) As String
+            Using context = CreateContext()
+                Return context.Instruments.Where(Function(i) i.Code = instrumentCode).Select(Function(i) i.Name).FirstOrDefault()
+            End Using
+        End Function
+#End Region
     End Class
 End Namespace
