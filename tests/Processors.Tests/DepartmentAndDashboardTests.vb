@@ -23,16 +23,16 @@ Namespace Processors.Tests
         <Fact>
         Public Sub NewDepartmentIsSavedWithItsInstrumentsAndEditedByDiff()
             Dim department As New Department With {.Name = "Recorder", .UseAutoNumbering = True, .AutoDocumentNumberingFormat = "R-[YYYY]", .NextIncremental = 5,
-                .Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 1}, New DepartmentInstrument With {.InstrumentId = 2}}}
+                .Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 50801}, New DepartmentInstrument With {.InstrumentId = 50802}}}
             Assert.Empty(_processor.SaveDepartment(department, True))
             Assert.True(department.DepartmentId > 0)
-            Assert.Equal({1, 2}, _processor.GetDepartment(department.DepartmentId).Instruments.Select(Function(i) i.InstrumentId))
+            Assert.Equal({50801, 50802}, _processor.GetDepartment(department.DepartmentId).Instruments.Select(Function(i) i.InstrumentId))
 
-            department.Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 2}, New DepartmentInstrument With {.InstrumentId = 3}}
+            department.Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 50802}, New DepartmentInstrument With {.InstrumentId = 50803}}
             department.Name = "Recorder of Deeds"
             Assert.Empty(_processor.SaveDepartment(department, True))
             Dim saved = _processor.GetDepartment(department.DepartmentId)
-            Assert.Equal({2, 3}, saved.Instruments.Select(Function(i) i.InstrumentId))
+            Assert.Equal({50802, 50803}, saved.Instruments.Select(Function(i) i.InstrumentId))
             Assert.Equal("Recorder of Deeds", _processor.GetDepartmentName(department.DepartmentId))
             Assert.Contains(_processor.GetDepartmentsList(), Function(d) d.Name = "Recorder of Deeds")
         End Sub
@@ -59,7 +59,7 @@ Namespace Processors.Tests
 
         <Fact>
         Public Sub DeleteIsBlockedWhileDocumentsUsersOrInstrumentsUseIt()
-            Dim busy As New Department With {.Name = "Busy", .Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 9}}}
+            Dim busy As New Department With {.Name = "Busy", .Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 50809}}}
             Dim idle As New Department With {.Name = "Idle"}
             _processor.SaveDepartment(busy, False)
             _processor.SaveDepartment(idle, False)
@@ -85,20 +85,20 @@ Namespace Processors.Tests
             Dim fees As New FeeStructure With {.Name = "Deeds", .IsActive = True, .FeeItems = New List(Of FeeItem) From {New FeeItem With {.Name = "Pages", .Formula = "[pages] * 1"}}}
             _db.Insert(fees)
             Dim department As New Department With {.Name = "Fees dept",
-                .Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 41, .FeeStructureId = fees.FeeStructureId}}}
+                .Instruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.InstrumentId = 50841, .FeeStructureId = fees.FeeStructureId}}}
             _processor.SaveDepartment(department, False)
 
-            Dim feeStructure = _processor.GetFeeStructureForDepartmentAndInstrument(department.DepartmentId, 41)
+            Dim feeStructure = _processor.GetFeeStructureForDepartmentAndInstrument(department.DepartmentId, 50841)
             Assert.Equal("Deeds", feeStructure.Name)
             Assert.Equal("[pages] * 1", feeStructure.FeeItems.Single().Formula)
-            Assert.Null(_processor.GetFeeStructureForDepartmentAndInstrument(department.DepartmentId, 42))
+            Assert.Null(_processor.GetFeeStructureForDepartmentAndInstrument(department.DepartmentId, 50842))
 
             Dim items = _processor.GetDepartmentsForSelection(New DepartmentCriteria With {.IncludeAdditionalItemFirst = True})
             Assert.Equal(0, items(0).Value)
             Assert.Equal("", items(0).DisplayText)
             Assert.Contains("Fees dept", items.Select(Function(i) i.DisplayText))
 
-            Dim grid = CType(_processor.GetDepartmentsForEditInstrumentFormGrid(41), IEnumerable).Cast(Of Object)()
+            Dim grid = CType(_processor.GetDepartmentsForEditInstrumentFormGrid(50841), IEnumerable).Cast(Of Object)()
             Dim row = grid.Single(Function(r) CStr(CallByName(r, "Name", CallType.Get)) = "Fees dept")
             Assert.True(CBool(CallByName(row, "Selected", CallType.Get)))
         End Sub
