@@ -67,7 +67,7 @@ Public Class iDocExportProcessor
             ' Each read of this property makes a separate network time query. On any failure the
             ' local clock is used, so values within one run can come from either source.
             Try
-                Dim NTP As New NTPClient.NTPClient(time_server)
+                Dim NTP As New NTPClient.NTPClient(If(System.Configuration.ConfigurationManager.AppSettings("TimeServerAddress"), time_server))
                 NTP.Connect(False)
                 Return NTP.TransmitTimestamp
             Catch ex As Exception
@@ -685,6 +685,7 @@ Public Class iDocExportProcessor
                                         successfullySent = False
 
                                         Dim logMsg As String = String.Format("{0}: Upload of {1} failed. {2}Error Message: {3}", Me.CurrentDateTime.ToString(), file.Name, Environment.NewLine, ftpSendResult.Message)
+                                        exceptions.Add(logMsg)
                                         WriteToDebugLog(logMsg, criteria.DebugMode)
 
                                         _WriteToFullLog(String.Empty, exportResults)

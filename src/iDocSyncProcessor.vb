@@ -67,7 +67,7 @@ Public Class iDocSyncProcessor
     Public ReadOnly Property CurrentDateTime As DateTime
         Get
             Try
-                Dim timeClient As New NTPClient.NTPClient(TIME_SERVER)
+                Dim timeClient As New NTPClient.NTPClient(If(System.Configuration.ConfigurationManager.AppSettings("TimeServerAddress"), TIME_SERVER))
                 timeClient.Connect(False)
                 Return timeClient.TransmitTimestamp
             Catch ex As Exception
@@ -626,13 +626,14 @@ Public Class iDocSyncProcessor
 
                                     ' An upload counts as successful only when the factory reports
                                     ' success and returns no error messages. A failed upload that
-                                    ' throws no exception is written to the logs but is not added
-                                    ' to the returned error list.
+                                    ' throws no exception is written to the logs and added to the
+                                    ' returned error list.
                                     If Not successfullySent OrElse (transferFTPResponseResult.ErrorMessages IsNot Nothing AndAlso transferFTPResponseResult.ErrorMessages.Any) Then
 
 
                                         successfullySent = False
                                         responseMessage = $"{CurrentDateTime.ToString()}: Upload of {oFileInfo.Name} failed. {Environment.NewLine}Error Message: {transferFTPResponseResult.Message}"
+                                        listOfProcessingErrors.Add(responseMessage)
 
                                         WriteEventLog(responseMessage, EventLogEntryType.Error, iDocExportCriteria.EnableLogging)
 

@@ -5,6 +5,10 @@ Namespace DocuProCommon.iDocSync
     Public Class DocumentImage
         Public Property Filename As String
         Public Property Page As Integer
+        Public Property ImageId As Integer
+        ''' <summary>The folder of the file under the image store (resource_path\Images).</summary>
+        Public Property RelativePath As String
+        Public Property LastModified As Date?
     End Class
 
     Public Class HistoricalIndexImage
