@@ -780,7 +780,6 @@ Public Class ReportsProcessor
             End If
 
             receiptItem.DocumentNumber = result.DocumentNumber
-            receiptItem.InstrumentType = result.Instrument
             receiptItem.InstrumentCode = result.InstrumentCode
             receiptItem.Amount = FormatCurrency(result.ChargeTotal)
             receiptItem.PaidFromPOAAmount = FormatCurrency(result.AmountPaid)
@@ -851,6 +850,7 @@ Public Class ReportsProcessor
             chunkA = String.Empty
             chunkB = String.Empty
             strappedText = String.Empty
+            lineCount = 1
 
 
             For Each extendedInformationField In extendedInformationFieldsForThisDocument
@@ -874,6 +874,7 @@ Public Class ReportsProcessor
                     ' After the first field, chunkA is a single space, so each later field is
                     ' joined to the previous one with a leading space.
                     chunkA = " "
+                    chunkB &= "\par" & strappedText
                     strappedText = ""
                 Else
                     chunkA = " "

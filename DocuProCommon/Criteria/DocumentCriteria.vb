@@ -9,6 +9,9 @@ Namespace DocuProCommon.Criteria
         Public Property DocumentIds As New List(Of Integer)
         Public Property ExcludePrimary As Boolean
         Public Property OnlyPrimary As Boolean
+        ''' <summary>Reports: swap the two parts of each name around DeliminateChar ("Smith, John" gives "John Smith").</summary>
+        Public Property Deliminate As Boolean
+        Public Property DeliminateChar As Char
     End Class
 
     Public Class TorrensCertificateLookupItemCriteria

@@ -38,6 +38,8 @@ Namespace DocuProCommon.POCO
         Public Property Name As String
         ''' <summary>A ReportTypes value.</summary>
         Public Property ReportType As Integer
+        ''' <summary>The report designer's layout.</summary>
+        Public Property Layout As String
     End Class
 
     ''' <summary>

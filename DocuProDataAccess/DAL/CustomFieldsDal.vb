@@ -92,5 +92,18 @@ Namespace DocuProDataAccess.DAL
                 Return context.Set(Of CustomFieldGroup)().Any(Function(g) g.TabName = tabName AndAlso g.FieldGroupId <> fieldGroupIdToExclude)
             End Using
         End Function
+
+        ''' <summary>
+        ''' The custom field values of the documents with the fields' names, by document and the fields' order.
+        ''' </summary>
+        Public Function GetCustomFieldInformationByDocumentId(documentIds As List(Of Integer)) As List(Of CustomFieldResult)
+            Using context = CreateContext()
+                Return (From v In context.Set(Of DocumentCustomFieldValueEntity)()
+                        Join f In context.Set(Of CustomField)() On v.CustomFieldId Equals f.CustomFieldId
+                        Where documentIds.Contains(v.DocumentId)
+                        Order By v.DocumentId, f.SortOrder, f.CustomFieldId
+                        Select New CustomFieldResult With {.DocumentId = v.DocumentId, .FieldName = f.FieldName, .FieldValue = v.FieldValue}).ToList()
+            End Using
+        End Function
     End Class
 End Namespace

@@ -845,5 +845,12 @@ Namespace DocuProDataAccess.DAL
                    Select New TransactionInRange With {.AccountId = t.AccountId, .Amount = t.Amount, .IsAdjustment = r.AdjustmentTypeId.HasValue}
         End Function
 #End Region
+
+        ''' <summary>
+        ''' The id of the receipt with that number, 0 when there is none (as GetIdByNumber).
+        ''' </summary>
+        Public Function GetReceiptIDFromNumber(receiptNumber As String) As Integer
+            Return GetIdByNumber(receiptNumber)
+        End Function
     End Class
 End Namespace

@@ -29,6 +29,8 @@ Namespace DocuProDataAccess.Entities
         Public Property RevenueAccountId As Integer
         Public Property Name As String
         Public Property AccountNumber As String
+        ''' <summary>The group the revenue summary totals the account under.</summary>
+        Public Property AccountGroupId As Integer?
     End Class
 
     ''' <summary>
