@@ -37,7 +37,7 @@ Namespace Processors
                 Try
                     ' Each read opens a new connection to the time server, including reads made
                     ' inside error handlers.
-                    Dim ntp As New NTPClient.NTPClient(TimeServer)
+                    Dim ntp As New NTPClient.NTPClient(If(System.Configuration.ConfigurationManager.AppSettings("TimeServerAddress"), TimeServer))
                     ntp.Connect(False)
                     Return ntp.TransmitTimestamp
                 Catch ex As Exception

@@ -21,6 +21,8 @@ Namespace DocuProCommon.Entities
         Public Property RelativePath As String
         Public Property FileName As String
         Public Property PageNumber As Integer
+        ''' <summary>When the image was added or last changed; the iDoc sync sends images changed since its last run.</summary>
+        Public Property LastModified As Date?
     End Class
 
     ''' <summary>

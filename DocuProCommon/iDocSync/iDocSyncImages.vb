@@ -14,6 +14,8 @@ Namespace DocuProCommon.iDocSync
     Public Class HistoricalIndexImage
         Public Property Filename As String
         Public Property Page As Integer
+        Public Property HistoricalIndexImageId As Integer
+        Public Property LastModified As Date?
     End Class
 
     ''' <summary>

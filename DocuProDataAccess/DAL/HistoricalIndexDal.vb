@@ -139,14 +139,25 @@ Namespace DocuProDataAccess.DAL
             Return GetImagesByParent(historicalIndexId)
         End Function
 
-        ''' <summary>Inserts the image row and writes its new id back.</summary>
+        ''' <summary>Inserts the image row, stamped as changed now, and writes its new id back.</summary>
         Public Sub AddImage(image As HistoricalIndexImageEntity)
+            image.LastModified = Date.Now
             SaveEntity(image, EntityState.Added)
         End Sub
 
         Public Sub UpdateImage(image As HistoricalIndexImageEntity)
+            image.LastModified = Date.Now
             SaveEntity(image, EntityState.Modified)
         End Sub
+
+        ''' <summary>
+        ''' The image row, Nothing when there is none.
+        ''' </summary>
+        Public Function GetImageEntity(historicalIndexImageId As Integer) As HistoricalIndexImageEntity
+            Using context = CreateContext()
+                Return context.Set(Of HistoricalIndexImageEntity)().AsNoTracking().FirstOrDefault(Function(i) i.HistoricalIndexImageId = historicalIndexImageId)
+            End Using
+        End Function
 
         Public Sub DeleteImage(image As HistoricalIndexImageEntity)
             Using context = CreateContext()

@@ -45,6 +45,15 @@ Namespace DocuProDataAccess.DAL
             End Using
         End Function
 
+        ''' <summary>
+        ''' The image row, Nothing when there is none.
+        ''' </summary>
+        Public Function GetImageEntity(imageId As Integer) As ImageEntity
+            Using context = CreateContext()
+                Return context.Set(Of ImageEntity)().AsNoTracking().FirstOrDefault(Function(i) i.ImageId = imageId)
+            End Using
+        End Function
+
         Public Function GetImageEntitiesForDocument(documentId As Integer) As List(Of ImageEntity)
             Using context = CreateContext()
                 Return context.Set(Of ImageEntity)().AsNoTracking().Where(Function(i) i.DocumentId = documentId).OrderBy(Function(i) i.PageNumber).ToList()

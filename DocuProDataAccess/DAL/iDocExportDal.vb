@@ -75,6 +75,38 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         ''' <summary>
+        ''' The ids, in order, of the historical-index listings not removed that are new or changed (an image included)
+        ''' since LastSyncDateTime, all of them when it is Nothing.
+        ''' </summary>
+        Public Function GetNewAndChangeHistoricalIndexIdsForiDocExport(criteria As iDocExportCriteria) As List(Of Integer)
+            Using context = CreateContext()
+                Dim listings = context.Set(Of HistoricalIndexListingEntity)().Where(Function(l) Not l.Removed)
+                If criteria.LastSyncDateTime.HasValue Then
+                    Dim since = criteria.LastSyncDateTime.Value
+                    Dim images = context.Set(Of HistoricalIndexImageEntity)()
+                    listings = listings.Where(Function(l) Not l.LastModified.HasValue OrElse l.LastModified.Value >= since OrElse
+                        images.Any(Function(i) i.HistoricalIndexListingId = l.HistoricalIndexListingId AndAlso (Not i.LastModified.HasValue OrElse i.LastModified.Value >= since)))
+                End If
+                Return listings.OrderBy(Function(l) l.HistoricalIndexListingId).Select(Function(l) l.HistoricalIndexListingId).ToList()
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' The listings with their images in page order; the project key is not needed to find them.
+        ''' </summary>
+        Public Function GetHistoricalIndexListingsForIdocSync(listingIds As List(Of Integer), projectKey As String) As List(Of HistoricalIndex)
+            Using context = CreateContext()
+                Dim images = context.Set(Of HistoricalIndexImageEntity)().AsNoTracking().Where(Function(i) listingIds.Contains(i.HistoricalIndexListingId)).
+                    OrderBy(Function(i) i.PageNumber).ToList()
+                Return context.Set(Of HistoricalIndexListingEntity)().AsNoTracking().Where(Function(l) listingIds.Contains(l.HistoricalIndexListingId)).
+                    OrderBy(Function(l) l.HistoricalIndexListingId).ToList().Select(Function(l) New HistoricalIndex With {
+                        .DocumentProListingId = l.HistoricalIndexListingId, .Name = l.Name, .ParentId = l.ParentId,
+                        .Images = images.Where(Function(i) i.HistoricalIndexListingId = l.HistoricalIndexListingId).Select(Function(i) New HistoricalIndexImage With {
+                            .HistoricalIndexImageId = i.HistoricalIndexImageId, .Filename = i.FileName, .Page = i.PageNumber, .LastModified = i.LastModified}).ToList()}).ToList()
+            End Using
+        End Function
+
+        ''' <summary>
         ''' Inserts the notification and returns its new id.
         ''' </summary>
         Public Function AddIDocSyncNotification(notification As IDocSyncNotificationEntity) As Long
