@@ -28,10 +28,29 @@ Namespace Processors.Tests
         End Function
 
         ''' <summary>
+        ''' Runs the test on a migrated database of its own (for tests that set office options or take every row of a
+        ''' table), dropped afterwards.
+        ''' </summary>
+        Public Sub WithOwnDatabase(test As Action(Of String))
+            Dim name = DatabaseName & "_" & Guid.NewGuid().ToString("N").Substring(0, 6)
+            Dim connectionString = CreateEmptyDatabase(name)
+            Try
+                Call New UtilitiesProcessor(connectionString).PerformDatabaseMigrations()
+                test(connectionString)
+            Finally
+                Execute($"DROP DATABASE `{name}`")
+            End Try
+        End Sub
+
+        ''' <summary>
         ''' Inserts the rows, each into the table of its type; their new ids are written back.
         ''' </summary>
         Public Sub Insert(ParamArray rows As Object())
-            Using context As New DocuProDB(ConnectionString)
+            InsertInto(ConnectionString, rows)
+        End Sub
+
+        Public Sub InsertInto(connectionString As String, ParamArray rows As Object())
+            Using context As New DocuProDB(connectionString)
                 For Each row In rows
                     context.Set(row.GetType()).Add(row)
                 Next

@@ -29,20 +29,6 @@ Namespace Processors.Tests
                 .DepartmentInstruments = New List(Of DepartmentInstrument) From {New DepartmentInstrument With {.DepartmentId = departmentId}}}}
         End Function
 
-        ''' <summary>
-        ''' Runs the test on a database of its own, for tests that set office options or empty tables.
-        ''' </summary>
-        Private Sub _WithOwnDatabase(test As Action(Of String))
-            Dim name = _db.DatabaseName & "_i" & Guid.NewGuid().ToString("N").Substring(0, 4)
-            Dim connectionString = _db.CreateEmptyDatabase(name)
-            Try
-                Call New UtilitiesProcessor(connectionString).PerformDatabaseMigrations()
-                test(connectionString)
-            Finally
-                _db.Execute($"DROP DATABASE `{name}`")
-            End Try
-        End Sub
-
         <Fact>
         Public Sub InstrumentIsSavedWithLinksAndReportDefinitionsAndUpdated()
             Dim department = _Department("Recorder")
@@ -82,7 +68,7 @@ Namespace Processors.Tests
 
         <Fact>
         Public Sub EachValidationRuleFollowsTheOfficeOptions()
-            _WithOwnDatabase(
+            _db.WithOwnDatabase(
                 Sub(connectionString)
                     Dim processor As New InstrumentProcessor(connectionString)
                     Dim utilities As New UtilitiesProcessor(connectionString)
@@ -150,7 +136,7 @@ Namespace Processors.Tests
 
         <Fact>
         Public Sub ImportIsAllOrNothing()
-            _WithOwnDatabase(
+            _db.WithOwnDatabase(
                 Sub(connectionString)
                     Dim processor As New InstrumentProcessor(connectionString)
                     Dim file = Path.GetTempFileName()

@@ -18,27 +18,16 @@ Namespace Processors.Tests
         ''' resource_path pointing at a new folder.
         ''' </summary>
         Private Sub _WithOwnDatabase(test As Action(Of String, String))
-            Dim name = _db.DatabaseName & "_q" & Guid.NewGuid().ToString("N").Substring(0, 4)
-            Dim connectionString = _db.CreateEmptyDatabase(name)
             Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))
             Try
-                Dim utilities As New UtilitiesProcessor(connectionString)
-                utilities.PerformDatabaseMigrations()
-                utilities.SetOption(New OptionCriteria("resource_path") With {.OptionValue = folder})
-                test(connectionString, folder)
+                _db.WithOwnDatabase(
+                    Sub(connectionString)
+                        Call New UtilitiesProcessor(connectionString).SetOption(New OptionCriteria("resource_path") With {.OptionValue = folder})
+                        test(connectionString, folder)
+                    End Sub)
             Finally
-                _db.Execute($"DROP DATABASE `{name}`")
                 If Directory.Exists(folder) Then Directory.Delete(folder, True)
             End Try
-        End Sub
-
-        Private Shared Sub _Insert(connectionString As String, ParamArray rows As Object())
-            Using context As New DocuProDB(connectionString)
-                For Each row In rows
-                    context.Set(row.GetType()).Add(row)
-                Next
-                context.SaveChanges()
-            End Using
         End Sub
 
         <Fact>
@@ -48,10 +37,10 @@ Namespace Processors.Tests
                     Dim lastSync = Date.Now.AddDays(-1)
                     Dim deed As New DocumentEntity With {.DocumentNumber = "Q-1", .LastModified = Date.Now}
                     Dim gone As New DocumentEntity With {.DocumentNumber = "Q-2", .DateRemoved = Date.Now}
-                    _Insert(connectionString, deed, gone)
+                    _db.InsertInto(connectionString, deed, gone)
                     Dim newPage As New ImageEntity With {.DocumentId = deed.DocumentId, .PageNumber = 1, .RelativePath = "2024", .Filename = "q1.tif", .LastModified = Date.Now}
                     Dim oldPage As New ImageEntity With {.DocumentId = deed.DocumentId, .PageNumber = 2, .RelativePath = "2024", .Filename = "q2.tif", .LastModified = lastSync.AddDays(-3)}
-                    _Insert(connectionString, newPage, oldPage)
+                    _db.InsertInto(connectionString, newPage, oldPage)
                     Directory.CreateDirectory(Path.Combine(folder, "Images", "2024"))
                     File.WriteAllBytes(Path.Combine(folder, "Images", "2024", "q1.tif"), {1, 2, 3})
 
@@ -97,10 +86,10 @@ Namespace Processors.Tests
             _WithOwnDatabase(
                 Sub(connectionString, folder)
                     Dim parent As New HistoricalIndexListingEntity With {.Name = "Deeds", .LastModified = Date.Now.AddDays(-9)}
-                    _Insert(connectionString, parent)
+                    _db.InsertInto(connectionString, parent)
                     Dim book As New HistoricalIndexListingEntity With {.Name = "Book 1", .ParentId = parent.HistoricalIndexListingId, .LastModified = Date.Now}
-                    _Insert(connectionString, book)
-                    _Insert(connectionString, New HistoricalIndexImageEntity With {.HistoricalIndexListingId = book.HistoricalIndexListingId, .PageNumber = 1,
+                    _db.InsertInto(connectionString, book)
+                    _db.InsertInto(connectionString, New HistoricalIndexImageEntity With {.HistoricalIndexListingId = book.HistoricalIndexListingId, .PageNumber = 1,
                         .RelativePath = "HI", .FileName = "p1.tif", .LastModified = Date.Now})
                     Directory.CreateDirectory(Path.Combine(folder, "Images", "HI"))
                     File.WriteAllBytes(Path.Combine(folder, "Images", "HI", "p1.tif"), {9})
