@@ -101,9 +101,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function DoesServerInformationRecordExist(countyId As String, serverName As String) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of CountyServerInfoEntity)().Any(Function(s) s.CountyID = countyId AndAlso s.ServerName = serverName)
-            End Using
+            Return AnyRow(Of CountyServerInfoEntity)(Function(s) s.CountyID = countyId AndAlso s.ServerName = serverName)
         End Function
 
         Public Sub UpdateDocuProServerInfo(args As DPServerInfoArgs)
@@ -120,9 +118,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function DoesWorkstationDetailRecordExist(customerId As String, windowsUser As String, workstationName As String) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of CountyWorkstationDetailEntity)().Any(Function(w) w.CustomerId = customerId AndAlso w.WindowsUser = windowsUser AndAlso w.WorkstationName = workstationName)
-            End Using
+            Return AnyRow(Of CountyWorkstationDetailEntity)(Function(w) w.CustomerId = customerId AndAlso w.WindowsUser = windowsUser AndAlso w.WorkstationName = workstationName)
         End Function
 
         Public Sub UpdateWorkstationDetails(args As UpdateWorkstationDetailsArgs)

@@ -50,9 +50,7 @@ Namespace DocuProDataAccess.DAL
 
         ''' <summary>Whether the entry has a child that is not removed.</summary>
         Public Function HasActiveChildren(bookVaultId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of BookVaultEntity)().Any(Function(e) e.ParentID.HasValue AndAlso e.ParentID.Value = bookVaultId AndAlso Not e.Removed)
-            End Using
+            Return AnyRow(Of BookVaultEntity)(Function(e) e.ParentID.HasValue AndAlso e.ParentID.Value = bookVaultId AndAlso Not e.Removed)
         End Function
 
         ''' <summary>

@@ -51,10 +51,7 @@ Namespace DocuProDataAccess.DAL
         ''' Releases the item from whoever holds it.
         ''' </summary>
         Public Sub CheckIn(itemId As Integer, itemType As Integer)
-            Using context = CreateContext()
-                context.Checkouts.RemoveRange(context.Checkouts.Where(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of CheckoutEntity)(Function(c) c.ItemId = itemId AndAlso c.ItemType = itemType)
         End Sub
 
         Public Function GetCheckouts() As List(Of CheckOutItem)
@@ -69,10 +66,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Sub DeleteCheckout(checkoutId As Integer)
-            Using context = CreateContext()
-                context.Checkouts.RemoveRange(context.Checkouts.Where(Function(c) c.CheckoutId = checkoutId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of CheckoutEntity)(Function(c) c.CheckoutId = checkoutId)
         End Sub
 
         Private Shared Function _Find(context As DocuProDB, itemId As Integer, itemType As Integer, userId As Integer, workstation As String, applicationId As String) As IQueryable(Of CheckoutEntity)

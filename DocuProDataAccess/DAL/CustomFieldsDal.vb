@@ -69,28 +69,19 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteCustomField(customFieldId As Integer)
-            Using context = CreateContext()
-                context.Set(Of CustomField)().RemoveRange(context.Set(Of CustomField)().Where(Function(f) f.CustomFieldId = customFieldId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of CustomField)(Function(f) f.CustomFieldId = customFieldId)
         End Sub
 
         Public Function IsFieldUsedOnDocument(customFieldId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of DocumentCustomFieldValueEntity)().Any(Function(v) v.CustomFieldId = customFieldId)
-            End Using
+            Return AnyRow(Of DocumentCustomFieldValueEntity)(Function(v) v.CustomFieldId = customFieldId)
         End Function
 
         Public Function IsGroupNameUsed(groupName As String, fieldGroupIdToExclude As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of CustomFieldGroup)().Any(Function(g) g.GroupName = groupName AndAlso g.FieldGroupId <> fieldGroupIdToExclude)
-            End Using
+            Return AnyRow(Of CustomFieldGroup)(Function(g) g.GroupName = groupName AndAlso g.FieldGroupId <> fieldGroupIdToExclude)
         End Function
 
         Public Function IsTabNameUsed(tabName As String, fieldGroupIdToExclude As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of CustomFieldGroup)().Any(Function(g) g.TabName = tabName AndAlso g.FieldGroupId <> fieldGroupIdToExclude)
-            End Using
+            Return AnyRow(Of CustomFieldGroup)(Function(g) g.TabName = tabName AndAlso g.FieldGroupId <> fieldGroupIdToExclude)
         End Function
 
         ''' <summary>

@@ -101,15 +101,11 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function IsCustomerNameUsed(customerNameToCheck As String, customerIdToExclude As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Customers.Any(Function(c) c.Name = customerNameToCheck AndAlso c.CustomerId <> customerIdToExclude)
-            End Using
+            Return AnyRow(Of CustomerEntity)(Function(c) c.Name = customerNameToCheck AndAlso c.CustomerId <> customerIdToExclude)
         End Function
 
         Public Function IsCustomerSelectionNameUsed(selectionName As String, customerIdToExclude As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Customers.Any(Function(c) c.SelectionName = selectionName AndAlso c.CustomerId <> customerIdToExclude)
-            End Using
+            Return AnyRow(Of CustomerEntity)(Function(c) c.SelectionName = selectionName AndAlso c.CustomerId <> customerIdToExclude)
         End Function
 
         ''' <summary>
@@ -123,15 +119,11 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function IsCustomerAssociatedWithReceipts(customerId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Receipts.Any(Function(r) r.CustomerId = customerId)
-            End Using
+            Return AnyRow(Of ReceiptEntity)(Function(r) r.CustomerId = customerId)
         End Function
 
         Public Function IsCustomerAssociatedWithDocuments(customerId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Documents.Any(Function(d) d.CustomerId = customerId)
-            End Using
+            Return AnyRow(Of DocumentEntity)(Function(d) d.CustomerId = customerId)
         End Function
 
         Public Function GetNumberOfCustomersUsingReturnMethodAsDefault(returnMethodId As Integer) As Integer
@@ -166,10 +158,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteCustomerGroup(customerId As Integer, groupId As Integer)
-            Using context = CreateContext()
-                context.CustomerGroupMembers.RemoveRange(context.CustomerGroupMembers.Where(Function(m) m.CustomerId = customerId AndAlso m.GroupId = groupId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of CustomerGroupMemberEntity)(Function(m) m.CustomerId = customerId AndAlso m.GroupId = groupId)
         End Sub
 
         Public Function GetGroupsForSelection() As List(Of StandardComboBoxItem)

@@ -39,6 +39,25 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         ''' <summary>
+        ''' True when a row of the table matches.
+        ''' </summary>
+        Protected Function AnyRow(Of T As Class)(predicate As Expressions.Expression(Of Func(Of T, Boolean))) As Boolean
+            Using context = CreateContext()
+                Return context.Set(Of T)().Any(predicate)
+            End Using
+        End Function
+
+        ''' <summary>
+        ''' Deletes the rows of the table that match.
+        ''' </summary>
+        Protected Sub DeleteRows(Of T As Class)(predicate As Expressions.Expression(Of Func(Of T, Boolean)))
+            Using context = CreateContext()
+                context.Set(Of T)().RemoveRange(context.Set(Of T)().Where(predicate))
+                context.SaveChanges()
+            End Using
+        End Sub
+
+        ''' <summary>
         ''' Copies each property of the source into the target's property of the same name, where it has one;
         ''' an empty value goes into a non-nullable property as its default.
         ''' </summary>

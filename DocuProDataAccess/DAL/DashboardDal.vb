@@ -21,9 +21,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function DoesDashboardNameExist(name As String, dashboardIdToIgnore As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Dashboards.Any(Function(d) d.Name = name AndAlso d.Id <> dashboardIdToIgnore)
-            End Using
+            Return AnyRow(Of DashboardEntity)(Function(d) d.Name = name AndAlso d.Id <> dashboardIdToIgnore)
         End Function
 
         ''' <summary>
@@ -92,10 +90,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Sub RemoveDashboardWidgets(dashboardId As Long)
-            Using context = CreateContext()
-                context.DashboardWidgets.RemoveRange(context.DashboardWidgets.Where(Function(w) w.DashboardId = dashboardId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of UserDashboardWidgetEntity)(Function(w) w.DashboardId = dashboardId)
         End Sub
 
         ''' <summary>

@@ -1,4 +1,6 @@
 Imports DocuProCommon.Criteria
+Imports DocuProCommon.Entities
+Imports DocuProDataAccess.Entities
 Imports DocuProCommon.POCO
 Imports DocuProCommon.POCO.Lookups
 
@@ -59,27 +61,19 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function IsDepartmentNameUsed(name As String, departmentIdToIgnore As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Departments.Any(Function(d) d.Name = name AndAlso d.DepartmentId <> departmentIdToIgnore)
-            End Using
+            Return AnyRow(Of Department)(Function(d) d.Name = name AndAlso d.DepartmentId <> departmentIdToIgnore)
         End Function
 
         Public Function IsDepartmentAssociatedWithDocuments(departmentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Documents.Any(Function(d) d.DepartmentId = departmentId)
-            End Using
+            Return AnyRow(Of DocumentEntity)(Function(d) d.DepartmentId = departmentId)
         End Function
 
         Public Function IsDepartmentAssociatedWithUsers(departmentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.UserDepartments.Any(Function(d) d.DepartmentId = departmentId)
-            End Using
+            Return AnyRow(Of UserDepartmentEntity)(Function(d) d.DepartmentId = departmentId)
         End Function
 
         Public Function IsDepartmentAssociatedWithInstruments(departmentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.DepartmentInstruments.Any(Function(d) d.DepartmentId = departmentId)
-            End Using
+            Return AnyRow(Of DepartmentInstrument)(Function(d) d.DepartmentId = departmentId)
         End Function
 
         ''' <summary>
@@ -94,10 +88,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteDepartment(departmentId As Integer)
-            Using context = CreateContext()
-                context.Departments.RemoveRange(context.Departments.Where(Function(d) d.DepartmentId = departmentId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of Department)(Function(d) d.DepartmentId = departmentId)
         End Sub
 #End Region
 
@@ -120,10 +111,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub RemoveDepartmentInstrument(link As DepartmentInstrument)
-            Using context = CreateContext()
-                context.DepartmentInstruments.RemoveRange(context.DepartmentInstruments.Where(Function(l) l.DepartmentInstrumentId = link.DepartmentInstrumentId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of DepartmentInstrument)(Function(l) l.DepartmentInstrumentId = link.DepartmentInstrumentId)
         End Sub
 
         ''' <summary>

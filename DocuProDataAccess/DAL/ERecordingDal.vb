@@ -52,18 +52,14 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function IsERejectionReasonUsedOnEPackage(eRejectionReasonId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of EPackageRejectionEntity)().Any(Function(r) r.ERejectionReasonId = eRejectionReasonId)
-            End Using
+            Return AnyRow(Of EPackageRejectionEntity)(Function(r) r.ERejectionReasonId = eRejectionReasonId)
         End Function
 
         ''' <summary>
         ''' True when another reason (another id) has the sort order.
         ''' </summary>
         Public Function IsRejectionReasonSortUsed(sortOrder As Integer, eRejectionReasonId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of ERejectionReason)().Any(Function(r) r.SortOrder = sortOrder AndAlso r.ERejectionReasonId <> eRejectionReasonId)
-            End Using
+            Return AnyRow(Of ERejectionReason)(Function(r) r.SortOrder = sortOrder AndAlso r.ERejectionReasonId <> eRejectionReasonId)
         End Function
 #End Region
 
@@ -91,9 +87,7 @@ Namespace DocuProDataAccess.DAL
 
         Public Function IsEVendorCodeValid(vendorCode As String) As Boolean
             If String.IsNullOrWhiteSpace(vendorCode) Then Return False
-            Using context = CreateContext()
-                Return context.Set(Of EVendor)().Any(Function(v) v.VendorCode = vendorCode)
-            End Using
+            Return AnyRow(Of EVendor)(Function(v) v.VendorCode = vendorCode)
         End Function
 
         Public Sub AddEVendor(vendor As EVendor)
@@ -113,9 +107,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function IsVendorUsedInAnyPackages(eVendorID As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of EPackageEntity)().Any(Function(p) p.EVendorId = eVendorID)
-            End Using
+            Return AnyRow(Of EPackageEntity)(Function(p) p.EVendorId = eVendorID)
         End Function
 
         ''' <summary>
@@ -123,31 +115,23 @@ Namespace DocuProDataAccess.DAL
         ''' </summary>
         Public Function DoesEVendorNameExist(vendorName As String, eVendorID As Integer) As Boolean
             If String.IsNullOrWhiteSpace(vendorName) Then Return False
-            Using context = CreateContext()
-                Return context.Set(Of EVendor)().Any(Function(v) v.VendorName = vendorName AndAlso v.EVendorID <> eVendorID)
-            End Using
+            Return AnyRow(Of EVendor)(Function(v) v.VendorName = vendorName AndAlso v.EVendorID <> eVendorID)
         End Function
 
         Public Function DoesEVendorCodeExist(vendorCode As String, eVendorID As Integer) As Boolean
             If String.IsNullOrWhiteSpace(vendorCode) Then Return False
-            Using context = CreateContext()
-                Return context.Set(Of EVendor)().Any(Function(v) v.VendorCode = vendorCode AndAlso v.EVendorID <> eVendorID)
-            End Using
+            Return AnyRow(Of EVendor)(Function(v) v.VendorCode = vendorCode AndAlso v.EVendorID <> eVendorID)
         End Function
 
         Public Function DoesEVendorUsernameExist(username As String, eVendorID As Integer) As Boolean
             If String.IsNullOrWhiteSpace(username) Then Return False
-            Using context = CreateContext()
-                Return context.Set(Of EVendor)().Any(Function(v) v.Username = username AndAlso v.EVendorID <> eVendorID)
-            End Using
+            Return AnyRow(Of EVendor)(Function(v) v.Username = username AndAlso v.EVendorID <> eVendorID)
         End Function
 #End Region
 
 #Region "ePackages"
         Public Function IsPackageNumberUsed(packageNumber As String) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of EPackageEntity)().Any(Function(p) p.PackageNumber = packageNumber)
-            End Using
+            Return AnyRow(Of EPackageEntity)(Function(p) p.PackageNumber = packageNumber)
         End Function
 
         ''' <summary>

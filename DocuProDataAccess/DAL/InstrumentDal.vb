@@ -74,9 +74,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function IsInstrumentNameUsed(name As String, instrumentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Instruments.Any(Function(i) i.Name = name AndAlso i.InstrumentId <> instrumentId)
-            End Using
+            Return AnyRow(Of InstrumentEntity)(Function(i) i.Name = name AndAlso i.InstrumentId <> instrumentId)
         End Function
 
         ''' <summary>
@@ -84,36 +82,26 @@ Namespace DocuProDataAccess.DAL
         ''' </summary>
         Public Function IsInstrumentCodeUsed(code As String, instrumentId As Integer) As Boolean
             If String.IsNullOrWhiteSpace(code) Then Return False
-            Using context = CreateContext()
-                Return context.Instruments.Any(Function(i) i.Code = code AndAlso i.InstrumentId <> instrumentId)
-            End Using
+            Return AnyRow(Of InstrumentEntity)(Function(i) i.Code = code AndAlso i.InstrumentId <> instrumentId)
         End Function
 
         Public Function IsInstrumentAssociatedWithReceipts(instrumentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of ReceiptItemEntity)().Any(Function(r) r.InstrumentId = instrumentId)
-            End Using
+            Return AnyRow(Of ReceiptItemEntity)(Function(r) r.InstrumentId = instrumentId)
         End Function
 
         Public Function IsInstrumentAssociatedWithDocuments(instrumentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of DocumentInstrumentEntity)().Any(Function(d) d.InstrumentId = instrumentId)
-            End Using
+            Return AnyRow(Of DocumentInstrumentEntity)(Function(d) d.InstrumentId = instrumentId)
         End Function
 
         ''' <summary>
         ''' True when an eRecording instrument (active, ERecord set) has the code.
         ''' </summary>
         Public Function IsInstrumentCodeValidERecordingInstrument(instrumentCode As String) As Boolean
-            Using context = CreateContext()
-                Return context.Instruments.Any(Function(i) i.Code = instrumentCode AndAlso i.ERecord = True AndAlso i.Active <> False)
-            End Using
+            Return AnyRow(Of InstrumentEntity)(Function(i) i.Code = instrumentCode AndAlso i.ERecord = True AndAlso i.Active <> False)
         End Function
 
         Public Function IsInstrumentDocumentType(instrumentId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Instruments.Any(Function(i) i.InstrumentId = instrumentId AndAlso i.IsDocumentType = True)
-            End Using
+            Return AnyRow(Of InstrumentEntity)(Function(i) i.InstrumentId = instrumentId AndAlso i.IsDocumentType = True)
         End Function
 
         ''' <summary>
@@ -258,17 +246,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteDepartmentInstrument(link As DepartmentInstrument)
-            Using context = CreateContext()
-                context.DepartmentInstruments.RemoveRange(context.DepartmentInstruments.Where(Function(l) l.DepartmentInstrumentId = link.DepartmentInstrumentId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of DepartmentInstrument)(Function(l) l.DepartmentInstrumentId = link.DepartmentInstrumentId)
         End Sub
 
         Public Sub DeleteDepartmentInstrumentsForInstrument(instrumentId As Integer)
-            Using context = CreateContext()
-                context.DepartmentInstruments.RemoveRange(context.DepartmentInstruments.Where(Function(l) l.InstrumentId = instrumentId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of DepartmentInstrument)(Function(l) l.InstrumentId = instrumentId)
         End Sub
 
         ''' <summary>

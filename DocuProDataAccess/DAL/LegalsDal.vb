@@ -53,15 +53,11 @@ Namespace DocuProDataAccess.DAL
         ''' True when a city other than cityId has the name.
         ''' </summary>
         Public Function IsCityNameUsed(cityId As Integer, name As String) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of CityEntity)().Any(Function(c) c.Name = name AndAlso c.CityId <> cityId)
-            End Using
+            Return AnyRow(Of CityEntity)(Function(c) c.Name = name AndAlso c.CityId <> cityId)
         End Function
 
         Public Function IsCityUsedOnDocuments(cityId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of LegalEntity)().Any(Function(l) l.CityId = cityId)
-            End Using
+            Return AnyRow(Of LegalEntity)(Function(l) l.CityId = cityId)
         End Function
 
         Public Function GetDocumentIdsUsingCity(cityId As Integer) As List(Of Integer)
@@ -84,10 +80,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteCity(cityId As Integer)
-            Using context = CreateContext()
-                context.Set(Of CityEntity)().RemoveRange(context.Set(Of CityEntity)().Where(Function(c) c.CityId = cityId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of CityEntity)(Function(c) c.CityId = cityId)
         End Sub
 #End Region
 
@@ -149,9 +142,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function IsSubdivisionUsedOnDocuments(subdivisionId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of LegalEntity)().Any(Function(l) l.SubdivisionId = subdivisionId)
-            End Using
+            Return AnyRow(Of LegalEntity)(Function(l) l.SubdivisionId = subdivisionId)
         End Function
 
         Public Function GetDocumentIdsUsingSubdivision(subdivisionId As Integer) As List(Of Integer)
@@ -250,9 +241,7 @@ Namespace DocuProDataAccess.DAL
         ''' True when a legal has this township, range and section (as formatted on legals).
         ''' </summary>
         Public Function IsTRSRecordUsedOnAnyLegals(township As String, range As String, section As String) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of LegalEntity)().Any(Function(l) l.Township = township AndAlso l.Range = range AndAlso l.Section = section)
-            End Using
+            Return AnyRow(Of LegalEntity)(Function(l) l.Township = township AndAlso l.Range = range AndAlso l.Section = section)
         End Function
 
         ''' <summary>

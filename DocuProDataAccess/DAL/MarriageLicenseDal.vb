@@ -116,15 +116,11 @@ Namespace DocuProDataAccess.DAL
         ''' True when a licence other than licenseIdToIgnore has the number.
         ''' </summary>
         Public Function IsLicenseNumberUsed(licenseNumber As String, licenseIdToIgnore As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of MarriageLicenseEntity)().Any(Function(l) l.LicenseNumber = licenseNumber AndAlso l.LicenseId <> licenseIdToIgnore)
-            End Using
+            Return AnyRow(Of MarriageLicenseEntity)(Function(l) l.LicenseNumber = licenseNumber AndAlso l.LicenseId <> licenseIdToIgnore)
         End Function
 
         Public Function IsMasterControlNumberUsed(masterControlNumber As String) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of MarriageLicenseEntity)().Any(Function(l) l.MasterControlNumber = masterControlNumber)
-            End Using
+            Return AnyRow(Of MarriageLicenseEntity)(Function(l) l.MasterControlNumber = masterControlNumber)
         End Function
 
         ''' <summary>

@@ -51,10 +51,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteOptionsForDepartment(departmentId As Integer)
-            Using context = CreateContext()
-                context.Options.RemoveRange(context.Options.Where(Function(o) o.DepartmentId = departmentId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of OptionEntity)(Function(o) o.DepartmentId = departmentId)
         End Sub
 
         Private Shared Function _FindOption(context As DocuProDB, criteria As OptionCriteria) As OptionEntity

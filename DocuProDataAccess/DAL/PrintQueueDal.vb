@@ -113,10 +113,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeletePrintQueueItemById(printQueueItemId As Integer)
-            Using context = CreateContext()
-                context.Set(Of PrintQueueItemEntity)().RemoveRange(context.Set(Of PrintQueueItemEntity)().Where(Function(i) i.PrintQueueItemID = printQueueItemId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of PrintQueueItemEntity)(Function(i) i.PrintQueueItemID = printQueueItemId)
         End Sub
     End Class
 End Namespace

@@ -249,19 +249,19 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteCashDrawer(cashDrawerId As Integer)
-            _Delete(Of CashDrawer)(Function(d) d.CashDrawerId = cashDrawerId)
+            DeleteRows(Of CashDrawer)(Function(d) d.CashDrawerId = cashDrawerId)
         End Sub
 
         Public Function IsCashDrawerNameUsed(name As String, cashDrawerIdToExclude As Integer) As Boolean
-            Return _Any(Of CashDrawer)(Function(d) d.Name = name AndAlso d.CashDrawerId <> cashDrawerIdToExclude)
+            Return AnyRow(Of CashDrawer)(Function(d) d.Name = name AndAlso d.CashDrawerId <> cashDrawerIdToExclude)
         End Function
 
         Public Function DoesCashDrawerHaveUsersAssociated(cashDrawerId As Integer) As Boolean
-            Return _Any(Of UserCashDrawerEntity)(Function(u) u.CashDrawerId = cashDrawerId)
+            Return AnyRow(Of UserCashDrawerEntity)(Function(u) u.CashDrawerId = cashDrawerId)
         End Function
 
         Public Function DoesCashDrawerHaveReceiptsAssociated(cashDrawerId As Integer) As Boolean
-            Return _Any(Of ReceiptEntity)(Function(r) r.CashDrawerId = cashDrawerId)
+            Return AnyRow(Of ReceiptEntity)(Function(r) r.CashDrawerId = cashDrawerId)
         End Function
 #End Region
 
@@ -287,27 +287,27 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeletePaymentType(paymentTypeId As Integer)
-            _Delete(Of PaymentType)(Function(p) p.PaymentTypeID = paymentTypeId)
+            DeleteRows(Of PaymentType)(Function(p) p.PaymentTypeID = paymentTypeId)
         End Sub
 
         Public Function IsPaymentTypeNameUsed(name As String, paymentTypeIdToExclude As Integer) As Boolean
-            Return _Any(Of PaymentType)(Function(p) p.Name = name AndAlso p.PaymentTypeID <> paymentTypeIdToExclude)
+            Return AnyRow(Of PaymentType)(Function(p) p.Name = name AndAlso p.PaymentTypeID <> paymentTypeIdToExclude)
         End Function
 
         Public Function IsPaymentTypeAssociatedWithAdjustmentType(paymentTypeId As Integer) As Boolean
-            Return _Any(Of ReceiptAdjustmentTypeEntity)(Function(a) a.PaymentTypeID = paymentTypeId)
+            Return AnyRow(Of ReceiptAdjustmentTypeEntity)(Function(a) a.PaymentTypeID = paymentTypeId)
         End Function
 
         Public Function DoPaymentTypesHaveDefaultRefundTypeSet(paymentTypeIdToExclude As Integer) As Boolean
-            Return _Any(Of PaymentType)(Function(p) p.DefaultRefund AndAlso p.PaymentTypeID <> paymentTypeIdToExclude)
+            Return AnyRow(Of PaymentType)(Function(p) p.DefaultRefund AndAlso p.PaymentTypeID <> paymentTypeIdToExclude)
         End Function
 
         Public Function DoPaymentTypesHaveNonChargeDefaultSet(paymentTypeIdToExclude As Integer) As Boolean
-            Return _Any(Of PaymentType)(Function(p) p.NonChargeDefault AndAlso p.PaymentTypeID <> paymentTypeIdToExclude)
+            Return AnyRow(Of PaymentType)(Function(p) p.NonChargeDefault AndAlso p.PaymentTypeID <> paymentTypeIdToExclude)
         End Function
 
         Public Function IsReferenceRequiredForPaymentType(paymentTypeId As Integer) As Boolean
-            Return _Any(Of PaymentType)(Function(p) p.PaymentTypeID = paymentTypeId AndAlso p.ReferenceRequired)
+            Return AnyRow(Of PaymentType)(Function(p) p.PaymentTypeID = paymentTypeId AndAlso p.ReferenceRequired)
         End Function
 
         ''' <summary>
@@ -357,7 +357,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteFeeInput(feeInputId As Integer)
-            _Delete(Of FeeInputEntity)(Function(f) f.FeeInputId = feeInputId)
+            DeleteRows(Of FeeInputEntity)(Function(f) f.FeeInputId = feeInputId)
         End Sub
 
         Public Sub AddFeeInputEntity(feeInput As FeeInputEntity)
@@ -365,11 +365,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function IsFeeInputCodeUsed(code As String, feeInputIdToExclude As Integer) As Boolean
-            Return _Any(Of FeeInputEntity)(Function(f) f.Code = code AndAlso f.FeeInputId <> feeInputIdToExclude)
+            Return AnyRow(Of FeeInputEntity)(Function(f) f.Code = code AndAlso f.FeeInputId <> feeInputIdToExclude)
         End Function
 
         Public Function IsFeeInputNameUsed(name As String, feeInputIdToExclude As Integer) As Boolean
-            Return _Any(Of FeeInputEntity)(Function(f) f.Name = name AndAlso f.FeeInputId <> feeInputIdToExclude)
+            Return AnyRow(Of FeeInputEntity)(Function(f) f.Name = name AndAlso f.FeeInputId <> feeInputIdToExclude)
         End Function
 
         ''' <summary>
@@ -448,7 +448,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteFeeItemsForFeeStructure(feeStructureId As Integer)
-            _Delete(Of FeeItem)(Function(f) f.FeeStructureId = feeStructureId)
+            DeleteRows(Of FeeItem)(Function(f) f.FeeStructureId = feeStructureId)
         End Sub
 
         ''' <summary>
@@ -465,11 +465,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function IsFeeStructureNameUsed(name As String, feeStructureIdToExclude As Integer) As Boolean
-            Return _Any(Of FeeStructure)(Function(f) f.Name = name AndAlso f.FeeStructureId <> feeStructureIdToExclude)
+            Return AnyRow(Of FeeStructure)(Function(f) f.Name = name AndAlso f.FeeStructureId <> feeStructureIdToExclude)
         End Function
 
         Public Function IsFeeStructureAssociatedWithDepartmentInstruments(feeStructureId As Integer) As Boolean
-            Return _Any(Of DepartmentInstrument)(Function(l) l.FeeStructureId = feeStructureId)
+            Return AnyRow(Of DepartmentInstrument)(Function(l) l.FeeStructureId = feeStructureId)
         End Function
 
         ''' <summary>
@@ -509,7 +509,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteFeeItem(feeItemId As Integer)
-            _Delete(Of FeeItem)(Function(f) f.FeeItemId = feeItemId)
+            DeleteRows(Of FeeItem)(Function(f) f.FeeItemId = feeItemId)
         End Sub
 
         Public Sub UpdateFeeItemActiveStatus(feeItemId As Integer, isActive As Boolean)
@@ -522,7 +522,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function IsFeeItemNameUsedWithinFeeStructure(name As String, feeStructureId As Integer, feeItemIdToExclude As Integer) As Boolean
-            Return _Any(Of FeeItem)(Function(f) f.Name = name AndAlso f.FeeStructureId = feeStructureId AndAlso f.FeeItemId <> feeItemIdToExclude)
+            Return AnyRow(Of FeeItem)(Function(f) f.Name = name AndAlso f.FeeStructureId = feeStructureId AndAlso f.FeeItemId <> feeItemIdToExclude)
         End Function
 #End Region
 
@@ -614,11 +614,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteReceiptAdjustmentType(receiptAdjustmentTypeId As Integer)
-            _Delete(Of ReceiptAdjustmentTypeEntity)(Function(a) a.ReceiptAdjustmentTypeID = receiptAdjustmentTypeId)
+            DeleteRows(Of ReceiptAdjustmentTypeEntity)(Function(a) a.ReceiptAdjustmentTypeID = receiptAdjustmentTypeId)
         End Sub
 
         Public Function IsReceiptAdjustmentTypeNameUsed(name As String, adjustmentTypeIdToExclude As Integer) As Boolean
-            Return _Any(Of ReceiptAdjustmentTypeEntity)(Function(a) a.Name = name AndAlso a.ReceiptAdjustmentTypeID <> adjustmentTypeIdToExclude)
+            Return AnyRow(Of ReceiptAdjustmentTypeEntity)(Function(a) a.Name = name AndAlso a.ReceiptAdjustmentTypeID <> adjustmentTypeIdToExclude)
         End Function
 
         ''' <summary>
@@ -685,7 +685,7 @@ Namespace DocuProDataAccess.DAL
         ''' True when a receipt, adjustment or payment on account (all receipts) has the number.
         ''' </summary>
         Public Function IsReceiptNumberUsed(receiptNumber As Integer) As Boolean
-            Return _Any(Of ReceiptEntity)(Function(r) r.ReceiptNumber = receiptNumber)
+            Return AnyRow(Of ReceiptEntity)(Function(r) r.ReceiptNumber = receiptNumber)
         End Function
 
         Public Sub AddTransaction(transaction As TransactionEntity)
@@ -722,14 +722,14 @@ Namespace DocuProDataAccess.DAL
         ''' Deletes the transactions of the payment-on-account receipt.
         ''' </summary>
         Public Sub DeleteExistingPoaTransactions(poaId As Integer)
-            _Delete(Of TransactionEntity)(Function(t) t.ReceiptId = poaId)
+            DeleteRows(Of TransactionEntity)(Function(t) t.ReceiptId = poaId)
         End Sub
 
         ''' <summary>
         ''' True when a receipt has been paid from the payment on account.
         ''' </summary>
         Public Function DoesPoaHaveReceipt(poaId As Integer) As Boolean
-            Return _Any(Of TransactionEntity)(Function(t) t.POAReceiptId = poaId AndAlso Not t.Void)
+            Return AnyRow(Of TransactionEntity)(Function(t) t.POAReceiptId = poaId AndAlso Not t.Void)
         End Function
 #End Region
 
@@ -770,19 +770,6 @@ Namespace DocuProDataAccess.DAL
             Public Property Transaction As TransactionEntity
             Public Property Item As FeeItem
         End Class
-
-        Private Function _Any(Of T As Class)(predicate As Expression(Of Func(Of T, Boolean))) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of T)().Any(predicate)
-            End Using
-        End Function
-
-        Private Sub _Delete(Of T As Class)(predicate As Expression(Of Func(Of T, Boolean)))
-            Using context = CreateContext()
-                context.Set(Of T)().RemoveRange(context.Set(Of T)().Where(predicate))
-                context.SaveChanges()
-            End Using
-        End Sub
 
         ''' <summary>
         ''' The active cash drawers (all with IncludeInactive) by name.

@@ -36,11 +36,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub RemoveDocumentSyncQueueRecords(ids As List(Of Integer))
-            _Change(Of RecordSyncQueueEntity)(Function(r) ids.Contains(r.RecordSyncID), Nothing)
+            DeleteRows(Of RecordSyncQueueEntity)(Function(r) ids.Contains(r.RecordSyncID))
         End Sub
 
         Public Sub RemoveHistoricalIndexSyncQueueRecords(ids As List(Of Integer))
-            _Change(Of HistoricalIndexRecordSyncQueueEntity)(Function(r) ids.Contains(r.RecordSyncID), Nothing)
+            DeleteRows(Of HistoricalIndexRecordSyncQueueEntity)(Function(r) ids.Contains(r.RecordSyncID))
         End Sub
 
         ''' <summary>
@@ -96,16 +96,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         ''' <summary>
-        ''' Changes the matching rows, or deletes them when there is no change to make.
+        ''' Changes the matching rows.
         ''' </summary>
         Private Sub _Change(Of T As Class)(match As Expressions.Expression(Of Func(Of T, Boolean)), change As Action(Of T))
             Using context = CreateContext()
-                Dim rows = context.Set(Of T)().Where(match).ToList()
-                If change Is Nothing Then
-                    context.Set(Of T)().RemoveRange(rows)
-                Else
-                    rows.ForEach(change)
-                End If
+                context.Set(Of T)().Where(match).ToList().ForEach(change)
                 context.SaveChanges()
             End Using
         End Sub

@@ -39,9 +39,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function RelatedExists(documentId As Integer, relatedId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of RelatedDocumentEntity)().Any(Function(r) r.DocumentId = documentId AndAlso r.RelatedId = relatedId)
-            End Using
+            Return AnyRow(Of RelatedDocumentEntity)(Function(r) r.DocumentId = documentId AndAlso r.RelatedId = relatedId)
         End Function
 
         Public Sub RemoveRelatedDocumentRecord(documentId As Integer, relatedDocNumber As String)

@@ -56,9 +56,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function CanUserAccessDepartment(userId As Long, departmentId As Long) As Boolean
-            Using context = CreateContext()
-                Return context.UserDepartments.Any(Function(d) d.UserId = userId AndAlso d.DepartmentId = departmentId)
-            End Using
+            Return AnyRow(Of UserDepartmentEntity)(Function(d) d.UserId = userId AndAlso d.DepartmentId = departmentId)
         End Function
 
         ''' <summary>
@@ -81,15 +79,11 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function IsPublicPrintingUser(userId As Long) As Boolean
-            Using context = CreateContext()
-                Return context.Users.Any(Function(u) u.UserId = userId AndAlso u.IsPublicPrintingUser)
-            End Using
+            Return AnyRow(Of UserEntity)(Function(u) u.UserId = userId AndAlso u.IsPublicPrintingUser)
         End Function
 
         Public Function DoesUserRoleExist(userId As Integer, roleId As Long) As Boolean
-            Using context = CreateContext()
-                Return context.UserRoles.Any(Function(r) r.UserId = userId AndAlso r.RoleId = roleId)
-            End Using
+            Return AnyRow(Of UserRoleEntity)(Function(r) r.UserId = userId AndAlso r.RoleId = roleId)
         End Function
 
         Public Sub AddUserRole(userId As Integer, roleId As Long)
@@ -100,10 +94,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub RemoveUserRole(userId As Integer, roleId As Long)
-            Using context = CreateContext()
-                context.UserRoles.RemoveRange(context.UserRoles.Where(Function(r) r.UserId = userId AndAlso r.RoleId = roleId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of UserRoleEntity)(Function(r) r.UserId = userId AndAlso r.RoleId = roleId)
         End Sub
 #End Region
 
@@ -116,16 +107,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub RemoveUserEmailAddress(userId As Integer, emailAddress As String)
-            Using context = CreateContext()
-                context.UserEmailAddresses.RemoveRange(context.UserEmailAddresses.Where(Function(e) e.UserId = userId AndAlso e.EmailAddress = emailAddress))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of UserEmailAddressEntity)(Function(e) e.UserId = userId AndAlso e.EmailAddress = emailAddress)
         End Sub
 
         Public Function DoesUserEmailAddressExist(userId As Integer, emailAddress As String) As Boolean
-            Using context = CreateContext()
-                Return context.UserEmailAddresses.Any(Function(e) e.UserId = userId AndAlso e.EmailAddress = emailAddress)
-            End Using
+            Return AnyRow(Of UserEmailAddressEntity)(Function(e) e.UserId = userId AndAlso e.EmailAddress = emailAddress)
         End Function
 
         Public Sub UpdateUserEmailAddressLastUsed(userId As Integer, emailAddress As String)

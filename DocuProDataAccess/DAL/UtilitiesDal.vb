@@ -55,9 +55,7 @@ Namespace DocuProDataAccess.DAL
         ''' </summary>
         Public Function IsZipCodeInUse(zipCode As ZipCodeEntity, zipCodeIdToExclude As Integer) As Boolean
             Dim code = zipCode.Code
-            Using context = CreateContext()
-                Return context.ZipCodes.Any(Function(z) z.Code = code AndAlso z.ZipCodeId <> zipCodeIdToExclude)
-            End Using
+            Return AnyRow(Of ZipCodeEntity)(Function(z) z.Code = code AndAlso z.ZipCodeId <> zipCodeIdToExclude)
         End Function
 
         Public Function GetZipCodeEntity(zipCode As String) As ZipCodeEntity
@@ -88,16 +86,11 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub DeleteExportProfile(profileId As Integer)
-            Using context = CreateContext()
-                context.ExportProfiles.RemoveRange(context.ExportProfiles.Where(Function(p) p.ProfileID = profileId))
-                context.SaveChanges()
-            End Using
+            DeleteRows(Of ExportProfileEntity)(Function(p) p.ProfileID = profileId)
         End Sub
 
         Public Function DoesExportProfileExistForWorkstation(profileName As String, workstationName As String) As Boolean
-            Using context = CreateContext()
-                Return context.ExportProfiles.Any(Function(p) p.Name = profileName AndAlso p.Workstation = workstationName)
-            End Using
+            Return AnyRow(Of ExportProfileEntity)(Function(p) p.Name = profileName AndAlso p.Workstation = workstationName)
         End Function
 
         Public Function GetExportProfileComboBoxItems(criteria As ExportProfileCriteria) As List(Of StandardComboBoxItem)
@@ -252,9 +245,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function DoesWorkstationInformationRecordExist(windowsUser As String, workstationName As String) As Boolean
-            Using context = CreateContext()
-                Return context.WorkstationDetails.Any(Function(w) w.WindowsUser = windowsUser AndAlso w.WorkstationName = workstationName)
-            End Using
+            Return AnyRow(Of WorkstationDetailEntity)(Function(w) w.WindowsUser = windowsUser AndAlso w.WorkstationName = workstationName)
         End Function
 
         Public Sub UpdateWorkstationDetails(args As UpdateWorkstationDetailsArgs)

@@ -79,9 +79,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function UserHasAccess(taskId As Integer, userId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of WorkflowTaskUserEntity)().Any(Function(u) u.TaskId = taskId AndAlso u.UserId = userId)
-            End Using
+            Return AnyRow(Of WorkflowTaskUserEntity)(Function(u) u.TaskId = taskId AndAlso u.UserId = userId)
         End Function
 
         ''' <summary>

@@ -22,9 +22,7 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function DoesCustomerHaveiDocSyncHistory(customerId As Integer) As Boolean
-            Using context = CreateContext()
-                Return context.Set(Of iDocSyncHistoryEntity)().Any(Function(h) h.CustomerId = customerId)
-            End Using
+            Return AnyRow(Of iDocSyncHistoryEntity)(Function(h) h.CustomerId = customerId)
         End Function
 
         ''' <summary>
