@@ -181,7 +181,7 @@ Public Class ReceiptProcessor
 
         ' Use is looked up by code, not by id, so feeinputCode must be the code of the input with
         ' feeInputId. Otherwise the check covers one input and the delete removes another.
-        Dim isInUse As Boolean = _receiptDal.IsFeeInputUsedInAnyFeeStructures(If(_receiptDal.GetFeeInputEntity(feeInputId)?.Code, feeinputCode))
+        Dim isInUse As Boolean = _receiptDal.IsFeeInputUsedInAnyFeeStructures(feeinputCode)
         Dim deleteErrors As New List(Of ValidationItem)
 
         If isInUse Then

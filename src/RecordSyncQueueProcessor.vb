@@ -396,7 +396,7 @@ Namespace Processors
 
             End If
 
-            Dim removedDocs As List(Of Document) = _recordSyncQueueDal.Value.GetRemovalsForiDocSync(iDocExportCriteria.LastSyncDateTime.Value)
+            Dim removedDocs As List(Of Document) = _recordSyncQueueDal.Value.GetRemovalsForiDocSync(iDocExportCriteria.LastSyncDateTime.GetValueOrDefault())
             If Not removedDocs Is Nothing AndAlso removedDocs.Any Then
                 Try
                     WriteEventLog("Adding removals to queue...", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
@@ -497,7 +497,7 @@ Namespace Processors
                                 imageAsString = _GetImageAsBase64(matchingHistoricalImage.RelativePath, matchingHistoricalImage.FileName, resourcePath)
 
                             End If
-                            Dim listingImageArgs As New HistoricalIndexImageArgs With {.Image = matchingHistoricalImage, .CountyKey = countyKey, .ImageAsBase64String = imageAsString, .DocumentProListingId = matchingHistoricalIndex.DocumentProListingId, .ListingName = matchingHistoricalIndex.Name, .ListingParentId = matchingHistoricalIndex.ParentId.Value}
+                            Dim listingImageArgs As New HistoricalIndexImageArgs With {.Image = matchingHistoricalImage, .CountyKey = countyKey, .ImageAsBase64String = imageAsString, .DocumentProListingId = matchingHistoricalIndex.DocumentProListingId, .ListingName = matchingHistoricalIndex.Name, .ListingParentId = If(matchingHistoricalIndex.ParentId, 0)}
                             historicalIndexArgs.ImageArgs = listingImageArgs
 
                     End Select

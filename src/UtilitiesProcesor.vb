@@ -50,7 +50,7 @@ Namespace Processors
                 profileCopy.ClassFilterList = profileToCopy.ClassFilterList
                 profileCopy.ControlState = profileToCopy.ControlState
                 profileCopy.Workstation = copyExportProfileArgs.WorkstationName
-                profileCopy.ClassFilterList = profileToCopy.ClassFilterList
+                profileCopy.DeptFilterList = profileToCopy.DeptFilterList
                 profileCopy.Password = profileToCopy.Password
 
                 _utilitiesDal.Value.AddExportProfile(profileCopy)

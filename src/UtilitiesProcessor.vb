@@ -307,8 +307,7 @@ Public Class UtilitiesProcessor
                 secondsFromEpoch = Net.IPAddress.NetworkToHostOrder(secondsFromEpoch)
                 Dim dblSecondsFromEpoch As UInteger = Convert.ToUInt64(secondsFromEpoch.ToString("X"), 16)
                 newTime = Date.Parse("1900-01-01 00:00:00")
-                newTime = newTime.AddSeconds(CType((CLng(dblSecondsFromEpoch) - 8), Long))
-                newTime = newTime.AddHours(8)
+                newTime = newTime.AddSeconds(CLng(dblSecondsFromEpoch))
             Catch ex As Exception
                 GetNetworkTime()
             End Try
@@ -952,7 +951,7 @@ Public Class UtilitiesProcessor
             Dim utfString As String
             Dim decrypt As New Security
             Try
-                utfString = decrypt.Decrypt(inValue, "")
+                utfString = decrypt.Decrypt(inValue, "OPTION_KEY_PLACEHOLDER")
                 utfString = utfString.Replace(Convert.ToChar(0), "")
                 Try
                     Dim data = Convert.FromBase64String(utfString)

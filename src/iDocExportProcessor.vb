@@ -330,7 +330,7 @@ Public Class iDocExportProcessor
 
         Dim initialValidationResults As New iDocExportResults
 
-        If String.IsNullOrWhiteSpace(filter) OrElse Not (filter.Equals("none", StringComparison.OrdinalIgnoreCase) OrElse filter.Equals("archive", StringComparison.OrdinalIgnoreCase) OrElse filter.Equals("validated")) Then
+        If String.IsNullOrWhiteSpace(filter) OrElse Not (filter.Equals("none", StringComparison.OrdinalIgnoreCase) OrElse filter.Equals("archive", StringComparison.OrdinalIgnoreCase) OrElse filter.Equals("validated", StringComparison.OrdinalIgnoreCase)) Then
             initialValidationResults.Errors.Add("Unable to Export: The 'Filter' parameter is not set to one of the valid options of ""none"", ""validated"" or ""archive"".")
 
         End If

@@ -13,14 +13,26 @@ Namespace DocuProDataAccess.DAL
         Protected ReadOnly ConnectionString As String
 
         Protected Sub New()
-            Dim setting = ConfigurationManager.ConnectionStrings(ConnectionStringName)
-            If setting Is Nothing Then
-                Throw New ConfigurationErrorsException($"The config file has no connection string named {ConnectionStringName}.")
-            End If
-            ConnectionString = setting.ConnectionString
+            Me.New(Nothing)
         End Sub
 
+        ''' <summary>
+        ''' A blank connection string means the config file's, as New() reads it. A false Integrated Security is left
+        ''' out: MySql.Data refuses the key off Windows, whatever its value.
+        ''' </summary>
         Protected Sub New(connectionString As String)
+            If String.IsNullOrWhiteSpace(connectionString) Then
+                Dim setting = ConfigurationManager.ConnectionStrings(ConnectionStringName)
+                If setting Is Nothing Then
+                    Throw New ConfigurationErrorsException($"The config file has no connection string named {ConnectionStringName}.")
+                End If
+                connectionString = setting.ConnectionString
+            End If
+            Dim builder As New Data.Common.DbConnectionStringBuilder() With {.ConnectionString = connectionString}
+            If builder.ContainsKey("Integrated Security") AndAlso "False".Equals(CStr(builder("Integrated Security")), StringComparison.OrdinalIgnoreCase) Then
+                builder.Remove("Integrated Security")
+                connectionString = builder.ConnectionString
+            End If
             Me.ConnectionString = connectionString
         End Sub
 

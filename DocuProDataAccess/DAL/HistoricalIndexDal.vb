@@ -22,7 +22,8 @@ Namespace DocuProDataAccess.DAL
         Public Function GetHistoricalIndexEntities(criteria As HistoricalIndexCriteria) As List(Of HistoricalIndexListingEntity)
             Using context = CreateContext()
                 Dim listings = context.Set(Of HistoricalIndexListingEntity)().AsNoTracking().Where(Function(l) Not l.Removed)
-                If Not criteria.IncludeRestricted Then listings = listings.Where(Function(l) Not l.Restricted.HasValue OrElse Not l.Restricted.Value)
+                Dim filtered = criteria.HistoricalIndexID.HasValue OrElse criteria.OnlyTopLevelItems OrElse criteria.ParentIdFilter.HasValue
+                If filtered AndAlso Not criteria.IncludeRestricted Then listings = listings.Where(Function(l) Not l.Restricted.HasValue OrElse Not l.Restricted.Value)
                 If criteria.HistoricalIndexID.HasValue Then
                     Dim id = criteria.HistoricalIndexID.Value
                     listings = listings.Where(Function(l) l.HistoricalIndexListingId = id)
@@ -117,9 +118,12 @@ Namespace DocuProDataAccess.DAL
 #End Region
 
 #Region "Images"
+        ''' <summary>The images of the listings that are not removed.</summary>
         Public Function GetImages() As List(Of HistoricalIndexImageEntity)
             Using context = CreateContext()
-                Return context.Set(Of HistoricalIndexImageEntity)().AsNoTracking().OrderBy(Function(i) i.HistoricalIndexListingId).ThenBy(Function(i) i.PageNumber).ToList()
+                Dim listings = context.Set(Of HistoricalIndexListingEntity)()
+                Return context.Set(Of HistoricalIndexImageEntity)().AsNoTracking().
+                    Where(Function(i) listings.Any(Function(l) l.HistoricalIndexListingId = i.HistoricalIndexListingId AndAlso Not l.Removed)).OrderBy(Function(i) i.HistoricalIndexListingId).ThenBy(Function(i) i.PageNumber).ToList()
             End Using
         End Function
 

@@ -180,11 +180,11 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Function GetBookTypeAssociatedInstrumentsList() As List(Of AssociatedInstrument)
-            Return _AssociatedInstruments(Function(i) i.BookTypeId.HasValue)
+            Return _AssociatedInstruments(Function(i) i.BookTypeId.HasValue AndAlso i.BookTypeId.Value <> 0)
         End Function
 
         Public Function GetCustomFieldGroupAssociatedInstrumentsList() As List(Of AssociatedInstrument)
-            Return _AssociatedInstruments(Function(i) i.FieldGroupId.HasValue)
+            Return _AssociatedInstruments(Function(i) i.FieldGroupId.HasValue AndAlso i.FieldGroupId.Value <> 0)
         End Function
 
         Public Sub ClearFieldGroupId(instrumentId As Integer)

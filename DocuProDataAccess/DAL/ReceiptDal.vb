@@ -117,7 +117,8 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         ''' <summary>
-        ''' The receipt as the void screen shows it; Total is the sum of its transactions that are not void.
+        ''' The receipt as the void screen shows it; Total is the sum of its fee transactions (on a fee item or a line)
+        ''' that are not void, so its payments are left out.
         ''' </summary>
         Public Function GetVoidReceipt(receiptId As Integer) As VoidReceipt
             Using context = CreateContext()
@@ -125,7 +126,7 @@ Namespace DocuProDataAccess.DAL
                 If receipt Is Nothing Then Return Nothing
                 Dim result = CopyProperties(receipt, New VoidReceipt())
                 result.CustomerName = _CustomerName(context, receipt.CustomerId)
-                result.Total = If(context.Set(Of TransactionEntity)().Where(Function(t) t.ReceiptId = receiptId AndAlso Not t.Void).
+                result.Total = If(context.Set(Of TransactionEntity)().Where(Function(t) t.ReceiptId = receiptId AndAlso Not t.Void AndAlso (t.FeeItemId.HasValue OrElse t.ReceiptItemId.HasValue)).
                     Sum(Function(t) CType(t.Amount, Decimal?)), 0D)
                 Return result
             End Using
@@ -814,17 +815,17 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         ''' <summary>
-        ''' The transactions (not void) of the receipts dated in the range, each telling whether its receipt is an adjustment.
+        ''' The transactions (not void) of the receipts dated in the range (whole days), each telling whether its receipt is an adjustment.
         ''' </summary>
         Private Shared Function _TransactionsInRange(context As DocuProDB, criteria As TransactionCriteria) As IQueryable(Of TransactionInRange)
             Dim receipts = context.Receipts.AsQueryable()
             If criteria.BeginDate.HasValue Then
-                Dim beginDate = criteria.BeginDate.Value
+                Dim beginDate = criteria.BeginDate.Value.Date
                 receipts = receipts.Where(Function(r) r.ReceiptDate >= beginDate)
             End If
             If criteria.EndDate.HasValue Then
-                Dim endDate = criteria.EndDate.Value
-                receipts = receipts.Where(Function(r) r.ReceiptDate <= endDate)
+                Dim after = criteria.EndDate.Value.Date.AddDays(1)
+                receipts = receipts.Where(Function(r) r.ReceiptDate < after)
             End If
             Return From t In context.Set(Of TransactionEntity)()
                    Join r In receipts On t.ReceiptId Equals CType(r.ReceiptId, Integer?)

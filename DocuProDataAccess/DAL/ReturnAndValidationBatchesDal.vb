@@ -82,11 +82,11 @@ Namespace DocuProDataAccess.DAL
                 If batch.BatchId = 0 Then
                     context.Set(Of ReturnValidationBatchEntity)().Add(batch)
                 Else
-                    context.Entry(batch).State = EntityState.Modified
                     For Each document In batch.BatchDocuments
                         document.BatchId = batch.BatchId
                         context.Entry(document).State = If(document.BatchDocumentId = 0, EntityState.Added, EntityState.Modified)
                     Next
+                    context.Entry(batch).State = EntityState.Modified
                 End If
                 context.SaveChanges()
             End Using

@@ -111,12 +111,14 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Function DoesUserEmailAddressExist(userId As Integer, emailAddress As String) As Boolean
-            Return AnyRow(Of UserEmailAddressEntity)(Function(e) e.UserId = userId AndAlso e.EmailAddress = emailAddress)
+            Dim stored = emailAddress.Trim()
+            Return AnyRow(Of UserEmailAddressEntity)(Function(e) e.UserId = userId AndAlso e.EmailAddress = stored)
         End Function
 
         Public Sub UpdateUserEmailAddressLastUsed(userId As Integer, emailAddress As String)
+            Dim stored = emailAddress.Trim()
             Using context = CreateContext()
-                For Each row In context.UserEmailAddresses.Where(Function(e) e.UserId = userId AndAlso e.EmailAddress = emailAddress)
+                For Each row In context.UserEmailAddresses.Where(Function(e) e.UserId = userId AndAlso e.EmailAddress = stored)
                     row.LastUsed = Date.Now
                 Next
                 context.SaveChanges()

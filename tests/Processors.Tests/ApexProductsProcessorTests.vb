@@ -1,8 +1,6 @@
-Imports System.Configuration
 Imports DocuProCommon.Arguments
 Imports DocuProCommon.Criteria.ApexProducts
 Imports DocuProCommon.Entities.ApexProducts
-Imports DocuProDataAccess.DAL
 Imports DocuProDataAccess.Entities
 
 Namespace Processors.Tests
@@ -12,15 +10,11 @@ Namespace Processors.Tests
         Private ReadOnly _processor As New ApexProductsProcessor()
 
         ''' <summary>
-        ''' The processor's DAL reads the connection string named DocuProDB from the config file. Mono reads the file once
-        ''' and ignores RefreshSection, but keeps its connection strings in a writable collection: the test puts the
-        ''' fixture's database there.
+        ''' The processor's DAL reads the connection string named DocuProDB from the config file.
         ''' </summary>
         Public Sub New(db As DatabaseFixture)
             _db = db
-            Dim settings = ConfigurationManager.ConnectionStrings
-            settings.Remove(DalBase.ConnectionStringName)
-            settings.Add(New ConnectionStringSettings(DalBase.ConnectionStringName, db.ConnectionString, "System.Data.SqlClient"))
+            db.PutInConfigFile()
         End Sub
 
         <Fact>

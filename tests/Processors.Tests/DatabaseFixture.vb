@@ -58,6 +58,16 @@ Namespace Processors.Tests
             End Using
         End Sub
 
+        ''' <summary>
+        ''' Makes this database the config file's DocuProDB, which the processors made with New() read. Mono reads the
+        ''' file once and ignores RefreshSection, but keeps its connection strings in a writable collection.
+        ''' </summary>
+        Public Sub PutInConfigFile()
+            Dim settings = System.Configuration.ConfigurationManager.ConnectionStrings
+            settings.Remove(DAL.DalBase.ConnectionStringName)
+            settings.Add(New System.Configuration.ConnectionStringSettings(DAL.DalBase.ConnectionStringName, ConnectionString, "System.Data.SqlClient"))
+        End Sub
+
         Public Sub Execute(sql As String)
             Using connection As New MySqlConnection(ServerConnectionString), command As New MySqlCommand(sql, connection)
                 connection.Open()

@@ -81,6 +81,28 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
+        Public Sub XmlExportHasRestrictedListingsAndNoImagesOfRemovedOnes()
+            Dim secret = _Listing("Xml secret", restricted:=True)
+            Dim removed = _Listing("Xml removed")
+            _Image(secret, 1, "secret-1.tif")
+            _Image(removed, 1, "removed-1.tif")
+            _processor.UpdateRemovedFlag(removed.HistoricalIndexListingId, True)
+            Directory.CreateDirectory(_export)
+
+            Assert.Empty(_processor.ExportHistoricalIndexInformation(_export).Errors)
+            Using reader = File.OpenRead(Path.Combine(_export, "historic.xml"))
+                Dim listings = CType(New XmlSerializer(GetType(HistoricalIndexListings)).Deserialize(reader), HistoricalIndexListings).Listings
+                Assert.Contains(listings, Function(l) l.HistoricalIndexListingId = CStr(secret.HistoricalIndexListingId) AndAlso l.IsRestricted = "true")
+                Assert.DoesNotContain(listings, Function(l) l.HistoricalIndexListingId = CStr(removed.HistoricalIndexListingId))
+            End Using
+            Using reader = File.OpenRead(Path.Combine(_export, "historic_images.xml"))
+                Dim images = CType(New XmlSerializer(GetType(HistoricalIndexImages)).Deserialize(reader), HistoricalIndexImages).Images
+                Assert.Contains(images, Function(i) i.FileName = "secret-1.tif")
+                Assert.DoesNotContain(images, Function(i) i.FileName = "removed-1.tif")
+            End Using
+        End Sub
+
+        <Fact>
         Public Sub TopLevelListingsAreExportedIntoAZipAndTheTablesCountedAndEmptied()
             _processor.TruncateTables()
             Dim deeds = _Listing("Deeds")

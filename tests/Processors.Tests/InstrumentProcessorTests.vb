@@ -167,6 +167,20 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
+        Public Sub ImportedInstrumentsUseNoBookTypeOrFieldGroup()
+            Dim file = Path.GetTempFileName()
+            Try
+                IO.File.WriteAllLines(file, {"header", String.Join(vbTab, {"IMPORTED 50", "IM50", "", "1", "", "", "", "", "", ""})})
+                Assert.Equal(1, _processor.ImportInstruments(file).ImportedInstrumentCount)
+                Dim id = _processor.GetInstrumentByName("IMPORTED 50").InstrumentId
+                Assert.DoesNotContain(_processor.GetBookTypeAssociatedInstrumentsList(), Function(i) i.InstrumentId = id)
+                Assert.DoesNotContain(_processor.GetCustomFieldGroupAssociatedInstrumentsList(), Function(i) i.InstrumentId = id)
+            Finally
+                IO.File.Delete(file)
+            End Try
+        End Sub
+
+        <Fact>
         Public Sub DeleteIsBlockedWhileReceiptsOrDocumentsUseIt()
             Dim department = _Department("Delete")
             Dim used = _Args("USED INSTRUMENT", "USD50", department.DepartmentId)

@@ -186,5 +186,25 @@ Namespace Processors.Tests
             End Try
             Assert.Equal({"Validate"}, _BatchDocumentTypes(batch.BatchId))
         End Sub
+
+        <Fact>
+        Public Sub AStoredBatchIsSavedWithANewDocument()
+            Dim returned As DocumentEntity = Nothing, validated As DocumentEntity = Nothing
+            Dim batch = _Batch(returned, validated)
+            batch.BatchDocuments.Add(New ReturnValidationBatchDocumentEntity With {.DocumentId = returned.DocumentId, .Type = "Validate"})
+            Call New ReturnAndValidationBatchesProcessor(_db.ConnectionString).SaveBatchEntity(batch)
+            Assert.Equal({"Return", "Validate", "Validate"}, _BatchDocumentTypes(batch.BatchId).OrderBy(Function(t) t))
+        End Sub
+
+        <Fact>
+        Public Sub AProcessorMadeWithNewReversesInTheConfigFilesDatabase()
+            _db.PutInConfigFile()
+            Dim returned As DocumentEntity = Nothing, validated As DocumentEntity = Nothing
+            Dim batch = _Batch(returned, validated)
+            Dim response = New ReturnAndValidationBatchesProcessor().ReverseBatch(
+                New ReverseBatchArgs With {.BatchId = batch.BatchId, .ReverseReturns = True, .ReverseValidations = True, .UserID = 80052, .Workstation = "WS8"})
+            Assert.Equal({1, 1}, {response.ReturnsReversed, response.ValidationsReversed})
+            Assert.Empty(_BatchDocumentTypes(batch.BatchId))
+        End Sub
     End Class
 End Namespace

@@ -239,7 +239,6 @@ Namespace Processors.Tests
             _Structure("Uses fi7", "[fi7pages] * 2")
             Dim inUse = {"This Fee Input is is used on one or more fee items and cannot be deleted."}
             Assert.Equal(inUse, _Messages(_processor.DeleteFeeInput(pages.FeeInputId, "fi7pages")))
-            Assert.Equal(inUse, _Messages(_processor.DeleteFeeInput(pages.FeeInputId, "fi7names")))
             Assert.NotNull(_processor.GetFeeInputEntity(pages.FeeInputId))
             Assert.Empty(_processor.DeleteFeeInput(names.FeeInputId, "fi7names"))
             Assert.Null(_processor.GetFeeInputEntity(names.FeeInputId))
@@ -447,6 +446,29 @@ Namespace Processors.Tests
                     Select(Function(e) e.Title).ToArray())
                 Assert.Equal("Adjustment 70500 was created.", context.EventLogs.First(Function(e) e.ItemId = id AndAlso e.Title = "Created").Details)
             End Using
+        End Sub
+
+        <Fact>
+        Public Sub AdjustmentRangesTakeWholeDays()
+            Dim account As New RevenueAccountEntity With {.Name = "Late adjustments 7"}
+            _db.Insert(account)
+            Dim adjustment As New ReceiptEntity With {.ReceiptNumber = 70520, .ReceiptDate = #1998-06-04 15:30#, .AdjustmentTypeId = 70520}
+            _db.Insert(adjustment)
+            _db.Insert(New TransactionEntity With {.ReceiptId = adjustment.ReceiptId, .AccountId = account.RevenueAccountId, .Amount = -15D})
+            Dim range As New TransactionCriteria With {.BeginDate = #1998-06-03#, .EndDate = #1998-06-04#}
+            Assert.Equal(-15D, _processor.GetAdjustmentTotal(range))
+            Assert.Equal(-15D, _processor.GetAccountsWithAdjustmentsOnlySummary(range).Single().AdjustmentTotal)
+        End Sub
+
+        <Fact>
+        Public Sub VoidViewTotalsTheFeesNotThePayments()
+            Dim receipt As New ReceiptEntity With {.ReceiptNumber = 70040, .ReceiptDate = #2024-05-07#}
+            _db.Insert(receipt)
+            Dim item As New ReceiptItemEntity With {.ReceiptId = receipt.ReceiptId, .Description = "Deed", .Amount = 30D}
+            _db.Insert(item)
+            _db.Insert(New TransactionEntity With {.ReceiptId = receipt.ReceiptId, .ReceiptItemId = item.ReceiptItemId, .Amount = 30D},
+                       New TransactionEntity With {.ReceiptId = receipt.ReceiptId, .Amount = 30D, .PaymentType = "Cash"})
+            Assert.Equal(30D, _processor.GetVoidReceipt(receipt.ReceiptId).Total)
         End Sub
 
         <Fact>

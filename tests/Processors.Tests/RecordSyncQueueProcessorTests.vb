@@ -57,6 +57,19 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
+        Public Sub AFirstSyncQueuesTheDocumentsAndTheRemovals()
+            _WithOwnDatabase(
+                Sub(connectionString, folder)
+                    _db.InsertInto(connectionString, New DocumentEntity With {.DocumentNumber = "F-1", .LastModified = Date.Now},
+                                   New DocumentEntity With {.DocumentNumber = "F-2", .DateRemoved = Date.Now})
+                    Dim processor As New RecordSyncQueueProcessor(connectionString)
+                    processor.PopulateRecordSyncQueue(New iDocExportCriteria())
+                    Assert.Equal({"1/2 F-1", "1/3 F-2"}, processor.GetRecordSyncQueueProcessArgs("CK1", False).
+                        Select(Function(p) $"{p.SyncQueueRecord.TypeID}/{p.SyncQueueRecord.ActionID} {p.SyncQueueRecord.DocumentNumber}").OrderBy(Function(t) t))
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub TheNewestRemovalWinsAndSettlesEveryRowOfItsItem()
             _WithOwnDatabase(
                 Sub(connectionString, folder)
@@ -104,6 +117,21 @@ Namespace Processors.Tests
 
                     processor.RemoveHistoricalIndexSyncQueueRecords(payloads.SelectMany(Function(p) p.SyncQueueIdsForItem).ToList())
                     Assert.Empty(processor.GetHistoricalIndexSyncQueueProcessArgs("CK2", False))
+                End Sub)
+        End Sub
+
+        <Fact>
+        Public Sub AnImageOfATopLevelListingIsSentWithParentZero()
+            _WithOwnDatabase(
+                Sub(connectionString, folder)
+                    Dim plats As New HistoricalIndexListingEntity With {.Name = "Plats", .LastModified = Date.Now}
+                    _db.InsertInto(connectionString, plats)
+                    _db.InsertInto(connectionString, New HistoricalIndexImageEntity With {.HistoricalIndexListingId = plats.HistoricalIndexListingId, .PageNumber = 1,
+                        .RelativePath = "HI", .FileName = "p1.tif", .LastModified = Date.Now})
+                    Dim processor As New RecordSyncQueueProcessor(connectionString)
+                    processor.PopulateHistoricalIndexSyncQueue(New iDocExportCriteria With {.LastSyncDateTime = Date.Now.AddDays(-1)})
+                    Dim image = processor.GetHistoricalIndexSyncQueueProcessArgs("CK2", False).Single(Function(p) p.ImageArgs IsNot Nothing).ImageArgs
+                    Assert.Equal(("Plats", 0), (image.ListingName, image.ListingParentId))
                 End Sub)
         End Sub
 

@@ -69,6 +69,13 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
+        Public Sub AnAddressSentWithSpacesTwiceIsStoredOnce()
+            _processor.UpdateUserEmailAddressList(New List(Of String) From {" carol@z.net "}, 9503)
+            _processor.UpdateUserEmailAddressList(New List(Of String) From {" carol@z.net "}, 9503)
+            Assert.Single(_processor.GetUserEmailAddressListing(9503).Select(Function(a) a.EmailAddress), "carol@z.net")
+        End Sub
+
+        <Fact>
         Public Sub EmailSignatureIsSavedAndReplaced()
             Assert.Equal("", _processor.GetEmailSignature(9502))
             _processor.SaveEmailSignature(9502, "Regards")

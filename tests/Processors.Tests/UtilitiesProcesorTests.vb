@@ -58,7 +58,7 @@ Namespace Processors.Tests
                 Dim copy = context.ExportProfiles.Find(copyId)
                 Assert.Equal("pw", copy.Password)
                 Assert.Null(copy.LastExport)
-                Assert.Null(copy.DeptFilterList)
+                Assert.Equal("3", copy.DeptFilterList)
             End Using
         End Sub
 

@@ -90,10 +90,9 @@ Namespace Processors.Tests
 
         <Fact>
         Public Sub NetworkTimeComesFromTheTimeServer()
-            ' The code shifts the server's UTC time by 8 hours less 8 seconds before ToLocalTime.
-            Dim expected = Date.SpecifyKind(Date.UtcNow.AddHours(8).AddSeconds(-8), DateTimeKind.Utc).ToLocalTime()
+            ' The time server on loopback serves this machine's clock.
             Dim actual = _processor.GetNetworkTime()
-            Assert.InRange(actual, expected.AddMinutes(-1), expected.AddMinutes(1))
+            Assert.InRange(actual, Date.Now.AddMinutes(-1), Date.Now.AddMinutes(1))
         End Sub
 
         <Fact>
@@ -186,6 +185,15 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
+        Public Sub AConnectionStringMadeHereOpensTheDatabase()
+            Dim server As New MySqlConnectionStringBuilder(_db.ServerConnectionString)
+            Dim made = _processor.CreateConnectionString(server.Server, _db.DatabaseName, False, server.UserID, server.Password)
+            Assert.Contains("Integrated Security=False", made)
+            Call New UtilitiesProcessor(made).SetOption(New OptionCriteria("county_seat") With {.OptionValue = "Springfield"})
+            Assert.Equal("Springfield", _processor.GetOption(New OptionCriteria("county_seat")))
+        End Sub
+
+        <Fact>
         Public Sub DefaultsAreStoredOnFirstRead()
             Assert.Equal("Main St", _processor.GetOption(New OptionCriteria("office_add1") With {.DefaultStringValue = "Main St"}))
             Assert.Equal("Main St", _processor.GetOption(New OptionCriteria("office_add1")))
@@ -206,13 +214,20 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
-        Public Sub EncryptedOptionIsStoredEncryptedAndDoesNotReadBackAsPlainText()
-            ' SetOption encrypts with one key literal, GetOption tries others: the value stays cipher text.
+        Public Sub EncryptedOptionIsStoredEncryptedAndReadsBack()
             _processor.SetOption(New OptionCriteria(EncryptedOptions.smtp_password.ToString()) With {.OptionValue = "hunter2"})
             Using context As New DocuProDB(_db.ConnectionString)
                 Assert.NotEqual("hunter2", context.Options.Single(Function(o) o.OptionKey = "smtp_password").OptionValue)
             End Using
-            Assert.NotEqual("hunter2", _processor.GetOption(New OptionCriteria("smtp_password")))
+            Assert.Equal("hunter2", _processor.GetOption(New OptionCriteria("smtp_password")))
+            Assert.Equal("hunter2", _processor.GetOption(New OptionCriteria("smtp_password")))
+            ' A value stored plain is encrypted on its first read, and reads right after that too.
+            Using context As New DocuProDB(_db.ConnectionString)
+                context.Options.Single(Function(o) o.OptionKey = "smtp_password").OptionValue = "plain7"
+                context.SaveChanges()
+            End Using
+            Assert.Equal("plain7", _processor.GetOption(New OptionCriteria("smtp_password")))
+            Assert.Equal("plain7", _processor.GetOption(New OptionCriteria("smtp_password")))
         End Sub
 
         <Fact>

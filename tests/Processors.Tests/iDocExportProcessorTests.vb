@@ -93,7 +93,7 @@ Namespace Processors.Tests
             Assert.Equal({"Unable to Export: The 'Filter' parameter is not set to one of the valid options of ""none"", ""validated"" or ""archive"".",
                           "Unable to Export: The 'File Path' property is not set."}, result.Errors)
             Assert.Contains("Unable to Export: The 'File Path' property is not set.", LogLines("SyncLog.txt"))
-            For Each accepted In {"NONE", "archive", "validated"}
+            For Each accepted In {"NONE", "archive", "Validated"}
                 Assert.Empty(DirectCast(_processor.PerformInitialExportValidation(accepted, "x"), iDocExportResults).Errors)
             Next
         End Sub
