@@ -1,11 +1,13 @@
 Imports System.Net
 Imports System.Net.Sockets
 Imports System.ServiceModel
+Imports MySql.Data.MySqlClient
 
 ' STUB: a stand-in for the eRecording plugin service (a server of the product's vendor that cannot be had). It
 ' listens on loopback over SOAP (BasicHttpBinding), takes a PRIA request (REQUEST_GROUP XML) and answers a PRIA
 ' response (RESPONSE_GROUP XML): the package identifier it received, or, when the request is not a valid PRIA
-' package, a RECORDING_ERROR saying what is wrong. It records nothing and does not check the credentials.
+' package, a RECORDING_ERROR saying what is wrong. A valid package it records as a new ePackage (its number, status
+' new) in the county database of the connection string it is given, as the real service does; it checks no credentials.
 Namespace ERecordingPlugin
     <ServiceContract(Namespace:="http://tempuri.org/", Name:="IERecordingPlugin")>
     Public Interface IERecordingPlugin
@@ -18,14 +20,16 @@ Namespace ERecordingPlugin
         Implements IERecordingPlugin, IDisposable
 
         Private ReadOnly _host As ServiceHost
+        Private ReadOnly _connectionString As String
 
         ''' <summary>Where the service listens: http://127.0.0.1:(a free port)/ERecordingPlugin.</summary>
         Public ReadOnly Property Address As EndpointAddress
 
         ''' <summary>
-        ''' Starts listening on a free loopback port.
+        ''' Starts listening on a free loopback port; accepted packages go to the database of the connection string.
         ''' </summary>
-        Public Sub New()
+        Public Sub New(connectionString As String)
+            _connectionString = connectionString
             Dim probe As New TcpListener(IPAddress.Loopback, 0)
             probe.Start()
             Dim port = CType(probe.LocalEndpoint, IPEndPoint).Port
@@ -43,12 +47,27 @@ Namespace ERecordingPlugin
             Dim identifier As String = Nothing
             Dim problem = _FindProblem(requestXml, identifier)
             Dim status As New XElement("STATUS", New XAttribute("_Condition", If(problem Is Nothing, "Success", "Failure")))
+            If problem Is Nothing Then _RecordPackage(identifier)
             If problem IsNot Nothing Then status.Add(New XElement("RECORDING_ERROR", New XAttribute("_Code", "InvalidPackage"), New XAttribute("_Description", problem)))
             Return New XElement("RESPONSE_GROUP", New XAttribute("PRIAVersionIdentifier", "2.4.1"),
                 New XElement("RESPONSE", New XAttribute("ResponseDateTime", Now.ToString("yyyy-MM-ddTHH:mm:ss")),
                     New XElement("RESPONSE_DATA", New XElement("PRIA_RESPONSE", New XElement("PACKAGE", New XAttribute("_Identifier", If(identifier, "")))))),
                 status).ToString()
         End Function
+
+        ''' <summary>
+        ''' Adds the package as the county's database gets it: its number, no vendor yet, status new (ERecordingDal.NewPackageStatusId).
+        ''' </summary>
+        Private Sub _RecordPackage(identifier As String)
+            Using connection As New MySqlConnection(_connectionString),
+                  command As New MySqlCommand("INSERT INTO `EPackages` (`PackageNumber`, `EVendorId`, `StatusId`) VALUES (@number, @vendor, @status)", connection)
+                command.Parameters.AddWithValue("@number", identifier)
+                command.Parameters.AddWithValue("@vendor", 0)
+                command.Parameters.AddWithValue("@status", 1)
+                connection.Open()
+                command.ExecuteNonQuery()
+            End Using
+        End Sub
 
         ''' <summary>
         ''' What makes the request no valid PRIA package (Nothing when it is one): a REQUEST_GROUP whose PACKAGE has an

@@ -1,9 +1,8 @@
 Imports System.Collections
-Imports System.IO
 
 ' STUB: a small replacement for System.Management's WMI query classes, whose Mono build throws
 ' NotImplementedException. It answers the one query the processors make, "Select * from Win32_Processor",
-' from this machine's /proc/cpuinfo: one object per physical processor, with Name and MaxClockSpeed (MHz).
+' from what lscpu says of this machine (x86 or Arm): one object per physical processor, with Name and MaxClockSpeed (MHz).
 Namespace System.Management
     Public Class ManagementObjectSearcher
         Private ReadOnly _queryString As String
@@ -20,27 +19,22 @@ Namespace System.Management
         End Function
 
         ''' <summary>
-        ''' Blocks of /proc/cpuinfo, one per logical processor, reduced to one per physical id.
+        ''' One per physical processor (socket) that lscpu lists: the first model name it gives (an Arm machine with two
+        ''' kinds of cores has one for each) and the highest maximum MHz of its processors, or their current MHz without one.
         ''' </summary>
         Private Shared Function _ReadProcessors() As List(Of ManagementObject)
-            Dim processors As New List(Of ManagementObject)
-            Dim seen As New HashSet(Of String)
-            For Each block In File.ReadAllText("/proc/cpuinfo").Split({vbLf & vbLf}, StringSplitOptions.RemoveEmptyEntries)
-                Dim fields As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-                For Each line In block.Split(CChar(vbLf))
-                    Dim colon = line.IndexOf(":"c)
-                    If colon > 0 Then fields(line.Substring(0, colon).Trim()) = line.Substring(colon + 1).Trim()
-                Next
-                Dim physicalId As String = Nothing
-                If Not fields.TryGetValue("physical id", physicalId) Then physicalId = processors.Count.ToString()
-                If fields.ContainsKey("model name") AndAlso seen.Add(physicalId) Then
-                    Dim speed As Double
-                    Double.TryParse(If(fields.ContainsKey("cpu MHz"), fields("cpu MHz"), "0"), Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, speed)
-                    processors.Add(New ManagementObject(New Dictionary(Of String, Object) From {
-                        {"Name", fields("model name")}, {"MaxClockSpeed", CUInt(Math.Round(speed))}}))
-                End If
-            Next
-            Return processors
+            Dim name = _Lscpu("").Select(Function(l) l.Trim()).FirstOrDefault(Function(l) l.StartsWith("Model name:"))?.Substring(11).Trim()
+            Return _Lscpu("-p=SOCKET,MAXMHZ,MHZ").Where(Function(l) l <> "" AndAlso Not l.StartsWith("#")).Select(Function(l) l.Split(","c)).
+                GroupBy(Function(f) f(0)).Select(Function(socket) New ManagementObject(New Dictionary(Of String, Object) From {
+                    {"Name", name}, {"MaxClockSpeed", CUInt(Math.Round(socket.Max(Function(f) Val(If(f(1) <> "", f(1), f(2))))))}})).ToList()
+        End Function
+
+        Private Shared Function _Lscpu(arguments As String) As String()
+            Dim start As New ProcessStartInfo("lscpu", arguments) With {.UseShellExecute = False, .RedirectStandardOutput = True}
+            start.EnvironmentVariables("LC_ALL") = "C" ' English labels and decimal points
+            Using lscpu = Process.Start(start)
+                Return lscpu.StandardOutput.ReadToEnd().Split(CChar(vbLf))
+            End Using
         End Function
     End Class
 

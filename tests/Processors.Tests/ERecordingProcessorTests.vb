@@ -168,13 +168,14 @@ Namespace Processors.Tests
 
         Private ReadOnly _db As DatabaseFixture
         Private ReadOnly _processor As ERecordingProcessor
-        Private ReadOnly _service As New ERecordingPluginService()
+        Private ReadOnly _service As ERecordingPluginService
         Private ReadOnly _folder As String = Path.Combine(Path.GetTempPath(), "g2g_" & Guid.NewGuid().ToString("N"))
         Private ReadOnly _args As SubmitG2GPriaPackageArgs
 
         Public Sub New(db As DatabaseFixture)
             _db = db
             _processor = New ERecordingProcessor(db.ConnectionString)
+            _service = New ERecordingPluginService(db.ConnectionString)
             _args = New SubmitG2GPriaPackageArgs With {.SubmissionFolder = Path.Combine(_folder, "in"), .ArchiveFolder = Path.Combine(_folder, "archive"),
                 .ResponseFolder = Path.Combine(_folder, "out"), .Binding = New BasicHttpBinding(), .EndpointAddress = _service.Address}
             Dim options As New OptionsDal(db.ConnectionString), criteria As New OptionCriteria("next_G2G_package_number") With {.OptionValue = "130501"}
@@ -253,7 +254,6 @@ Namespace Processors.Tests
         <Fact>
         Public Sub TiffsAndPdfsAreConvertedSubmittedArchivedAndRecordedOnTheirPackages()
             Dim vendor = _Setup(130601, "ER13DEED", "Deed", "ER13G2G")
-            _db.Insert(New EPackageEntity With {.PackageNumber = "G2G-130501"}, New EPackageEntity With {.PackageNumber = "G2G-130502"})
             Dim pages = {_In("ER13DEED_ER13G2G", "p1.tif"), _In("ER13DEED_ER13G2G", "p2.tif")}
             _Page(pages(0), 200, True)
             _Page(pages(1), 300, False)
@@ -275,7 +275,7 @@ Namespace Processors.Tests
             Assert.Equal("130503", New OptionsDal(_db.ConnectionString).GetOptionValue(New OptionCriteria("next_G2G_package_number")))
             Using context As New DocuProDataAccess.DocuProDB(_db.ConnectionString)
                 Dim packages = context.Set(Of EPackageEntity)().Where(Function(p) p.PackageNumber.StartsWith("G2G-1305")).ToList()
-                Assert.All(packages, Sub(p) Assert.Equal(vendor.EVendorID, p.EVendorId))
+                Assert.All(packages, Sub(p) Assert.Equal({vendor.EVendorID, ERecordingDal.NewPackageStatusId}, {p.EVendorId, p.StatusId}))
                 Assert.Equal({"deed.tif", "plat.tif"}, packages.Select(Function(p) p.G2GImageFileName).OrderBy(Function(n) n))
             End Using
         End Sub

@@ -342,7 +342,8 @@ Namespace Processors.Tests
             Using context As New DocuProDB(_db.ConnectionString)
                 Dim details = context.WorkstationDetails.Single(Function(w) w.WorkstationName = Environment.MachineName)
                 Assert.Equal("2019.2.7", details.DocuProVersion)
-                Assert.Contains(File.ReadAllLines("/proc/cpuinfo").First(Function(l) l.StartsWith("model name")).Split(":"c)(1).Trim(), details.CPU)
+                Dim lscpu = Process.Start(New ProcessStartInfo("env", "LC_ALL=C lscpu") With {.UseShellExecute = False, .RedirectStandardOutput = True})
+                Assert.Contains(lscpu.StandardOutput.ReadToEnd().Split(CChar(vbLf)).Select(Function(l) l.Trim()).First(Function(l) l.StartsWith("Model name:")).Substring(11).Trim(), details.CPU)
                 Assert.Equal("True", details.IsInternetConnected)
                 Assert.EndsWith(" MB", details.Memory)
             End Using
