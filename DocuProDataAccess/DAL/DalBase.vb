@@ -13,28 +13,31 @@ Namespace DocuProDataAccess.DAL
         Protected ReadOnly ConnectionString As String
 
         Protected Sub New()
-            Me.New(Nothing)
+            Dim setting = ConfigurationManager.ConnectionStrings(ConnectionStringName)
+            If setting Is Nothing Then
+                Throw New ConfigurationErrorsException($"The config file has no connection string named {ConnectionStringName}.")
+            End If
+            ConnectionString = _Usable(setting.ConnectionString)
         End Sub
 
         ''' <summary>
-        ''' A blank connection string means the config file's, as New() reads it. A false Integrated Security is left
-        ''' out: MySql.Data refuses the key off Windows, whatever its value.
+        ''' A blank connection string means the config file's, as New() reads it, where the file has one.
         ''' </summary>
         Protected Sub New(connectionString As String)
-            If String.IsNullOrWhiteSpace(connectionString) Then
-                Dim setting = ConfigurationManager.ConnectionStrings(ConnectionStringName)
-                If setting Is Nothing Then
-                    Throw New ConfigurationErrorsException($"The config file has no connection string named {ConnectionStringName}.")
-                End If
-                connectionString = setting.ConnectionString
-            End If
-            Dim builder As New Data.Common.DbConnectionStringBuilder() With {.ConnectionString = connectionString}
-            If builder.ContainsKey("Integrated Security") AndAlso "False".Equals(CStr(builder("Integrated Security")), StringComparison.OrdinalIgnoreCase) Then
-                builder.Remove("Integrated Security")
-                connectionString = builder.ConnectionString
-            End If
-            Me.ConnectionString = connectionString
+            If String.IsNullOrWhiteSpace(connectionString) Then connectionString = ConfigurationManager.ConnectionStrings(ConnectionStringName)?.ConnectionString
+            Me.ConnectionString = _Usable(connectionString)
         End Sub
+
+        ''' <summary>
+        ''' The connection string without a false Integrated Security: MySql.Data refuses the key off Windows, whatever its value.
+        ''' </summary>
+        Private Shared Function _Usable(connectionString As String) As String
+            If String.IsNullOrWhiteSpace(connectionString) Then Return connectionString
+            Dim builder As New Data.Common.DbConnectionStringBuilder() With {.ConnectionString = connectionString}
+            If Not builder.ContainsKey("Integrated Security") OrElse Not "False".Equals(CStr(builder("Integrated Security")), StringComparison.OrdinalIgnoreCase) Then Return connectionString
+            builder.Remove("Integrated Security")
+            Return builder.ConnectionString
+        End Function
 
         Protected Function CreateContext() As DocuProDB
             Return New DocuProDB(ConnectionString)
