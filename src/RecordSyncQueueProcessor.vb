@@ -510,7 +510,7 @@ Namespace Processors
                             Dim removedListing As New HistoricalIndex With {.DocumentProListingId = currentSyncRecord.HistoricalIndexListingID, .Name = matchingHistoricalIndex.Name, .ParentId = matchingHistoricalIndex.ParentId}
                             Dim removedListingArgs As New HistoricalIndexArgs With {.HistoricalIndex = removedListing, .CountyKey = countyKey}
                             historicalIndexArgs.ListingArgs = removedListingArgs
-                        Case 2
+                        Case 4
                             historicalIndexArgs.ImageArgs = New HistoricalIndexImageArgs
                     End Select
 

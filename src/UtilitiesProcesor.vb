@@ -386,13 +386,13 @@ Namespace Processors
 
         Public Function InterpretPageRange(printRange As String, maxPages As Integer) As List(Of Integer)
             Dim returnList As New List(Of Integer)
-            Dim firstPage As String
-            Dim lastPage As String
 
             'In each comma separated part (or just one part if not multiple values)
             For Each part As String In printRange.Split(",")
                 Dim hyphen As Integer
                 Dim value As Integer
+                Dim firstPage As String = String.Empty
+                Dim lastPage As String = String.Empty
 
                 'Look for a range specified by a hyphen
                 If part.Contains("-") Then
@@ -595,7 +595,7 @@ Namespace Processors
             If zipCode.ZipCodeId = 0 Then
                 _utilitiesDal.Value.AddZipCode(zipCode)
             Else
-
+                _utilitiesDal.Value.UpdateZipCode(zipCode)
             End If
         End Sub
 

@@ -613,12 +613,11 @@ Public Class UtilitiesProcessor
 
         Dim page As Integer
 
-        Dim value1 As String = String.Empty
-        Dim value2 As String = String.Empty
-
         Dim pos As Integer
 
         For Each item As String In printRange.Split(",")
+            Dim value1 As String = String.Empty
+            Dim value2 As String = String.Empty
             If item.Contains("-") Then
                 pos = item.IndexOf("-", StringComparison.Ordinal)
                 If pos > 0 Then value1 = item.Substring(0, pos)
@@ -905,6 +904,7 @@ Public Class UtilitiesProcessor
             _utilitiesDal.Value.AddZipCode(zipCode)
         Else
             '** Edit
+            _utilitiesDal.Value.UpdateZipCode(zipCode)
         End If
     End Sub
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.NoLogic)>

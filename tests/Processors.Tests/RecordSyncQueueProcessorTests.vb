@@ -136,6 +136,18 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
+        Public Sub ARemovedListingImageGetsEmptyImageArgs()
+            _WithOwnDatabase(
+                Sub(connectionString, folder)
+                    _db.InsertInto(connectionString, New HistoricalIndexRecordSyncQueueEntity With {
+                        .HistoricalIndexListingID = 155101, .HistoricalIndexImageID = 155102, .TypeID = 4, .ActionID = 3, .DateTimeStamp = Date.Now})
+                    Dim payload = New RecordSyncQueueProcessor(connectionString).GetHistoricalIndexSyncQueueProcessArgs("CK2", False).Single()
+                    Assert.NotNull(payload.ImageArgs)
+                    Assert.Null(payload.ImageArgs.Image)
+                End Sub)
+        End Sub
+
+        <Fact>
         Public Sub NetworkTimeAndEventLog()
             Dim processor As New RecordSyncQueueProcessor(_db.ConnectionString)
             Assert.InRange(processor.CurrentDateTime, Date.Now.AddMinutes(-1), Date.Now.AddMinutes(1))

@@ -41,12 +41,22 @@ Namespace Processors.Tests
             ' Unlike UtilitiesProcessor, the display text keeps the space after the dropped comma.
             Assert.Equal(" 1-3, 5", _processor.ParsePrintRangeStringIntoPagesToPrint("1-3,5", 10).DisplayString)
             Assert.Equal({4, 5}, _processor.InterpretPageRange("4-9", 5))
+            Assert.Equal({1, 2, 5, 6, 7, 8}, _processor.InterpretPageRange("5-8,-2", 10))
             Assert.Equal("900150983cd24fb0d6963f7d28e17f72", _processor.Hash("abc"))
             ' Its key is not UtilitiesProcessor's.
             Dim cipherText = New UtilitiesProcessor(_db.ConnectionString).EncryptString("text")
             Assert.Throws(Of CryptographicException)(Sub() _processor.DecryptString(cipherText))
             Assert.Equal(0, _processor.GetOverrideDaysRemaining())
             Assert.False(_processor.IsLicensedFor("ER", "server1", "docupro"))
+        End Sub
+
+        <Fact>
+        Public Sub ASavedZipCodeIsAddedThenUpdated()
+            Dim zip As New ZipCodeEntity With {.Code = "62703", .City = "Springfield", .State = "IL"}
+            _processor.SaveZipCode(zip)
+            zip.City = "Capital City"
+            _processor.SaveZipCode(zip)
+            Assert.Equal("Capital City", New UtilitiesProcessor(_db.ConnectionString).GetZipCodeEntity("62703").City)
         End Sub
 
         <Fact>

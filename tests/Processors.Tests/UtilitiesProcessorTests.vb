@@ -44,10 +44,9 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
-        Public Sub OpenRangesTakeNoEndOrTheEndOfAnEarlierRange()
-            Assert.Equal({1, 2, 3}, _processor.InterpretPageRange("1-3,5-", 10))
-            Assert.Equal(Enumerable.Range(1, 9), _processor.InterpretPageRange("1-9,5-", 10))
-            Assert.Equal({1, 2, 3}, _processor.InterpretPageRange("-3", 10))
+        Public Sub OpenRangesStartAtOneAndTakeNoBoundOfAnEarlierPart()
+            Assert.Equal({8, 9}, _processor.InterpretPageRange("8-9,5-", 10))
+            Assert.Equal("1-2, 5-8", _processor.ParsePrintRangeStringIntoPagesToPrint("5-8,-2", 10).DisplayString)
         End Sub
 
         <Fact>
@@ -149,6 +148,10 @@ Namespace Processors.Tests
             Assert.Single(_processor.GetZipCodes(), Function(z) z.Code = "62702")
             ' An edit does not clash with its own row.
             Assert.Empty(_processor.ValidateZipCodes(existing, True))
+
+            existing.City = "Capital City"
+            _processor.SaveZipCode(existing)
+            Assert.Equal("Capital City", _processor.GetZipCodeEntity("62702").City)
         End Sub
 
         <Fact>
