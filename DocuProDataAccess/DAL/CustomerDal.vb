@@ -151,10 +151,7 @@ Namespace DocuProDataAccess.DAL
 
 #Region "Groups"
         Public Sub AddCustomerGroup(customerId As Integer, groupId As Integer)
-            Using context = CreateContext()
-                context.CustomerGroupMembers.Add(New CustomerGroupMemberEntity With {.CustomerId = customerId, .GroupId = groupId})
-                context.SaveChanges()
-            End Using
+            SaveEntity(New CustomerGroupMemberEntity With {.CustomerId = customerId, .GroupId = groupId}, EntityState.Added)
         End Sub
 
         Public Sub DeleteCustomerGroup(customerId As Integer, groupId As Integer)

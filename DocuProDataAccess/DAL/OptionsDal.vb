@@ -43,11 +43,8 @@ Namespace DocuProDataAccess.DAL
         End Sub
 
         Public Sub AddOption(criteria As OptionCriteria)
-            Using context = CreateContext()
-                context.Options.Add(New OptionEntity With {.OptionKey = criteria.OptionKey, .OptionValue = criteria.OptionValue,
-                    .WorkstationName = criteria.WorkstationName, .UserId = criteria.UserId})
-                context.SaveChanges()
-            End Using
+            SaveEntity(New OptionEntity With {.OptionKey = criteria.OptionKey, .OptionValue = criteria.OptionValue,
+                .WorkstationName = criteria.WorkstationName, .UserId = criteria.UserId}, EntityState.Added)
         End Sub
 
         Public Sub DeleteOptionsForDepartment(departmentId As Integer)

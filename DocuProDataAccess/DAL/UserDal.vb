@@ -87,10 +87,7 @@ Namespace DocuProDataAccess.DAL
         End Function
 
         Public Sub AddUserRole(userId As Integer, roleId As Long)
-            Using context = CreateContext()
-                context.UserRoles.Add(New UserRoleEntity With {.UserId = userId, .RoleId = roleId})
-                context.SaveChanges()
-            End Using
+            SaveEntity(New UserRoleEntity With {.UserId = userId, .RoleId = roleId}, EntityState.Added)
         End Sub
 
         Public Sub RemoveUserRole(userId As Integer, roleId As Long)
@@ -100,10 +97,7 @@ Namespace DocuProDataAccess.DAL
 
 #Region "E-mail address book and signature"
         Public Sub AddUserEmailAddress(userId As Integer, emailAddress As String)
-            Using context = CreateContext()
-                context.UserEmailAddresses.Add(New UserEmailAddressEntity With {.UserId = userId, .EmailAddress = emailAddress, .LastUsed = Date.Now})
-                context.SaveChanges()
-            End Using
+            SaveEntity(New UserEmailAddressEntity With {.UserId = userId, .EmailAddress = emailAddress, .LastUsed = Date.Now}, EntityState.Added)
         End Sub
 
         Public Sub RemoveUserEmailAddress(userId As Integer, emailAddress As String)

@@ -28,12 +28,9 @@ Namespace DocuProDataAccess.DAL
 
 #Region "Event log"
         Public Sub AddEventLog(eventLogArgs As EventLogArgs)
-            Using context = CreateContext()
-                context.EventLogs.Add(New EventLogEntity With {.Title = eventLogArgs.Title, .Details = eventLogArgs.Details,
-                    .ItemType = eventLogArgs.ItemType, .ItemId = eventLogArgs.ItemId, .UserId = eventLogArgs.UserId,
-                    .Workstation = eventLogArgs.Workstation, .EntryDateTime = eventLogArgs.EntryDateTime, .EventDateTime = Date.Now})
-                context.SaveChanges()
-            End Using
+            SaveEntity(New EventLogEntity With {.Title = eventLogArgs.Title, .Details = eventLogArgs.Details,
+                .ItemType = eventLogArgs.ItemType, .ItemId = eventLogArgs.ItemId, .UserId = eventLogArgs.UserId,
+                .Workstation = eventLogArgs.Workstation, .EntryDateTime = eventLogArgs.EntryDateTime, .EventDateTime = Date.Now}, EntityState.Added)
         End Sub
 #End Region
 
