@@ -63,11 +63,12 @@ Public Class AuditingProcessor
             End If
         End While
 
-        Dim zip As New ZipFile
-        ' An empty directory path places the XML at the root of the zip rather than under its
-        ' folder path.
-        zip.AddFile(pathAndFile, String.Empty)
-        zip.Save(archiveFileName)
+        Using zip As New ZipFile
+            ' An empty directory path places the XML at the root of the zip rather than under its
+            ' folder path.
+            zip.AddFile(pathAndFile, String.Empty)
+            zip.Save(archiveFileName)
+        End Using
 
         ' The zip holds its own copy, so only the .zip stays on disk.
         File.Delete(pathAndFile)

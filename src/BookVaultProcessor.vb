@@ -136,7 +136,7 @@ Namespace Processors
                     directoryPath = System.IO.Path.Combine(args.ExportPath, exportPath, vaultEntity.Name.ReplaceInvalidWindowsCharacters("_"))
                     System.IO.Directory.CreateDirectory(directoryPath)
                 Else
-                    directoryPath = System.IO.Path.Combine(args.ExportPath, exportPath, vaultEntity.Name)
+                    directoryPath = System.IO.Path.Combine(args.ExportPath, exportPath, vaultEntity.Name.ReplaceInvalidWindowsCharacters("_"))
                     If Not System.IO.Directory.Exists(directoryPath) Then System.IO.Directory.CreateDirectory(directoryPath)
                 End If
 
@@ -252,7 +252,7 @@ Namespace Processors
                     Exit While
                 Else
                     pId = bookVaultEntity.ParentID
-                    path = System.IO.Path.Combine(bookVaultEntity.Name, path)
+                    path = System.IO.Path.Combine(bookVaultEntity.Name.ReplaceInvalidWindowsCharacters("_"), path)
                 End If
             End While
 #End Region

@@ -184,10 +184,10 @@ Namespace Processors
                 resList.Add(New ValidationItem("Please enter a name for the field.", ErrorSeverity.Error, 0))
             End If
 
-            'Sort Order must be an Integer and cannot be zero.
+            'Sort Order must be an Integer greater than zero.
             If Not (customField.SortOrder.HasValue) Then
                 resList.Add(New ValidationItem("Please enter an integer value for sort order.", ErrorSeverity.Error, 0))
-            ElseIf (customField.SortOrder.Value = 0) Then
+            ElseIf (customField.SortOrder.Value <= 0) Then
                 resList.Add(New ValidationItem("Please enter a value for Sort Order greater than zero.", ErrorSeverity.Error, 0))
             End If
 

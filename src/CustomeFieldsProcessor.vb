@@ -106,7 +106,7 @@ Namespace Processors
             If Not customField.SortOrder.HasValue Then
                 returnVal.Add(New ValidationItem("Please enter an integer value for sort order.", ErrorSeverity.Error, 0))
 
-            ElseIf customField.SortOrder.Value = 0 Then
+            ElseIf customField.SortOrder.Value <= 0 Then
                 returnVal.Add(New ValidationItem("Please enter a value for Sort Order greater than zero.", ErrorSeverity.Error, 0))
             End If
 
@@ -134,8 +134,8 @@ Namespace Processors
             End If
 
             ' FieldType is compared to the enum names that GetFieldDataTypes puts in Value. A Text
-            ' field with no MaxLength fails here.
-            If String.Equals(customField.FieldType, "Text", StringComparison.OrdinalIgnoreCase) AndAlso (Not customField.MaxLength.HasValue OrElse customField.MaxLength.Value > 255) Then
+            ' field with no MaxLength, or one outside 1 to 255, fails here.
+            If String.Equals(customField.FieldType, "Text", StringComparison.OrdinalIgnoreCase) AndAlso (Not customField.MaxLength.HasValue OrElse customField.MaxLength.Value < 1 OrElse customField.MaxLength.Value > 255) Then
                 returnVal.Add(New ValidationItem("Please enter a value for MaxLength between 1 and 255.", ErrorSeverity.Error, 0))
             End If
 

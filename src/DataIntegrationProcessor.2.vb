@@ -107,7 +107,7 @@ Partial Public Class DataIntegrationProcessor
 
                 ' StartTime and this format must match the name the detail file was first written
                 ' under, because the header is prepended to that file.
-                Dim fileName = $"{baseFileName}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim fileName = $"{baseFileName}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
                 Dim sb As New StringBuilder()
@@ -142,7 +142,7 @@ Partial Public Class DataIntegrationProcessor
                     End If
                 End If
 
-                Dim fileName = $"{baseFileName}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim fileName = $"{baseFileName}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
                 Dim sb As New StringBuilder()
@@ -164,7 +164,7 @@ Partial Public Class DataIntegrationProcessor
         ' file is touched.
         If _wizardData IsNot Nothing AndAlso results IsNot Nothing AndAlso
             results.ImagesWithInvalidFileNameFormats.Any() Then
-            Dim fileName = $"images_analyze_invalid_file_formats_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+            Dim fileName = $"images_analyze_invalid_file_formats_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
             Dim sb As New StringBuilder()
@@ -184,7 +184,7 @@ Partial Public Class DataIntegrationProcessor
     Private Sub _WriteAnalyzeImagesMainResults(args As DataIntegrationWizardDataArgs, results As DocuProCommon.POCO.DataIntegrationWizard.ImageResults)
         If results IsNot Nothing AndAlso _wizardData IsNot Nothing Then
 
-            Dim fileName = $"images_analyze_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+            Dim fileName = $"images_analyze_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
             Dim sb As New StringBuilder()
@@ -226,7 +226,7 @@ Partial Public Class DataIntegrationProcessor
         ' No file is written when no document has missing pages.
         If _wizardData IsNot Nothing AndAlso results IsNot Nothing AndAlso
             results.NonSequentialPages.Any() Then
-            Dim fileName = $"images_analyze_non_sequential_pages_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+            Dim fileName = $"images_analyze_non_sequential_pages_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
             Dim sb As New StringBuilder()
@@ -257,7 +257,7 @@ Partial Public Class DataIntegrationProcessor
             results.DocumentsNotFoundInDocumentPro.Any() Then
                 ' The Document Pro not-found report always uses the analyze name, whatever step 2
                 ' was chosen.
-                Dim fileName = $"images_analyze_docsnotfound_in_document_pro_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim fileName = $"images_analyze_docsnotfound_in_document_pro_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
 
@@ -294,7 +294,7 @@ Partial Public Class DataIntegrationProcessor
                     End If
                 End If
 
-                Dim fileName = $"{baseFileName}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim fileName = $"{baseFileName}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
                 Dim sb As New StringBuilder()
@@ -331,7 +331,7 @@ Partial Public Class DataIntegrationProcessor
     Private Sub _WriteAnalyzeImagesSourceDuplicateResults(args As DataIntegrationWizardDataArgs, results As DocuProCommon.POCO.DataIntegrationWizard.ImageResults)
         If _wizardData IsNot Nothing AndAlso results IsNot Nothing AndAlso
             results.DuplicateSourceFiles.Any() Then
-            Dim fileName = $"images_analyze_duplicate_source_files_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+            Dim fileName = $"images_analyze_duplicate_source_files_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             Dim reportFilePath = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
 
             Dim sb As New StringBuilder()

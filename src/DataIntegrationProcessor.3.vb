@@ -29,7 +29,7 @@ Namespace Processors
         Private Sub _WriteImagesOnlyAddNewDocumentsSummaryFile(validationOnly As Boolean, baseTitle As String, secondaryTitle As String, connectionText As String)
             ' If the results have not been set, this writes nothing and raises no error.
             If _imagesOnlyCreateNewResults IsNot Nothing AndAlso _wizardData IsNot Nothing Then
-                Dim _fileName = $"images_create_{If(validationOnly, "validate_", String.Empty)}summary_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim _fileName = $"images_create_{If(validationOnly, "validate_", String.Empty)}summary_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim _fullPath = System.IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, _fileName)
                 Dim _outputText As New StringBuilder
                 ' The lazy "<.*?>" strips each tag on its own, so "<b>Title</b>" becomes "Title".
@@ -70,7 +70,7 @@ Namespace Processors
             If _imagesOnlyAttachToExistingResults IsNot Nothing AndAlso _wizardData IsNot Nothing Then
                 ' Only RemoveAndAttachTifFilesToExistingDocuments gets the "remove_and_attach_"
                 ' prefix. Every other choice is labelled "attach_".
-                Dim _fileName = $"images_{If(_wizardData.Step2Choice = Enums.DataIntegrationWizardStep2Choice.RemoveAndAttachTifFilesToExistingDocuments, "remove_and_attach_", "attach_")}{If(validationOnly, "validate_", String.Empty)}images_added_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim _fileName = $"images_{If(_wizardData.Step2Choice = Enums.DataIntegrationWizardStep2Choice.RemoveAndAttachTifFilesToExistingDocuments, "remove_and_attach_", "attach_")}{If(validationOnly, "validate_", String.Empty)}images_added_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim _fullPath = System.IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, _fileName)
                 Dim _outputText As New StringBuilder
                 Dim _formatedReviewText = Regex.Replace(GetFormattedReviewText(baseTitle, secondaryTitle, connectionText, True), "<.*?>", String.Empty)
@@ -101,7 +101,7 @@ Namespace Processors
         <ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.IOEntry)>
         Private Sub _WriteImagesOnlyAttachToExistingDocumentsImageFilesNotDeletedDetailFile(validationOnly As Boolean, baseTitle As String, secondaryTitle As String, connectionText As String)
             If _imagesOnlyAttachToExistingResults IsNot Nothing AndAlso _wizardData IsNot Nothing Then
-                Dim _fileName = $"images_{If(_wizardData.Step2Choice = Enums.DataIntegrationWizardStep2Choice.RemoveAndAttachTifFilesToExistingDocuments, "remove_and_attach_", "attach_")}{If(validationOnly, "validate_", String.Empty)}images_not_removed_from_disk_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                Dim _fileName = $"images_{If(_wizardData.Step2Choice = Enums.DataIntegrationWizardStep2Choice.RemoveAndAttachTifFilesToExistingDocuments, "remove_and_attach_", "attach_")}{If(validationOnly, "validate_", String.Empty)}images_not_removed_from_disk_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Dim _fullPath = System.IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, _fileName)
                 Dim _outputText As New StringBuilder
                 Dim _formatedReviewText = Regex.Replace(GetFormattedReviewText(baseTitle, secondaryTitle, connectionText, True), "<.*?>", String.Empty)

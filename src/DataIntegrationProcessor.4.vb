@@ -26,9 +26,9 @@ Partial Public Class DataIntegrationProcessor
         ' Builds a name like images_remove_and_attach_validate_images_removed_<StartTime>.txt, so
         ' validation and real runs get separate files.
         Dim fileName = String.Format("images_{0}{1}images_removed_{2}.txt",
-                                 If(_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.RemoveAndAttachSelectedImagesFromExisting,
+                                 If(_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.RemoveAndAttachTifFilesToExistingDocuments,
                                  "remove_and_attach_", "attach_"), If(validationOnly, "validate_", String.Empty),
-                                 StartTime.ToString("yyyyMMddhhmmss"))
+                                 StartTime.ToString("yyyyMMddHHmmss"))
         Dim detailsFile = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, fileName)
         Dim sb = New StringBuilder()
         ' The lazy pattern strips each markup tag on its own, which keeps the text between tags in

@@ -94,9 +94,8 @@ Namespace Processors
                         document = _documentDal.Value.GetDocumentEntity(documentId, False)
                         instrument = _documentDal.Value.GetPrimaryDocumentInstrumentEntity(documentId, False)
                         ' This runs only for the first row of a document in Update. The notes are
-                        ' appended once, and the stored parties and legals are removed so the rows
-                        ' in the file replace them. The deletes happen before the mapped fields
-                        ' are checked, so they stand even when result comes back True.
+                        ' appended once. The stored parties and legals are removed further down,
+                        ' only when the row is saved, so the rows in the file replace them.
                         If Not documentAlreadyProcessed AndAlso (_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Update OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateMapped) Then
                             document.LastModificationId = 1
                             document.LastModifiedDateTime = Now()
@@ -108,9 +107,6 @@ Namespace Processors
                                 ' then "Batch".
                                 document.Notes = $"{document.Notes}{Environment.NewLine}{_wizardData.SharedSettings.Notes}"
                             End If
-
-                            _documentDal.Value.DeleteDocumentParties(documentId)
-                            _documentDal.Value.DeleteDocumentLegals(documentId)
                         End If
                     End If
                 ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete Then
@@ -209,8 +205,13 @@ Namespace Processors
                             documentPoco.DataTypeValidationError = True
                         End If
                         ' The document, its instrument, parties and legals and the event log are
-                        ' saved only when every mapped value converted.
+                        ' saved only when every mapped value converted. Only then are the stored
+                        ' parties and legals of an updated document removed.
                         If Not result Then
+                            If documentId > 0 AndAlso (_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Update OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateMapped) Then
+                                _documentDal.Value.DeleteDocumentParties(documentId)
+                                _documentDal.Value.DeleteDocumentLegals(documentId)
+                            End If
                             Dim eventLog As DocuProCommon.Entities.EventLogEntity = New DocuProCommon.Entities.EventLogEntity()
                             eventLog.Title = If(_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create, "Document Created", "Document Updated")
                             eventLog.UserId = 1
@@ -256,8 +257,9 @@ Namespace Processors
                     End If
                 Else    'the document has already been processed, we are appending parties and/or legals onto this existing document
                     ' Later rows for the same document only add parties and legals, each saved at
-                    ' once without an event log entry.
-                    If _wizardData.Step2Choice <> DataIntegrationWizardStep2Choice.Delete AndAlso Not result Then
+                    ' once without an event log entry. None are added when the first row had a
+                    ' conversion error, because the document was then not saved.
+                    If _wizardData.Step2Choice <> DataIntegrationWizardStep2Choice.Delete AndAlso Not result AndAlso Not documentPoco.DataTypeValidationError Then
                         If includeGrantorParty OrElse includeGranteeParty Then
                             'when updating documents, if we process a document, and it has either a grantee and\or grantor
                             'we know that the existing parties have been deleted, and we will be adding \ updating any
@@ -265,15 +267,15 @@ Namespace Processors
                             Dim partDal As PartyDal = New PartyDal(_connectionString)
                             If includeGrantorParty Then
                                 grantor.DocumentId = documentId
-                                ' On appended rows the order is count + 1. E.g. a count of 1 gives
-                                ' SortOrder 2 and leaves 2.
-                                grantor.SortOrder = documentSorts.GrantorsCount + 1
+                                ' As on the first row, the party takes the current count. E.g. a count
+                                ' of 1 gives SortOrder 1 and leaves 2.
+                                grantor.SortOrder = documentSorts.GrantorsCount
                                 documentSorts.GrantorsCount += 1
                                 partDal.AddPartyEntity(grantor)
                             End If
                             If includeGranteeParty Then
                                 grantee.DocumentId = documentId
-                                grantee.SortOrder = documentSorts.GranteesCount + 1
+                                grantee.SortOrder = documentSorts.GranteesCount
                                 documentSorts.GranteesCount += 1
                                 partDal.AddPartyEntity(grantee)
                             End If
@@ -328,7 +330,8 @@ Namespace Processors
                 If Not _wizardData.SharedSettings.DataFileHasHeaders OrElse (_wizardData.SharedSettings.DataFileHasHeaders AndAlso rowCount > 0) Then
                     Dim documentNumberField As DataIntegrationWizardMappedField = _wizardData.MappedFieldSettings.MappedFields.SingleOrDefault(Function(item) item.MappedDocumentProField IsNot Nothing AndAlso item.MappedDocumentProField.Field = DataIntegrationWizardDocumentProFields.DocumentNumber)
                     'We can't have a document without an information in the documentnumber field
-                    If documentNumberField IsNot Nothing Then
+                    ' A blank or short row that does not reach that column is skipped.
+                    If documentNumberField IsNot Nothing AndAlso documentNumberField.FieldIndex < documentData.Length Then
                         Dim documentNumber As String = documentData(documentNumberField.FieldIndex).Trim()
                         'Since the line in the file only contains parts of a document, we need to check
                         'to see if we already processed a 'document' in the datafile.
@@ -386,7 +389,9 @@ Namespace Processors
                                 IO.File.AppendAllLines(outputFilePath, outputDocEntries)
                             End If
                         ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create AndAlso Not isValidating Then
-                            If Not documentExistsInSystemOrSource OrElse (documentExistsInSystemOrSource AndAlso results.Documents.Any(Function(d) d.DocumentNumber = documentNumber)) Then
+                            ' An existing document is processed only when this run created it from an
+                            ' earlier row; a number already in the database is not created again.
+                            If Not documentExistsInSystemOrSource OrElse (documentExistsInSystemOrSource AndAlso results.Documents.Any(Function(d) d.DocumentNumber = documentNumber AndAlso d.WasOrWillBeAdded)) Then
                                 Dim returnVal As Boolean = _ProcessDocumentAndDataFromDataFile(line, results, docExistSimilar, documentSortOrders)
                                 If Not docExistSimilar Then
                                     'Now we are going to append the onto the output file, we will take docnumber and put it into DOCS_FOUND file.
@@ -436,23 +441,23 @@ Namespace Processors
             Dim outputFileName As String = String.Empty
             If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Analyze Then
                 ' Every file in one run shares StartTime, so AppendAllLines collects all numbers
-                ' in one file per outcome. hh is the 12-hour clock: 13:05:09 and 01:05:09 both
-                ' give "010509".
-                outputFileName = $"{If(existsInDocumentPro, data_validate_docs_found_file_name, data_analyze_docsnotfound_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                ' in one file per outcome. HH is the 24-hour clock, so 13:05:09 gives "130509"
+                ' and 01:05:09 gives "010509".
+                outputFileName = $"{If(existsInDocumentPro, data_validate_docs_found_file_name, data_analyze_docsnotfound_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Update Or _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateMapped Then
                 If isValidating Then
                     ' A document counts as updated only if it exists and had no conversion error.
-                    outputFileName = $"{If(existsInDocumentPro AndAlso Not conversionError, data_validate_docs_updated_file_name, data_validate_docs_not_updated_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                    outputFileName = $"{If(existsInDocumentPro AndAlso Not conversionError, data_validate_docs_updated_file_name, data_validate_docs_not_updated_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Else
-                    outputFileName = $"{If(existsInDocumentPro AndAlso Not conversionError, data_docs_updated_file_name, data_docs_not_updated_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                    outputFileName = $"{If(existsInDocumentPro AndAlso Not conversionError, data_docs_updated_file_name, data_docs_not_updated_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 End If
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create Then
                 If isValidating Then
                     ' A document counts as created only if it did not exist and had no conversion
                     ' error.
-                    outputFileName = $"{If(Not existsInDocumentPro AndAlso Not conversionError, data_validate_docs_created_file_name, data_validate_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                    outputFileName = $"{If(Not existsInDocumentPro AndAlso Not conversionError, data_validate_docs_created_file_name, data_validate_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 Else
-                    outputFileName = $"{If(Not existsInDocumentPro AndAlso Not conversionError, data_docs_created_file_name, data_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+                    outputFileName = $"{If(Not existsInDocumentPro AndAlso Not conversionError, data_docs_created_file_name, data_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
                 End If
             End If
             Return outputFileName

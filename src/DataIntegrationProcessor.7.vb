@@ -20,14 +20,14 @@ Namespace Processors
 				   (_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewOrUpdateExistingDocumentsAtEnd AndAlso results.Documents.Any(Function(item) item.DataTypeValidationError)) Then
 					SavedFileName = String.Empty
 					If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.ValidateAllDocuments Then
-						SavedFileName = $"{data_validate_docs_found_file_name}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+						SavedFileName = $"{data_validate_docs_found_file_name}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewOrUpdateExistingDocumentsAtEnd Then
-						SavedFileName = $"{If(args.IsValidating, data_validate_docs_not_created_file_name, data_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+						SavedFileName = $"{If(args.IsValidating, data_validate_docs_not_created_file_name, data_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateImportFileValuesInDocuments OrElse
 						   _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateSelectedDataValuesInSystemDocuments Then
-						SavedFileName = $"{If(args.IsValidating, data_validate_docs_updated_file_name, data_docs_updated_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+						SavedFileName = $"{If(args.IsValidating, data_validate_docs_updated_file_name, data_docs_updated_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.DeleteAllDocumentsInImportFile Then
-						SavedFileName = $"{If(args.IsValidating, data_validate_docs_deleted_file_name, data_docs_deleted_file_name)}_{StartTime.ToString("yyyyMMddhhmmss")}.txt"
+						SavedFileName = $"{If(args.IsValidating, data_validate_docs_deleted_file_name, data_docs_deleted_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					End If
 					Dim SavedFileFullPath As String = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, SavedFileName)
 					Dim sb As New System.Text.StringBuilder()

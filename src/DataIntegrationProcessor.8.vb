@@ -34,15 +34,15 @@ Partial Public Class DataIntegrationProcessor
             If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Analysis Then
                 ' Analysis file names have no validate_ marker because IsValidating is not checked
                 ' here.
-                filename = String.Format("data_analyze_{0}.txt", StartTime.ToString("yyyyMMddhhmmss"))
+                filename = String.Format("data_analyze_{0}.txt", StartTime.ToString("yyyyMMddHHmmss"))
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create Then
                 ' For a validating create run this gives "data_create_validate_summary_" followed
                 ' by the timestamp and ".txt".
-                filename = String.Format("data_create_{0}summary_{1}.txt", If(args.IsValidating, "validate_", String.Empty), StartTime.ToString("yyyyMMddhhmmss"))
+                filename = String.Format("data_create_{0}summary_{1}.txt", If(args.IsValidating, "validate_", String.Empty), StartTime.ToString("yyyyMMddHHmmss"))
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Update OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateWithDeletes Then
-                filename = String.Format("data_update_{0}summary_{1}.txt", If(args.IsValidating, "validate_", String.Empty), StartTime.ToString("yyyyMMddhhmmss"))
+                filename = String.Format("data_update_{0}summary_{1}.txt", If(args.IsValidating, "validate_", String.Empty), StartTime.ToString("yyyyMMddHHmmss"))
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete Then
-                filename = String.Format("data_delete_{0}summary_{1}.txt", If(args.IsValidating, "validate_", String.Empty), StartTime.ToString("yyyyMMddhhmmss"))
+                filename = String.Format("data_delete_{0}summary_{1}.txt", If(args.IsValidating, "validate_", String.Empty), StartTime.ToString("yyyyMMddHHmmss"))
             End If
             Dim outputFile As String = IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, filename)
             Dim output As New Text.StringBuilder

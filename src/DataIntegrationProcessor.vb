@@ -445,7 +445,7 @@ Namespace Processors
                         ' The file name is stamped with StartTime, so every invalid image in one
                         ' run is appended to the same file.
                         Dim messagesFile As String = String.Format("images_analyze_invalid_file_formats_{0}.txt",
-                                                                       StartTime.ToString("yyyyMMddhhmmss"))
+                                                                       StartTime.ToString("yyyyMMddHHmmss"))
                         Dim messagesFilePath As String = Path.Combine(_wizardData.SharedSettings.OutputFileFolder, messagesFile)
 
                         Dim contents As New List(Of String) From {

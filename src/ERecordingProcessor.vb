@@ -319,6 +319,7 @@ Public Class ERecordingProcessor
                         Catch ex As Exception
                             errorMsg = String.Format("Exception occurred converting {0} from .pdf to .tiff.", image.FullName)
                             totalErrors.AppendLine(errorMsg)
+                            errorBuilder.Clear()
                             errorBuilder.AppendLine((String.Format(errorMsg)))
                             errorBuilder.AppendLine()
                             File.AppendAllText(Path.Combine(errorFolder, errorFileName), errorBuilder.ToString())
@@ -413,13 +414,13 @@ Public Class ERecordingProcessor
                         ' is not picked up again on the next run.
                         File.Move(image.FullName, Path.Combine(constructedArchivePath, imageName))
 
-                        ' The service accepted the file when there is no RECORDING_ERROR list or
-                        ' when its first entry has a blank description. On rejection, only the
-                        ' first error's text is logged.
+                        ' The service accepted the file when there is no RECORDING_ERROR list, when
+                        ' it is empty or when its first entry has a blank description. On rejection,
+                        ' only the first error's text is logged.
                         If priaResponse IsNot Nothing Then
                             'If the eRecording service rejected the image with an error, log the image as a processed image for rejection processing later
                             'If there was no error for the image, update the g2g fields in the database for the image to the response data
-                            If priaResponse.STATUS.RECORDING_ERROR Is Nothing OrElse (priaResponse.STATUS.RECORDING_ERROR.Any AndAlso String.IsNullOrWhiteSpace(priaResponse.STATUS.RECORDING_ERROR(0)._Description)) Then
+                            If priaResponse.STATUS.RECORDING_ERROR Is Nothing OrElse (Not priaResponse.STATUS.RECORDING_ERROR.Any OrElse String.IsNullOrWhiteSpace(priaResponse.STATUS.RECORDING_ERROR(0)._Description)) Then
                                 ' This uses the original-case vendor code and the shared DAL,
                                 ' while the request itself was built with upper-cased codes. The
                                 ' archived name is stored, and it may carry a "_n" suffix.
@@ -430,6 +431,8 @@ Public Class ERecordingProcessor
                                 File.AppendAllText(Path.Combine(errorFolder, errorFileName), errorBuilder.ToString())
                             End If
                         Else
+                            ' A failed call already wrote its message in the catch above.
+                            errorBuilder.Clear()
                             errorBuilder.AppendLine(String.Format("{0} - {1}: There was an error processing this file. No response returned from the eRecording Service.", Now.ToString("hh:mm:ss"), imageName))
                             File.AppendAllText(Path.Combine(errorFolder, errorFileName), errorBuilder.ToString())
                         End If
@@ -519,7 +522,10 @@ Public Class ERecordingProcessor
                 imageFileArray(start - 1) = imageName
                 start = start + 1
             End If
+            img.Dispose()
         End While
+        ' The source is released before the original file is renamed below.
+        source.Dispose()
         ' The original is renamed with "_color" in place before it is archived, so that
         ' TiffDocument.Combine can write the converted pages to the original path.
         If hasColor = True Then
@@ -939,7 +945,7 @@ Public Class ERecordingProcessor
         If String.IsNullOrWhiteSpace(vendor.Password) Then
             validationItems.Add(New ValidationItem("Password is required. Please enter a password.", ErrorSeverity.Blocker))
         End If
-        If Not vendor.Password.Equals(vendor.RetypePassword) Then
+        If vendor.Password <> vendor.RetypePassword Then
             validationItems.Add(New ValidationItem("Passwords do not match.", ErrorSeverity.Blocker))
         End If
         If String.IsNullOrWhiteSpace(vendor.Username) Then

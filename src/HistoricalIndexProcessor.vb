@@ -167,7 +167,7 @@ Public Class HistoricalIndexProcessor
                 historicalIndexDirectoryPath = Path.Combine(args.ExportPath, parentPath, listing.Name.ReplaceInvalidWindowsCharacters("_"))
                 Directory.CreateDirectory(historicalIndexDirectoryPath)
             Else
-                historicalIndexDirectoryPath = Path.Combine(args.ExportPath, parentPath, listing.Name)
+                historicalIndexDirectoryPath = Path.Combine(args.ExportPath, parentPath, listing.Name.ReplaceInvalidWindowsCharacters("_"))
 
                 If Directory.Exists(historicalIndexDirectoryPath) = False Then
                     Directory.CreateDirectory(historicalIndexDirectoryPath)
@@ -313,7 +313,7 @@ Public Class HistoricalIndexProcessor
 
             If parent Is Nothing = False Then
                 pid = parent.ParentId
-                fullpath = Path.Combine(parent.Name, fullpath)
+                fullpath = Path.Combine(parent.Name.ReplaceInvalidWindowsCharacters("_"), fullpath)
             Else
                 Exit Do
             End If

@@ -174,7 +174,8 @@ Public Class ImageProcessor
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DependencyAssemblyNocovFile)>
     Public Sub WriteAnnotationDataToFile(sourceFilePath As String, outputFilePath As String, outputFormat As AnnotationExtractOutputFormats, Optional burnedFilePath As String = "")
         ' The cancellation handler is subscribed for this run only and is always unsubscribed in
-        ' the Finally block below.
+        ' the Finally block below. A cancel of an earlier run does not carry over to this one.
+        _annotationWriterIsCancelling = False
         DocuProEventAggregator.GetEvent(Of DataIntegrationWorkerBackgroundWorkerCancelled)().Subscribe(AddressOf BackgroundWorker_Cancelled)
         Dim directoryInfo = New DirectoryInfo(sourceFilePath)
         Dim whiteFill = Color.FromArgb(255, 255, 255, 255)
@@ -202,12 +203,11 @@ Public Class ImageProcessor
                     Try
 
 
-                        Dim annotationViewer = New AnnotateViewer()
                         Dim originalTiffFile = New TiffFile()
                         Dim line = New Annotation()
 
                         Dim originalTiffLayers As New List(Of LayerAnnotation)
-                        Using originalStream = New FileStream(tiffFile.FullName, FileMode.Open)
+                        Using annotationViewer = New AnnotateViewer(), originalStream = New FileStream(tiffFile.FullName, FileMode.Open)
 
                             originalTiffFile.Read(originalStream)
                             Dim frameCount = originalTiffFile.Images.Count
@@ -282,8 +282,6 @@ Public Class ImageProcessor
                                 ' originalTiffLayers stays aligned with frame numbers.
                                 originalTiffLayers.Add(originalTiffLayer)
                             Next
-
-                            annotationViewer.Dispose()
                         End Using
 
                         ' A burned copy is written only when at least one frame has an annotation

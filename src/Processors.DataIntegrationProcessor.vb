@@ -55,7 +55,7 @@ Partial Public Class DataIntegrationProcessor
 
                 ' The name uses StartTime rather than the current time, so every document logged
                 ' while StartTime is unchanged appends to the same file.
-                Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddhhmmss"))
+                Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddHHmmss"))
                 Dim _logDocsOutputPath As String = Path.Combine(Me._wizardData.SharedSettings.OutputFileFolder, _logDocsOutputFile)
 
                 Dim _logDocFound As List(Of String) = New List(Of String)()
@@ -113,7 +113,7 @@ Partial Public Class DataIntegrationProcessor
                 End If
             End If
 
-            Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddhhmmss"))
+            Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddHHmmss"))
             Dim _logDocsOutputPath As String = Path.Combine(Me._wizardData.SharedSettings.OutputFileFolder, _logDocsOutputFile)
 
             Dim _logDocFound As List(Of String) = New List(Of String)()
@@ -146,7 +146,7 @@ Partial Public Class DataIntegrationProcessor
 
             If (Me._wizardData.Step1Choice = DataIntegrationWizardStep1Choice.Images AndAlso Me._wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Analyze) Then
                 ' This follows the same pattern as the other logs, with the name given inline.
-                Dim _logDocsOutputFile As String = String.Format("images_analyze_docsnotfound_in_document_pro_{0}.txt", Me.StartTime.ToString("yyyyMMddhhmmss"))
+                Dim _logDocsOutputFile As String = String.Format("images_analyze_docsnotfound_in_document_pro_{0}.txt", Me.StartTime.ToString("yyyyMMddHHmmss"))
                 Dim _logDocsOutputPath As String = Path.Combine(Me._wizardData.SharedSettings.OutputFileFolder, _logDocsOutputFile)
 
                 Dim _logDocNotpFound As List(Of String) = New List(Of String)()
@@ -195,7 +195,7 @@ Partial Public Class DataIntegrationProcessor
                 End If
             End If
 
-            Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddhhmmss"))
+            Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddHHmmss"))
             Dim _logDocsOutputPath As String = Path.Combine(Me._wizardData.SharedSettings.OutputFileFolder, _logDocsOutputFile)
 
             Dim _logDocNotpFound As List(Of String) = New List(Of String)()
@@ -318,9 +318,10 @@ Partial Public Class DataIntegrationProcessor
         Dim pageNumber As String = String.Empty
         ' Hidden files are skipped and raise no progress event.
         Dim list As List(Of FileInfo) = directory.GetFiles().Where(Function(file) Not file.Attributes.HasFlag(FileAttributes.Hidden)).ToList()
-        ' Files are ordered by name as text, so pages reach the out-of-order check in that order.
-        ' For example, a name ending in 10 sorts before one ending in 2.
-        Dim ordered = list.OrderBy(Function(file) file.Name).ToList()
+        ' Files are ordered by name length, then by name as text, so unpadded page numbers reach
+        ' the out-of-order check in numeric order. For example, a name ending in 2 sorts before one
+        ' ending in 10.
+        Dim ordered = list.OrderBy(Function(file) file.Name.Length).ThenBy(Function(file) file.Name).ToList()
         For Each tiffFile As FileInfo In ordered
             If IsCancelling Then
                 Return

@@ -730,10 +730,10 @@ Public Class ReceiptProcessor
 
         Dim validationItems As New List(Of ValidationItem)
 
-        ' Existing adjustments (ReceiptId above 0) are only updated. New ones take the next
-        ' receipt number from the "next_receipt_number" option, are inserted, advance the option
-        ' by one and are logged. In both cases the code below then adds one new transaction, so
-        ' every save, including an update, adds another transaction row.
+        ' Existing adjustments (ReceiptId above 0) are only updated, which removes their earlier
+        ' transaction. New ones take the next receipt number from the "next_receipt_number" option,
+        ' are inserted, advance the option by one and are logged. In both cases the code below then
+        ' adds one new transaction, so an adjustment keeps exactly one transaction row.
         If adjustment.ReceiptId > 0 Then
 
             '' UPDATING EXISTING

@@ -507,7 +507,7 @@ Namespace Processors
                     Select Case currentSyncRecord.TypeID
 
                         Case 3
-                            Dim removedListing As New HistoricalIndex With {.DocumentProListingId = currentSyncRecord.HistoricalIndexListingID, .Name = matchingHistoricalIndex.Name, .ParentId = matchingHistoricalIndex.ParentId}
+                            Dim removedListing As New HistoricalIndex With {.DocumentProListingId = currentSyncRecord.HistoricalIndexListingID, .Name = matchingHistoricalIndex?.Name, .ParentId = matchingHistoricalIndex?.ParentId}
                             Dim removedListingArgs As New HistoricalIndexArgs With {.HistoricalIndex = removedListing, .CountyKey = countyKey}
                             historicalIndexArgs.ListingArgs = removedListingArgs
                         Case 4

@@ -52,14 +52,14 @@ Public Class ReturnAndValidationBatchesProcessor
         Dim batchDocuments As List(Of ReturnAndValidatePreviewListingEntity) = documents.Select(Function(doc) New ReturnAndValidatePreviewListingEntity With {
                                                                                                    .DocumentNumber = _documentDal.GetDocumentNumberForDocumentID(doc.DocumentId),
                                                                                                    .PaddedDocumentNumber = _documentDal.GetDocumentNumberForDocumentID(doc.DocumentId).PadLeft(20, "0"c),
-                                                                                                   .NewDate = If(doc.Type = "Return",
+                                                                                                   .NewDate = If(String.Equals(doc.Type, "Return", StringComparison.OrdinalIgnoreCase),
                                                                                                                  batchInfo.NewReturnDate,
-                                                                                                                 If(doc.Type = "Validate",
+                                                                                                                 If(String.Equals(doc.Type, "Validate", StringComparison.OrdinalIgnoreCase),
                                                                                                                     batchInfo.NewValidationDate,
                                                                                                                     Nothing)),
-                                                                                                   .OriginalDate = If(doc.Type = "Return",
+                                                                                                   .OriginalDate = If(String.Equals(doc.Type, "Return", StringComparison.OrdinalIgnoreCase),
                                                                                                                       doc.OriginalReturnDate,
-                                                                                                                      If(doc.Type = "Validate",
+                                                                                                                      If(String.Equals(doc.Type, "Validate", StringComparison.OrdinalIgnoreCase),
                                                                                                                          doc.OriginalValidationDate,
                                                                                                                          Nothing)),
                                                                                                    .RecordDate = _documentDal.GetDocumentEntity(doc.DocumentId, False).DateRecorded,
@@ -111,7 +111,7 @@ Public Class ReturnAndValidationBatchesProcessor
             If (args.ReverseReturns AndAlso hasReturns) Then
                 ' ToList takes a snapshot, so the loop does not enumerate BatchDocuments directly
                 ' while documents are being removed.
-                For Each returnDocument In batchEntity.BatchDocuments.Where(Function(doc) doc.Type = "Return").ToList()
+                For Each returnDocument In batchEntity.BatchDocuments.Where(Function(doc) doc.Type.Equals("Return", StringComparison.OrdinalIgnoreCase)).ToList()
                     ' A cancel is seen only before a document starts, never partway through one.
                     ' WasCancelled then keeps the batch row and skips validations.
                     If (_isCancelling = True) Then
@@ -156,7 +156,7 @@ Public Class ReturnAndValidationBatchesProcessor
             ' Validations are skipped entirely if the returns loop was cancelled.
             If (response.WasCancelled = False) Then
                 If (args.ReverseValidations AndAlso hasValidations) Then
-                    For Each validateDocument In batchEntity.BatchDocuments.Where(Function(doc) doc.Type = "Validate").ToList()
+                    For Each validateDocument In batchEntity.BatchDocuments.Where(Function(doc) doc.Type.Equals("Validate", StringComparison.OrdinalIgnoreCase)).ToList()
                         If (_isCancelling = True) Then
                             response.WasCancelled = True
                             Exit For

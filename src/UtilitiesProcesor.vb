@@ -501,7 +501,7 @@ Namespace Processors
                 End If
 
                 If displayString IsNot Nothing AndAlso displayString.StartsWith(", ") Then
-                    displayString = displayString.TrimStart(",")
+                    displayString = displayString.Substring(2)
                 End If
 
                 returnResults.DisplayString = displayString
@@ -661,7 +661,12 @@ Namespace Processors
         Private Function _IsInternetConnected() As Boolean
             Dim returnValue As Boolean
 
-            If My.Computer.Network.Ping("www.Google.com") Then returnValue = True
+            ' A name that does not resolve (no network) counts as not connected.
+            Try
+                If My.Computer.Network.Ping("www.Google.com") Then returnValue = True
+            Catch ex As Exception
+                returnValue = False
+            End Try
 
             Return returnValue
         End Function

@@ -295,6 +295,7 @@ Public Class UtilitiesProcessor
                 nSize = sockClient.Receive(dataBuffer)
                 sockClient.Close()
             Catch ex As Exception
+                sockClient.Close()
                 OK = False
             End Try
             If OK Then 'Continue reading loop exit!
@@ -1166,7 +1167,7 @@ Public Class UtilitiesProcessor
                 If deviceName.IndexOf(Chr(0)) = -1 Then
                     sName = deviceName
                 Else
-                    sName = Left(deviceName, deviceName.IndexOf(Chr(0)) - 1)
+                    sName = Left(deviceName, deviceName.IndexOf(Chr(0)))
                 End If
 
                 result += $"{sName} - {screen.Bounds.Width}x{screen.Bounds.Height}; "
@@ -1182,9 +1183,14 @@ Public Class UtilitiesProcessor
 
     Private Function _IsInternetConnected() As Boolean
         Dim isConnected As Boolean
-        If My.Computer.Network.Ping("www.Google.com") Then
-            isConnected = True
-        End If
+        ' A name that does not resolve (no network) counts as not connected.
+        Try
+            If My.Computer.Network.Ping("www.Google.com") Then
+                isConnected = True
+            End If
+        Catch ex As Exception
+            isConnected = False
+        End Try
         Return isConnected
     End Function
 

@@ -163,10 +163,10 @@ Public Class iDocCountyProcessor
 
         Dim iDocImages = iDocCountyDal.Value.GetDocumentImages(iDocDocument.DocumentId)
         For Each iDocImage In iDocImages
-            ' A match needs the same file name, compared case-sensitively, and the same page.
-            ' Every stored image must have a page number, and more than one matching incoming
-            ' image throws.
-            Dim docuProImage = images.SingleOrDefault(Function(image) image.Filename.Equals(iDocImage.Filename) AndAlso CInt(image.Page) = iDocImage.PageNumber.Value)
+            ' A match needs the same file name, compared case-sensitively, and the same page. A
+            ' stored image without a page number matches none, and more than one matching
+            ' incoming image throws.
+            Dim docuProImage = images.SingleOrDefault(Function(image) image.Filename.Equals(iDocImage.Filename) AndAlso iDocImage.PageNumber.Equals(CInt(image.Page)))
 
             If docuProImage Is Nothing Then
                 ' The record is removed before the file, so a failed file delete does not bring

@@ -112,14 +112,14 @@ Public Class iDocExportProcessor
         'Get the appropriate documents to export based on date restrictions or filter
         If Not iDocExportResult.Errors.Any() Then
             Try
+                ' Taken before the id query runs, so a document changed while it runs is exported
+                ' again by the next run. This value is written as ExportDateTime in stats.xml.
+                timeOfExport = Me.CurrentDateTime
+                iDocExportResult.LastSyncTime = Me.CurrentDateTime.ToString("M/d/yyyy h:mm:ss tt")
                 WriteToDebugLog("Getting document IDs to Export", criteria.DebugMode)
                 newChangedDocumentIds = _iDocSyncDal.Value.GetNewAndChangedDocumentIdsForiDocExport(criteria)
 
                 WriteToDebugLog("Done Getting document IDs to Export", criteria.DebugMode)
-                ' Taken after the id query returns. This value is written as ExportDateTime in
-                ' stats.xml.
-                timeOfExport = Me.CurrentDateTime
-                iDocExportResult.LastSyncTime = Me.CurrentDateTime.ToString("M/d/yyyy h: mm:ss tt")
             Catch ex As Exception
                 WriteToDebugLog(String.Format("Error: {0}", ex.ToString()), criteria.DebugMode)
                 iDocExportResult.Errors.Add(String.Format("{0}: Unable to export: Encountered an error retrieving document data.", Me.CurrentDateTime.ToString()))
@@ -267,7 +267,7 @@ Public Class iDocExportProcessor
                     WriteToDebugLog("Updating last sync date option", criteria.DebugMode)
 
                     ' The key is built from SubsetToExport, so each subset keeps its own last-sync
-                    ' value. The value stored is the LastSyncTime string set after the id query.
+                    ' value. The value stored is the LastSyncTime string set before the id query.
                     Dim optionKey As String = String.Format("last_{0}_sync", criteria.SubsetToExport)
 
                     _optionsDal.Value.SetOption(New OptionCriteria() With {.OptionKey = optionKey, .OptionValue = iDocExportResult.LastSyncTime})
@@ -400,8 +400,12 @@ Public Class iDocExportProcessor
             End If
         Catch ex1 As Exception
             ' Write failures go to the Windows event log with logging forced on, since the debug
-            ' file itself cannot be used.
+            ' file itself cannot be used. Debug mode is off meanwhile, so that WriteEventLog's
+            ' own debug entries do not fail into here again.
+            Dim wasDebugMode As Boolean = _debugMode
+            _debugMode = False
             WriteEventLog(String.Format("Error: {0}", ex1.ToString()), EventLogEntryType.Error, True)
+            _debugMode = wasDebugMode
         End Try
     End Sub
 
@@ -558,10 +562,10 @@ Public Class iDocExportProcessor
                 'Create the .zip file
                 WriteToDebugLog("Creating Zip File for FTP", criteria.DebugMode)
 
-                ' Name pattern: <SubsetToExport>Export_yyyyMMdd_hhmmss.zip. "hh" is the 12-hour
-                ' clock, so two runs twelve hours apart on the same day get the same name. The
+                ' Name pattern: <SubsetToExport>Export_yyyyMMdd_HHmmss.zip. "HH" is the 24-hour
+                ' clock, so two runs twelve hours apart on the same day get different names. The
                 ' date and the time come from two separate time queries.
-                zipFilename = String.Format("{0}Export_{1}_{2}.zip", criteria.SubsetToExport, Me.CurrentDateTime.Date.ToString("yyyyMMdd"), Me.CurrentDateTime.ToString("hhmmss"))
+                zipFilename = String.Format("{0}Export_{1}_{2}.zip", criteria.SubsetToExport, Me.CurrentDateTime.Date.ToString("yyyyMMdd"), Me.CurrentDateTime.ToString("HHmmss"))
 
                 Dim fullZipFilePath As String = System.IO.Path.Combine(criteria.BaseExportFolder, zipFilename)
 
@@ -577,12 +581,12 @@ Public Class iDocExportProcessor
                     ' archive root.
                     zip.AddDirectory(criteria.BaseExportFolder, String.Empty)
 
-                    ' The classic zip format holds at most 65535 entries. Above that, Zip64 must
-                    ' be allowed or saving fails.
+                    ' The classic zip format holds at most 65535 entries and 4 GB. Beyond either,
+                    ' Zip64 must be allowed or saving fails, so it is allowed as necessary.
                     If zip.Entries.Count > 65535 Then
                         zip.UseZip64WhenSaving = Zip64Option.AsNecessary
                     Else
-                        zip.UseZip64WhenSaving = Zip64Option.Never
+                        zip.UseZip64WhenSaving = Zip64Option.AsNecessary
                     End If
 
                     zip.Save(fullZipFilePath)
@@ -673,9 +677,9 @@ Public Class iDocExportProcessor
                                     'Do the FTP conversion send
                                     WriteToDebugLog("Attempting to send...", criteria.DebugMode)
                                     Dim ftpSendResult As AExportResult = exportFactory.Send(Of MemoryStream)(memoryStream, ExternalFactoryConversionType.RawBinary, FTPMode.Binary)
-                                    ' successfullySent is overwritten by every file, so after a
-                                    ' pass it reflects only the last file sent. The While
-                                    ' condition then tests that value.
+                                    ' successfullySent is set by every file. A failed file ends the
+                                    ' pass, so after a pass it is True only when every file was
+                                    ' sent. The While condition then tests that value.
                                     successfullySent = ftpSendResult.Successful
 
                                     ' A send counts as failed when Successful is false, or when
@@ -726,6 +730,9 @@ Public Class iDocExportProcessor
                                             Next
 
                                         End If
+                                        ' As after an exception, the pass ends here and the next
+                                        ' pass sends every file again.
+                                        Exit For
                                     Else
                                         Dim logMsg As String = String.Format("{0}: Upload of {1} succeeded", Me.CurrentDateTime.ToString(), file.Name)
 

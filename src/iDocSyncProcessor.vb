@@ -108,14 +108,15 @@ Public Class iDocSyncProcessor
             Dim documentsToExportForiDoc As List(Of iDocSync.Document)
 
             Try
-                ' If this fails, documentsToExport stays an empty list and the error set here
-                ' makes every later stage skip.
-                documentsToExport = _iDocSyncDal.Value.GetNewAndChangedDocumentIdsForiDocExport(iDocExportCriteria)
-
-                ' syncDateTime becomes the ExportDateTime attribute in stats.xml.
+                ' Both times are taken before the id query runs, so a document changed while it
+                ' runs is exported again by the next run. syncDateTime becomes the
+                ' ExportDateTime attribute in stats.xml.
                 syncDateTime = CurrentDateTime
 
                 exportResults.LastSyncTime = CurrentDateTime.ToString("M/d/yyyy h:mm:ss tt")
+                ' If this fails, documentsToExport stays an empty list and the error set here
+                ' makes every later stage skip.
+                documentsToExport = _iDocSyncDal.Value.GetNewAndChangedDocumentIdsForiDocExport(iDocExportCriteria)
             Catch ex As Exception
                 exportResults.Errors.Add($"{CurrentDateTime.ToString()}: Unable to export: Encountered an error retrieving document data.")
                 WriteEventLog(ex.ToString(), EventLogEntryType.Error, iDocExportCriteria.EnableLogging)
@@ -515,10 +516,10 @@ Public Class iDocSyncProcessor
             WriteEventLog("Done validating FTP settings: Settings OK", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
             Try
                 WriteEventLog("Creating Zip File for FTP", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
-                ' The name has the form "<subset>Export_yyyyMMdd_hhmmss.zip". hh is the 12-hour
-                ' clock, so a 2:05:09 PM run gives "020509". Date and time come from two separate
+                ' The name has the form "<subset>Export_yyyyMMdd_HHmmss.zip". HH is the 24-hour
+                ' clock, so a 2:05:09 PM run gives "140509". Date and time come from two separate
                 ' clock reads.
-                zipFileName = String.Format("{0}Export_{1}_{2}.zip", iDocExportCriteria.SubsetToExport, (CurrentDateTime.Date.ToString("yyyyMMdd")), CurrentDateTime.ToString("hhmmss"))
+                zipFileName = String.Format("{0}Export_{1}_{2}.zip", iDocExportCriteria.SubsetToExport, (CurrentDateTime.Date.ToString("yyyyMMdd")), CurrentDateTime.ToString("HHmmss"))
                 fileToZipPath = Path.Combine(iDocExportCriteria.BaseExportFolder, zipFileName)
                 Using zipArchive As New ZipFile()
                     ' ArchiveSegmentSize is in millions of bytes. For example, 50 gives segments
@@ -531,13 +532,13 @@ Public Class iDocSyncProcessor
                     ' folder.
                     zipArchive.AddDirectory(iDocExportCriteria.BaseExportFolder, String.Empty)
 
-                    ' The classic zip format records the entry count in 16 bits, so 65535 entries
-                    ' is its ceiling. Zip64 is switched on only when the folder holds more entries
-                    ' than that.
+                    ' The classic zip format records the entry count in 16 bits and sizes in 32
+                    ' bits, so 65535 entries and 4 GB are its ceilings. Zip64 is used as necessary,
+                    ' when the folder holds more entries or bytes than that.
                     If zipArchive.Entries.Count > 65535 Then
                         zipArchive.UseZip64WhenSaving = Zip64Option.AsNecessary
                     Else
-                        zipArchive.UseZip64WhenSaving = Zip64Option.Never
+                        zipArchive.UseZip64WhenSaving = Zip64Option.AsNecessary
                     End If
 
                     ' AddDirectory lists the folder when it is called. The archive saved here into
@@ -579,10 +580,11 @@ Public Class iDocSyncProcessor
                 While Not successfullySent AndAlso retryNumber <= iDocExportCriteria.FTPRetryCount
 
                     WriteEventLog("Attempting to transmit to FTP site. Try: " & retryNumber + 1, EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
-                    ' One attempt sends every file left in the folder. An exception stops the
-                    ' remaining files for that attempt, and the next attempt starts again from the
-                    ' first file. Every exception message is added to the returned list even if a
-                    ' later attempt succeeds. DoExport treats any returned error as a failure.
+                    ' One attempt sends every file left in the folder. An exception or a failed
+                    ' upload stops the remaining files for that attempt, and the next attempt
+                    ' starts again from the first file. Every exception message is added to the
+                    ' returned list even if a later attempt succeeds. DoExport treats any returned
+                    ' error as a failure.
                     Try
                         If retryNumber > 0 Then
                             Threading.Thread.Sleep(TimeSpan.FromMinutes(15))
@@ -673,7 +675,9 @@ Public Class iDocSyncProcessor
                                                 _WriteToCurrentExportLog(responseMessage)
                                             Next
                                         End If
-
+                                        ' As after an exception, the attempt ends here and the next
+                                        ' attempt sends every file again.
+                                        Exit For
                                     Else
                                         responseMessage = $"{CurrentDateTime.ToString()}: Upload of {oFileInfo.Name} succeeded"
                                         WriteEventLog(responseMessage, EventLogEntryType.Information, iDocExportCriteria.EnableLogging)

@@ -95,13 +95,13 @@ Namespace Processors.Tests
         <Fact>
         Public Sub OneEntryIsNestedUnderItsAncestorsWithItsOwnImage()
             Dim shelf = _Entry("Shelf 110")
-            Dim book = _Entry("Book", _Entry("Row", shelf))
+            Dim book = _Entry("Book: 7", _Entry("Row", shelf))
             _Image(book, "book.pdf", {7})
             Dim args As New ExportBookVaultArgs With {.ExportPath = _export, .BookVaultId = book.BookVaultID}
 
             Assert.Equal(1, _processor.GetExportMax(args))
             _processor.ExportBookVault(args)
-            Assert.Equal({CByte(7)}, File.ReadAllBytes(Path.Combine(_export, "book_vault", "Shelf 110", "Row", "Book", "Book.pdf")))
+            Assert.Equal({CByte(7)}, File.ReadAllBytes(Path.Combine(_export, "book_vault", "Shelf 110", "Row", "Book_ 7", "Book_ 7.pdf")))
         End Sub
 
         <Fact>

@@ -267,8 +267,9 @@ Namespace Processors.Tests
         Public Sub OlderClassOffersItsOwnTypesAndRules()
             Dim older As New CustomeFieldsProcessor(_db.ConnectionString)
             Assert.Equal({"Text", "DocumentList", "List", "MultiList", "DateTime", "DateRange"}, older.GetFieldDataTypes(False).Select(Function(t) t.Value))
-            ' Its Text rule lets a length of 0 through.
-            Assert.Empty(older.ValidateCustomField(New CustomField With {.FieldName = "Note", .FieldType = "Text", .MaxLength = 0, .SortOrder = 1}, New List(Of String), New List(Of Integer)))
+            ' A Text field needs a length from 1 to 255.
+            Assert.Equal({"Please enter a value for MaxLength between 1 and 255."},
+                older.ValidateCustomField(New CustomField With {.FieldName = "Note", .FieldType = "Text", .MaxLength = 0, .SortOrder = 1}, New List(Of String), New List(Of Integer)).Select(Function(v) v.Message))
             Assert.Single(older.ValidateCustomField(New CustomField With {.FieldName = "Note", .FieldType = "Text", .SortOrder = 1}, New List(Of String), New List(Of Integer)))
 
             _processor.SaveCustomFieldGroup(New CustomFieldGroup With {.GroupName = "Older", .TabName = "Older tab", .Fields = New List(Of CustomField) From {_Field("B", 1)}}, False)

@@ -94,7 +94,7 @@ Namespace Processors.Tests
 
             Assert.Equal({"Customer is required. Please select a customer.", "Vendor name is required. Please enter a name.", "Vendor code is required. Please enter a code.",
                 "Password is required. Please enter a password.", "Username is required. Please enter a username."},
-                _Messages(_processor.SaveEVendor(New EVendor With {.Password = "", .RetypePassword = ""}, True)))
+                _Messages(_processor.SaveEVendor(New EVendor(), True)))
 
             Dim county As New EVendor With {.VendorName = "County 130", .VendorCode = "ER13CTY", .Username = "er13taken", .Password = "c", .RetypePassword = "c", .CustomerID = 130002, .IsG2GVendor = True}
             Assert.Empty(_processor.SaveEVendor(county, True))

@@ -144,7 +144,7 @@ Namespace Processors.Tests
             Dim town = _Listing("Town", county.HistoricalIndexListingId)
             Dim book = _Listing("Book 9", town.HistoricalIndexListingId)
             _Image(book, 1, "n1.tif", {5})
-            Dim orphan = _Listing("Orphan", 110001)
+            Dim orphan = _Listing("Orphan: 1/2", 110001)
             Dim ticks = 0
             Dim tick As Action(Of Integer) = Sub(value) ticks += 1
             DocuProCommonModule.DocuProEventAggregator.GetEvent(Of HistoricalIndexExportProgressChanged)().Subscribe(tick)
@@ -156,10 +156,10 @@ Namespace Processors.Tests
                 Assert.Equal(0, ticks)
 
                 ' The next export first deletes the earlier one, one progress step per file; a listing whose parent
-                ' row is missing is exported at the top.
+                ' row is missing is exported at the top, its name with invalid characters replaced.
                 _processor.ExportHistoricalIndex(New ExportHistoricalIndexArgs With {.ExportPath = _export, .HistoricalIndexId = orphan.HistoricalIndexListingId})
                 Assert.Equal(1, ticks)
-                Assert.Equal({Path.Combine(_export, "Historical_Index", "Orphan")}, Directory.GetFileSystemEntries(Path.Combine(_export, "Historical_Index")))
+                Assert.Equal({Path.Combine(_export, "Historical_Index", "Orphan_ 1_2")}, Directory.GetFileSystemEntries(Path.Combine(_export, "Historical_Index")))
             Finally
                 DocuProCommonModule.DocuProEventAggregator.GetEvent(Of HistoricalIndexExportProgressChanged)().Unsubscribe(tick)
             End Try

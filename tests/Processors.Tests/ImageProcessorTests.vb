@@ -257,6 +257,11 @@ Namespace Processors.Tests
             End Try
             Assert.Equal(1, progress)
             Assert.Equal(2, _OutputLines("AnnotationRedactionExtract").Length)
+
+            ' The cancel ended that run only: the next run on the same processor takes every file.
+            Dim again = Directory.CreateDirectory(Path.Combine(_folder, "again")).FullName
+            _processor.WriteAnnotationDataToFile(_source, again, AnnotationExtractOutputFormats.PipeDelimited)
+            Assert.Equal(3, File.ReadAllLines(Directory.GetFiles(again, "AnnotationRedactionExtract_2*.txt").Single()).Length)
         End Sub
     End Class
 End Namespace

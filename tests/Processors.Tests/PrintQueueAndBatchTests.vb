@@ -99,7 +99,7 @@ Namespace Processors.Tests
             _db = db
         End Sub
 
-        Private Function _Batch(ByRef returned As DocumentEntity, ByRef validated As DocumentEntity) As ReturnValidationBatchEntity
+        Private Function _Batch(ByRef returned As DocumentEntity, ByRef validated As DocumentEntity, Optional returnType As String = "Return", Optional validateType As String = "Validate") As ReturnValidationBatchEntity
             returned = New DocumentEntity With {.DocumentNumber = "2024-" & Guid.NewGuid().ToString("N").Substring(0, 5), .DateRecorded = New Date(2024, 2, 1), .DateReturned = New Date(2024, 3, 5)}
             validated = New DocumentEntity With {.DocumentNumber = "2024-" & Guid.NewGuid().ToString("N").Substring(0, 5), .ValidatedDate = New Date(2024, 3, 5)}
             _db.Insert(returned, validated)
@@ -107,8 +107,8 @@ Namespace Processors.Tests
                        New DocumentInstrumentEntity With {.DocumentId = validated.DocumentId, .InstrumentId = 80040, .IsPrimary = True})
             Dim batch As New ReturnValidationBatchEntity With {.BatchDate = Date.Today, .Description = "Batch " & returned.DocumentNumber,
                 .NewReturnDate = New Date(2024, 3, 5), .NewValidationDate = New Date(2024, 3, 6), .BatchDocuments = New List(Of ReturnValidationBatchDocumentEntity) From {
-                    New ReturnValidationBatchDocumentEntity With {.DocumentId = returned.DocumentId, .Type = "Return", .OriginalReturnDate = New Date(2024, 1, 9)},
-                    New ReturnValidationBatchDocumentEntity With {.DocumentId = validated.DocumentId, .Type = "Validate"}}}
+                    New ReturnValidationBatchDocumentEntity With {.DocumentId = returned.DocumentId, .Type = returnType, .OriginalReturnDate = New Date(2024, 1, 9)},
+                    New ReturnValidationBatchDocumentEntity With {.DocumentId = validated.DocumentId, .Type = validateType}}}
             Call New ReturnAndValidationBatchesProcessor(_db.ConnectionString).SaveBatchEntity(batch)
             Return batch
         End Function
@@ -167,6 +167,22 @@ Namespace Processors.Tests
                 Assert.Contains($"Return reversed through Return & Validation Reversal Tool. Returned date changed from {New Date(2024, 3, 5)} to {New Date(2024, 1, 9)}.", details)
                 Assert.Contains($"Validation reversed through Return & Validation Reversal Tool. Validation date changed from {New Date(2024, 3, 5)} to NULL.", details)
                 Assert.False(context.Set(Of ReturnValidationBatchEntity)().Any(Function(b) b.BatchId = batch.BatchId))
+            End Using
+        End Sub
+
+        <Fact>
+        Public Sub TypesInAnotherCaseArePreviewedAndReversed()
+            Dim returned As DocumentEntity = Nothing, validated As DocumentEntity = Nothing
+            Dim batch = _Batch(returned, validated, "RETURN", "validate")
+            Dim processor As New ReturnAndValidationBatchesProcessor(_db.ConnectionString)
+            Dim preview = processor.GetBatchForPreview(New ReturnValidateBatchReversalPreviewArgs With {.BatchId = batch.BatchId})
+            Assert.Equal({New Date(2024, 3, 5), New Date(2024, 3, 6)}, preview.Select(Function(p) p.NewDate.Value))
+
+            Dim response = processor.ReverseBatch(New ReverseBatchArgs With {.BatchId = batch.BatchId, .ReverseReturns = True, .ReverseValidations = True, .UserID = 80053, .Workstation = "WS8"})
+            Assert.Equal({1, 1}, {response.ReturnsReversed, response.ValidationsReversed})
+            Using context As New DocuProDB(_db.ConnectionString)
+                Assert.Equal(New Date(2024, 1, 9), context.Documents.Find(returned.DocumentId).DateReturned.Value)
+                Assert.Null(context.Documents.Find(validated.DocumentId).ValidatedDate)
             End Using
         End Sub
 

@@ -136,14 +136,18 @@ Namespace Processors.Tests
         End Sub
 
         <Fact>
-        Public Sub ARemovedListingImageGetsEmptyImageArgs()
+        Public Sub ARemovedListingImageGetsEmptyImageArgsAndAMissingListingItsId()
             _WithOwnDatabase(
                 Sub(connectionString, folder)
                     _db.InsertInto(connectionString, New HistoricalIndexRecordSyncQueueEntity With {
-                        .HistoricalIndexListingID = 155101, .HistoricalIndexImageID = 155102, .TypeID = 4, .ActionID = 3, .DateTimeStamp = Date.Now})
-                    Dim payload = New RecordSyncQueueProcessor(connectionString).GetHistoricalIndexSyncQueueProcessArgs("CK2", False).Single()
+                        .HistoricalIndexListingID = 155101, .HistoricalIndexImageID = 155102, .TypeID = 4, .ActionID = 3, .DateTimeStamp = Date.Now},
+                        New HistoricalIndexRecordSyncQueueEntity With {.HistoricalIndexListingID = 155103, .TypeID = 3, .ActionID = 3, .DateTimeStamp = Date.Now})
+                    Dim payloads = New RecordSyncQueueProcessor(connectionString).GetHistoricalIndexSyncQueueProcessArgs("CK2", False)
+                    Dim payload = payloads.Single(Function(p) p.SyncQueueRecord.TypeID = 4)
                     Assert.NotNull(payload.ImageArgs)
                     Assert.Null(payload.ImageArgs.Image)
+                    ' The removed listing's row is gone: the removal carries its id alone.
+                    Assert.Equal(155103, payloads.Single(Function(p) p.SyncQueueRecord.TypeID = 3).ListingArgs.HistoricalIndex.DocumentProListingId)
                 End Sub)
         End Sub
 

@@ -39,7 +39,7 @@ Namespace Processors.Tests
         Public Sub NamesPageRangesAndStrings()
             Assert.Equal("Q", _processor.GetMiddleNameFromFullNameString("Doe, John Q", NameFormats.LastNameFirstNameMiddleNameSuffix))
             ' Unlike UtilitiesProcessor, the display text keeps the space after the dropped comma.
-            Assert.Equal(" 1-3, 5", _processor.ParsePrintRangeStringIntoPagesToPrint("1-3,5", 10).DisplayString)
+            Assert.Equal("1-3, 5", _processor.ParsePrintRangeStringIntoPagesToPrint("1-3,5", 10).DisplayString)
             Assert.Equal({4, 5}, _processor.InterpretPageRange("4-9", 5))
             Assert.Equal({1, 2, 5, 6, 7, 8}, _processor.InterpretPageRange("5-8,-2", 10))
             Assert.Equal("900150983cd24fb0d6963f7d28e17f72", _processor.Hash("abc"))

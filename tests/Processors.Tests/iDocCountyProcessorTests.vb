@@ -64,13 +64,16 @@ Namespace Processors.Tests
                     File.WriteAllText(Path.Combine(folder, "b12", name), name)
                     _processor.InsertImage(New ImageEntity With {.DocumentId = doc.DocumentId, .RelativePath = "b12", .Filename = name, .PageNumber = CInt(name(1).ToString())})
                 Next
-                ' p2 comes with another page, p3 does not come, P4 comes as p4 (names match case-sensitively).
+                File.WriteAllText(Path.Combine(folder, "b12", "p5.tif"), "p5.tif")
+                _processor.InsertImage(New ImageEntity With {.DocumentId = doc.DocumentId, .RelativePath = "b12", .Filename = "p5.tif"})
+                ' p2 comes with another page, p3 does not come, P4 comes as p4 (names match case-sensitively), p5 has
+                ' no stored page.
                 doc.DocumentNumber = "IDC-10A"
                 Dim response = _processor.UpdateDocument(doc, New List(Of DocumentImage) From {
                     New DocumentImage With {.Filename = "p1.tif", .Page = 1}, New DocumentImage With {.Filename = "p2.tif", .Page = 5},
-                    New DocumentImage With {.Filename = "p4.tif", .Page = 4}}, folder)
+                    New DocumentImage With {.Filename = "p4.tif", .Page = 4}, New DocumentImage With {.Filename = "p5.tif", .Page = 5}}, folder)
 
-                Assert.Equal(3, response.ImagesRemoved)
+                Assert.Equal(4, response.ImagesRemoved)
                 Assert.Null(response.ErrorMessage)
                 Assert.Equal({"p1.tif"}, _processor.GetDocumentImages(doc.DocumentId).Select(Function(i) i.Filename))
                 Assert.Equal({"p1.tif"}, Directory.GetFiles(Path.Combine(folder, "b12")).Select(Function(f) Path.GetFileName(f)))

@@ -289,6 +289,20 @@ Namespace Processors.Tests
             Dim log = File.ReadAllText(Path.Combine(LogFolder, "DebugLog.txt"))
             Assert.DoesNotContain("iDoc 140 quiet " & _since.Ticks, log)
             Assert.Contains(": iDoc 140 loud " & _since.Ticks, log)
+
+            ' A debug log that cannot be written (here a folder stands in its place) does not stop an export.
+            Dim logFile = Path.Combine(LogFolder, "DebugLog.txt")
+            File.Delete(logFile)
+            Directory.CreateDirectory(logFile)
+            Try
+                Dim criteria = NewCriteria()
+                criteria.DebugMode = True
+                AddDocument("S140-D")
+                Assert.Empty(processor.DoExport(criteria).Errors)
+                Assert.True(File.Exists(OutFile("S140-D.xml")))
+            Finally
+                Directory.Delete(logFile)
+            End Try
         End Sub
 
         <Fact>
