@@ -583,11 +583,7 @@ Public Class iDocExportProcessor
 
                     ' The classic zip format holds at most 65535 entries and 4 GB. Beyond either,
                     ' Zip64 must be allowed or saving fails, so it is allowed as necessary.
-                    If zip.Entries.Count > 65535 Then
-                        zip.UseZip64WhenSaving = Zip64Option.AsNecessary
-                    Else
-                        zip.UseZip64WhenSaving = Zip64Option.AsNecessary
-                    End If
+                    zip.UseZip64WhenSaving = Zip64Option.AsNecessary
 
                     zip.Save(fullZipFilePath)
                 End Using

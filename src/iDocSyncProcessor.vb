@@ -535,11 +535,7 @@ Public Class iDocSyncProcessor
                     ' The classic zip format records the entry count in 16 bits and sizes in 32
                     ' bits, so 65535 entries and 4 GB are its ceilings. Zip64 is used as necessary,
                     ' when the folder holds more entries or bytes than that.
-                    If zipArchive.Entries.Count > 65535 Then
-                        zipArchive.UseZip64WhenSaving = Zip64Option.AsNecessary
-                    Else
-                        zipArchive.UseZip64WhenSaving = Zip64Option.AsNecessary
-                    End If
+                    zipArchive.UseZip64WhenSaving = Zip64Option.AsNecessary
 
                     ' AddDirectory lists the folder when it is called. The archive saved here into
                     ' that same folder is therefore not one of its own entries.
