@@ -96,6 +96,8 @@ Public Class ReturnAndValidationBatchesProcessor
     ''' </summary>
     Public Function ReverseBatch(args As ReverseBatchArgs) As ReturnAndValidateReversalResponse
         Dim response As New ReturnAndValidateReversalResponse
+        ' A cancel of an earlier run does not carry over to this one.
+        _isCancelling = False
 
         Try
             Dim batchEntity As ReturnValidationBatchEntity = _returnAndValidationBatchesDal.GetBatchEntityWithDocuments(args.BatchId)

@@ -201,6 +201,10 @@ Namespace Processors.Tests
                 DocuProEventAggregator.GetEvent(Of ReverseReturnAndValidateBackgroundWorkerReportedProgress).Unsubscribe(cancel)
             End Try
             Assert.Equal({"Validate"}, _BatchDocumentTypes(batch.BatchId))
+
+            ' The cancel ended that run only: the same processor then reverses the rest.
+            Dim rest = processor.ReverseBatch(New ReverseBatchArgs With {.BatchId = batch.BatchId, .ReverseValidations = True, .UserID = 80051})
+            Assert.Equal({False, True}, {rest.WasCancelled, rest.ValidationsReversed = 1})
         End Sub
 
         <Fact>
