@@ -14,8 +14,8 @@ Imports DocuProDataAccess.DAL
 Namespace Processors
 ''' <summary>
 ''' Lists, previews and reverses return and validation batches. Each instance listens for the
-''' reversal cancel event from construction until ReverseBatch finishes. Once the cancel flag is
-''' set, it stays set for the life of the instance.
+''' reversal cancel event from construction until ReverseBatch finishes. A cancel heard before or
+''' during a run stops that run, and the flag is cleared when the run ends.
 ''' </summary>
 Public Class ReturnAndValidationBatchesProcessor
 
@@ -96,8 +96,6 @@ Public Class ReturnAndValidationBatchesProcessor
     ''' </summary>
     Public Function ReverseBatch(args As ReverseBatchArgs) As ReturnAndValidateReversalResponse
         Dim response As New ReturnAndValidateReversalResponse
-        ' A cancel of an earlier run does not carry over to this one.
-        _isCancelling = False
 
         Try
             Dim batchEntity As ReturnValidationBatchEntity = _returnAndValidationBatchesDal.GetBatchEntityWithDocuments(args.BatchId)
@@ -203,6 +201,8 @@ Public Class ReturnAndValidationBatchesProcessor
             ' throw an exception or do anything, so that unsubscribing for this event when removing the batch
             ' after a cancellation is not an issue.
             DocuProEventAggregator.GetEvent(Of ReturnAndValidateReversalBackgroundWorkerCancelled).Unsubscribe(AddressOf _ReversalProcessCancelled)
+            ' A cancel of this run does not carry over to a later run of the same instance.
+            _isCancelling = False
         End Try
 
         Return response

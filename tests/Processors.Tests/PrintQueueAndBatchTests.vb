@@ -190,6 +190,14 @@ Namespace Processors.Tests
         Public Sub CancelMidwayKeepsTheBatch()
             Dim returned As DocumentEntity = Nothing, validated As DocumentEntity = Nothing
             Dim batch = _Batch(returned, validated)
+
+            ' A cancel heard after the processor is made and before its run starts stops that run.
+            Dim early As New ReturnAndValidationBatchesProcessor(_db.ConnectionString)
+            DocuProEventAggregator.GetEvent(Of ReturnAndValidateReversalBackgroundWorkerCancelled).Publish(True)
+            Dim stopped = early.ReverseBatch(New ReverseBatchArgs With {.BatchId = batch.BatchId, .ReverseReturns = True, .ReverseValidations = True, .UserID = 80051})
+            Assert.Equal({True, False}, {stopped.WasCancelled, stopped.ReturnsReversed + stopped.ValidationsReversed > 0})
+            Assert.Equal({"Return", "Validate"}, _BatchDocumentTypes(batch.BatchId).OrderBy(Function(t) t))
+
             Dim processor As New ReturnAndValidationBatchesProcessor(_db.ConnectionString)
             Dim cancel As Action(Of Integer) = Sub(p) DocuProEventAggregator.GetEvent(Of ReturnAndValidateReversalBackgroundWorkerCancelled).Publish(True)
             DocuProEventAggregator.GetEvent(Of ReverseReturnAndValidateBackgroundWorkerReportedProgress).Subscribe(cancel)
