@@ -185,7 +185,7 @@ Public Class ImageProcessor
         ' list apart from another's.
         Dim textDatafileName As String = String.Format("AnnotationRedactionExtract_{0}.txt", Now.ToString("yyyy-MM-dd_HH-mm-ss", CultureInfo.InvariantCulture))
         Dim failedImagesFileName As String = String.Format("AnnotationRedactionExtract_FailedImages_{0}.txt", Now.ToString("yyyy-MM-dd_HH-mm-ss", CultureInfo.InvariantCulture))
-        Dim wangFilePath As String = String.Format("AnnotationRedactionExtract_ImagesWithWangTags_{0}.txt", Now.ToString("yyyy-MM-dd_HH-mm-ss", CultureInfo.InvariantCulture))
+        Dim wangFileName As String = String.Format("AnnotationRedactionExtract_ImagesWithWangTags_{0}.txt", Now.ToString("yyyy-MM-dd_HH-mm-ss", CultureInfo.InvariantCulture))
 
         Try
             Using writer = New StreamWriter(Path.Combine(outputFilePath, textDatafileName), False)
@@ -216,24 +216,24 @@ Public Class ImageProcessor
                             ' layer index matches frame index. The burn loop depends on this when
                             ' it reads originalTiffLayers(i) for frame i.
                             For i As Integer = 0 To frameCount - 1
-                                Dim tag As TiffTag = originalTiffFile.Images(i).Tags.LookupTag(TiffTagID.XMP)
-                                Dim oldTag As TiffTag = originalTiffFile.Images(i).Tags.LookupTag(TiffTagID.WangAnnotation)
+                                Dim xmpTag As TiffTag = originalTiffFile.Images(i).Tags.LookupTag(TiffTagID.XMP)
+                                Dim wangTag As TiffTag = originalTiffFile.Images(i).Tags.LookupTag(TiffTagID.WangAnnotation)
                                 ' XMP data wins over a Wang tag on the same frame. Each frame read
                                 ' from a Wang tag appends the file path again, so one file can be
                                 ' listed several times.
-                                If tag IsNot Nothing Then
+                                If xmpTag IsNot Nothing Then
                                     Dim layer = New LayerAnnotation()
                                     annotationViewer.Annotations.Layers.Add(layer)
                                     annotationViewer.Annotations.CurrentLayer = layer
-                                    annotationViewer.Annotations.Load(tag.Data, layer, AnnotationDataFormat.Xmp)
-                                ElseIf oldTag IsNot Nothing Then
+                                    annotationViewer.Annotations.Load(xmpTag.Data, layer, AnnotationDataFormat.Xmp)
+                                ElseIf wangTag IsNot Nothing Then
                                     Dim layer = New LayerAnnotation()
                                     annotationViewer.Annotations.Layers.Add(layer)
                                     annotationViewer.Annotations.CurrentLayer = layer
-                                    annotationViewer.Annotations.Load(oldTag.Data, layer, AnnotationDataFormat.Wang)
-                                    Using writerAppender = New StreamWriter(Path.Combine(outputFilePath, wangFilePath), True)
+                                    annotationViewer.Annotations.Load(wangTag.Data, layer, AnnotationDataFormat.Wang)
+                                    Using wangWriter = New StreamWriter(Path.Combine(outputFilePath, wangFileName), True)
 
-                                        writerAppender.WriteLine(String.Format("{0}", tiffFile.FullName))
+                                        wangWriter.WriteLine(tiffFile.FullName)
                                     End Using
                                 Else
                                     Dim layer = New LayerAnnotation()
@@ -241,9 +241,9 @@ Public Class ImageProcessor
                                 End If
                             Next
                             ' Page numbers written to the extract are 1-based.
-                            Dim i1 As Integer = 0
+                            Dim pageNumber As Integer = 0
                             For Each viewerLayer As LayerAnnotation In annotationViewer.Annotations.Layers
-                                i1 += 1
+                                pageNumber += 1
 
                                 Dim originalTiffLayer As New LayerAnnotation()
                                 For Each annotation As AnnotationUI In viewerLayer.Items
@@ -274,7 +274,7 @@ Public Class ImageProcessor
                                         line.CreationDate = annotation.CreationTime.Date.ToString("MM/dd/yy", DateTimeFormatInfo.InvariantInfo)
                                         line.CreationTime = annotation.CreationTime.TimeOfDay.ToString()
 
-                                        line.Page = i1
+                                        line.Page = pageNumber
                                         writer.WriteLine(line.ToString(outputFormat))
                                     End If
                                 Next
@@ -290,23 +290,23 @@ Public Class ImageProcessor
                             Dim imageDecoder = New TiffDecoder()
                             Using tiffStream = File.OpenRead(tiffFile.FullName)
                                 Dim frameCount = imageDecoder.GetFrameCount(tiffStream)
-                                Dim pdfFileName As String
+                                Dim burnedFileName As String
                                 If Not String.IsNullOrWhiteSpace(burnedFilePath) Then
                                     ' The burned copy keeps the source file name with .IXROLIA
                                     ' appended. It is written to burnedFilePath when one is given,
                                     ' otherwise beside the source.
-                                    pdfFileName = Path.Combine(burnedFilePath, tiffFile.Name & ".IXROLIA")
+                                    burnedFileName = Path.Combine(burnedFilePath, tiffFile.Name & ".IXROLIA")
                                 Else
-                                    pdfFileName = String.Format("{0}{1}", tiffFile.FullName, ".IXROLIA")
+                                    burnedFileName = String.Format("{0}{1}", tiffFile.FullName, ".IXROLIA")
                                 End If
                                 Dim fileNameCounter = 0
-                                Dim outputFileName As String = pdfFileName
+                                Dim outputFileName As String = burnedFileName
                                 While File.Exists(outputFileName)
                                     fileNameCounter += 1
                                     ' A name clash inserts a counter before the first ".TIF",
                                     ' matched case-insensitively. For example, page.tif.IXROLIA
                                     ' becomes page(1).tif.IXROLIA, then page(2).tif.IXROLIA.
-                                    outputFileName = pdfFileName.Insert(pdfFileName.IndexOf(".TIF", StringComparison.OrdinalIgnoreCase), String.Format("({0})", fileNameCounter))
+                                    outputFileName = burnedFileName.Insert(burnedFileName.IndexOf(".TIF", StringComparison.OrdinalIgnoreCase), String.Format("({0})", fileNameCounter))
                                 End While
                                 Using burnAnnotationViewer = New AnnotateViewer() With {.MultipageAnnotateMode = True}
                                     burnAnnotationViewer.Images.Clear()
@@ -340,8 +340,8 @@ Public Class ImageProcessor
                     Catch ex As Exception
                         ' A failure in one file is appended to the failure list with its message,
                         ' and the loop moves on to the next file.
-                        Using writer2 = New StreamWriter(Path.Combine(outputFilePath, failedImagesFileName), True)
-                            writer2.WriteLine("{0}|{1}", tiffFile.FullName, ex.Message)
+                        Using failureWriter = New StreamWriter(Path.Combine(outputFilePath, failedImagesFileName), True)
+                            failureWriter.WriteLine("{0}|{1}", tiffFile.FullName, ex.Message)
                         End Using
                     Finally
                         ' Progress is published once per file, whether it succeeded or failed.
@@ -351,7 +351,7 @@ Public Class ImageProcessor
 
                 Next
             End Using
-        Catch generatedExceptionName As Exception
+        Catch ex As Exception
             ' Throw keeps the original stack trace, and the Finally block still unsubscribes.
             Throw
         Finally
