@@ -49,27 +49,25 @@ Public Class ReturnAndValidationBatchesProcessor
     Public Function GetBatchForPreview(args As ReturnValidateBatchReversalPreviewArgs) As List(Of ReturnAndValidatePreviewListingEntity)
         Dim batchInfo As ReturnAndValidationBatchInformation = _returnAndValidationBatchesDal.GetBatchInformation(args.BatchId)
         Dim documents As List(Of ReturnValidationBatchDocumentEntity) = _returnAndValidationBatchesDal.GetBatchDocumentsForPreview(args)
-        Dim batchDocuments As List(Of ReturnAndValidatePreviewListingEntity) = documents.Select(Function(doc) New ReturnAndValidatePreviewListingEntity With {
-                                                                                                   .DocumentNumber = _documentDal.GetDocumentNumberForDocumentID(doc.DocumentId),
-                                                                                                   .PaddedDocumentNumber = _documentDal.GetDocumentNumberForDocumentID(doc.DocumentId).PadLeft(20, "0"c),
-                                                                                                   .NewDate = If(String.Equals(doc.Type, "Return", StringComparison.OrdinalIgnoreCase),
-                                                                                                                 batchInfo.NewReturnDate,
-                                                                                                                 If(String.Equals(doc.Type, "Validate", StringComparison.OrdinalIgnoreCase),
-                                                                                                                    batchInfo.NewValidationDate,
-                                                                                                                    Nothing)),
-                                                                                                   .OriginalDate = If(String.Equals(doc.Type, "Return", StringComparison.OrdinalIgnoreCase),
-                                                                                                                      doc.OriginalReturnDate,
-                                                                                                                      If(String.Equals(doc.Type, "Validate", StringComparison.OrdinalIgnoreCase),
-                                                                                                                         doc.OriginalValidationDate,
-                                                                                                                         Nothing)),
-                                                                                                   .RecordDate = _documentDal.GetDocumentEntity(doc.DocumentId, False).DateRecorded,
-                                                                                                   .Volcert = _documentDal.GetPrimaryDocumentInstrumentEntity(doc.DocumentId, False).VolCert,
-                                                                                                   .Book = _documentDal.GetPrimaryDocumentInstrumentEntity(doc.DocumentId, False).Book,
-                                                                                                   .Page = _documentDal.GetPrimaryDocumentInstrumentEntity(doc.DocumentId, False).Page,
-                                                                                                   .Type = doc.Type
-                                                                                               }).ToList()
-
-        Return batchDocuments
+        Return documents.Select(Function(doc) New ReturnAndValidatePreviewListingEntity With {
+                                  .DocumentNumber = _documentDal.GetDocumentNumberForDocumentID(doc.DocumentId),
+                                  .PaddedDocumentNumber = _documentDal.GetDocumentNumberForDocumentID(doc.DocumentId).PadLeft(20, "0"c),
+                                  .NewDate = If(String.Equals(doc.Type, "Return", StringComparison.OrdinalIgnoreCase),
+                                                batchInfo.NewReturnDate,
+                                                If(String.Equals(doc.Type, "Validate", StringComparison.OrdinalIgnoreCase),
+                                                   batchInfo.NewValidationDate,
+                                                   Nothing)),
+                                  .OriginalDate = If(String.Equals(doc.Type, "Return", StringComparison.OrdinalIgnoreCase),
+                                                     doc.OriginalReturnDate,
+                                                     If(String.Equals(doc.Type, "Validate", StringComparison.OrdinalIgnoreCase),
+                                                        doc.OriginalValidationDate,
+                                                        Nothing)),
+                                  .RecordDate = _documentDal.GetDocumentEntity(doc.DocumentId, False).DateRecorded,
+                                  .Volcert = _documentDal.GetPrimaryDocumentInstrumentEntity(doc.DocumentId, False).VolCert,
+                                  .Book = _documentDal.GetPrimaryDocumentInstrumentEntity(doc.DocumentId, False).Book,
+                                  .Page = _documentDal.GetPrimaryDocumentInstrumentEntity(doc.DocumentId, False).Page,
+                                  .Type = doc.Type
+                              }).ToList()
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.PassThrough)>
@@ -127,12 +125,12 @@ Public Class ReturnAndValidationBatchesProcessor
                     Dim docEntityDateReturned = If(docEntity IsNot Nothing, If(docEntity.DateReturned.HasValue, docEntity.DateReturned.Value.ToString(), "NULL"), "Unknown")
                     Dim returnDocDateReturned = If(returnDocument.OriginalReturnDate.HasValue, returnDocument.OriginalReturnDate.Value.ToString(), "NULL")
 
-                    returnEventLogEntity.EntryDateTime = CDate(Now)
-                    returnEventLogEntity.EventDateTime = CDate(Now)
+                    returnEventLogEntity.EntryDateTime = Now
+                    returnEventLogEntity.EventDateTime = Now
                     returnEventLogEntity.ItemId = returnDocument.DocumentId
-                    returnEventLogEntity.ItemType = 2
+                    returnEventLogEntity.ItemType = EventItemTypes.Document
                     returnEventLogEntity.UserId = CInt(args.UserID)
-                    returnEventLogEntity.Workstation = CStr(args.Workstation)
+                    returnEventLogEntity.Workstation = args.Workstation
                     returnEventLogEntity.Title = "Modified"
                     returnEventLogEntity.Details = $"Return reversed through Return & Validation Reversal Tool. Returned date changed from {docEntityDateReturned} to {returnDocDateReturned}."
 
@@ -168,12 +166,12 @@ Public Class ReturnAndValidationBatchesProcessor
                         Dim docEntityValidatedDate = If(docEntity IsNot Nothing, If(docEntity.ValidatedDate.HasValue, docEntity.ValidatedDate.Value.ToString(), "NULL"), "Unknown")
                         Dim validateDocValidatedDate = If(validateDocument.OriginalValidationDate.HasValue, validateDocument.OriginalValidationDate.Value.ToString(), "NULL")
 
-                        validateEventLogEntity.EntryDateTime = CDate(Now)
-                        validateEventLogEntity.EventDateTime = CDate(Now)
+                        validateEventLogEntity.EntryDateTime = Now
+                        validateEventLogEntity.EventDateTime = Now
                         validateEventLogEntity.ItemId = validateDocument.DocumentId
-                        validateEventLogEntity.ItemType = 2
+                        validateEventLogEntity.ItemType = EventItemTypes.Document
                         validateEventLogEntity.UserId = CInt(args.UserID)
-                        validateEventLogEntity.Workstation = CStr(args.Workstation)
+                        validateEventLogEntity.Workstation = args.Workstation
                         validateEventLogEntity.Title = "Modified"
                         validateEventLogEntity.Details = $"Validation reversed through Return & Validation Reversal Tool. Validation date changed from {docEntityValidatedDate} to {validateDocValidatedDate}."
 
