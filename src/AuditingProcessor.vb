@@ -35,7 +35,7 @@ Public Class AuditingProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.BROKEN_IO)>
     Public Sub ArchiveRecords(startDate As String, stopDate As DateTime, auditStorageFilePath As String, databaseName As String)
-        Dim absoluteStopDate = _auditingDal.Value.GetAuditingResponse(stopDate, databaseName)
+        Dim auditingResponse = _auditingDal.Value.GetAuditingResponse(stopDate, databaseName)
 
         If (Not Directory.Exists(auditStorageFilePath)) Then
             Directory.CreateDirectory(auditStorageFilePath)
@@ -43,7 +43,7 @@ Public Class AuditingProcessor
 
         ' The response returned for stopDate becomes the archive content, written before any
         ' deletion.
-        Dim xml = absoluteStopDate.ToXml()
+        Dim xml = auditingResponse.ToXml()
         Dim pathAndFile = Path.Combine(auditStorageFilePath,
                                        $"DPAuditingArchive_{startDate}_{stopDate.ToString("yyyyMMdd")}.xml")
         ' A leftover XML file with the same name is overwritten.
