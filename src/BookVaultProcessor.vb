@@ -104,7 +104,6 @@ Namespace Processors
             ' is under A. Empty for top-level entries. Every exported folder goes beneath this
             ' path.
             Dim parentPath = If(bookVaultEntities.Any AndAlso bookVaultEntities(0).ParentID.HasValue, _GetBookVaultParentPath(bookVaultEntities(0).ParentID.Value), String.Empty)
-            Dim exportPath = parentPath
             ' The caller's args.ExportPath is changed in place. A second call with the same args
             ' nests another book_vault folder.
             args.ExportPath = System.IO.Path.Combine(args.ExportPath, "book_vault")
@@ -133,10 +132,10 @@ Namespace Processors
                 If directoryEntries.Any() Then
                     ' For an entry with children, characters invalid in Windows names are replaced
                     ' by "_".
-                    directoryPath = System.IO.Path.Combine(args.ExportPath, exportPath, vaultEntity.Name.ReplaceInvalidWindowsCharacters("_"))
+                    directoryPath = System.IO.Path.Combine(args.ExportPath, parentPath, vaultEntity.Name.ReplaceInvalidWindowsCharacters("_"))
                     System.IO.Directory.CreateDirectory(directoryPath)
                 Else
-                    directoryPath = System.IO.Path.Combine(args.ExportPath, exportPath, vaultEntity.Name.ReplaceInvalidWindowsCharacters("_"))
+                    directoryPath = System.IO.Path.Combine(args.ExportPath, parentPath, vaultEntity.Name.ReplaceInvalidWindowsCharacters("_"))
                     If Not System.IO.Directory.Exists(directoryPath) Then System.IO.Directory.CreateDirectory(directoryPath)
                 End If
 
@@ -147,14 +146,14 @@ Namespace Processors
 
             If args.CreateZip Then
                 Using zipFile As New ZipFile
-                    Dim zipFilePath As String = String.Format("BookVaultExport_{0}.zip", Now.ToString("yyyyMMdd"))
+                    Dim zipFileName As String = String.Format("BookVaultExport_{0}.zip", Now.ToString("yyyyMMdd"))
 
                     ' Names of .zip files already in the export root. They are removed from the
                     ' archive after the folder is added.
                     Dim filesToRemove = di.GetFiles().Where(Function(fileInfo) fileInfo.Extension.Equals(".zip", StringComparison.OrdinalIgnoreCase)).Select(Function(fileInfo) fileInfo.Name).ToList()
                     zipFile.AddDirectory(args.ExportPath, "book_vault")
                     zipFile.RemoveEntries(filesToRemove)
-                    zipFile.Save(Path.Combine(args.ExportPath, zipFilePath))
+                    zipFile.Save(Path.Combine(args.ExportPath, zipFileName))
 
                     ' Once the archive is saved, the exported folders and root .tif files are
                     ' deleted, leaving the zip in the export root.
@@ -243,9 +242,6 @@ Namespace Processors
             Dim path As String = String.Empty
             Dim pId As Integer? = parentId
 
-
-#Region "BookVaultParent"
-
             While pId.HasValue
                 Dim bookVaultEntity = _bookVaultDal.Value.GetBookVaultEntity(pId.Value)
                 If bookVaultEntity Is Nothing Then
@@ -255,7 +251,6 @@ Namespace Processors
                     path = System.IO.Path.Combine(bookVaultEntity.Name.ReplaceInvalidWindowsCharacters("_"), path)
                 End If
             End While
-#End Region
 
             Return path
         End Function
@@ -366,15 +361,15 @@ Namespace Processors
 
         <Attributes.ExcludeFromCodeCoverageAttribute(ExcludeFromCodeCoverageReasons.PoorlyMaintainable)>
         Private Sub CleanAllFilesInDirectory(DirectoryToClean As DirectoryInfo)
-            Dim filePaths As FileInfo()
+            Dim files As FileInfo()
 
-            filePaths = DirectoryToClean.GetFiles()
+            files = DirectoryToClean.GetFiles()
 
-            For Each filePath As FileInfo In filePaths
+            For Each file As FileInfo In files
 
                 ' FileInfo.Delete throws on read-only files, so the flag is cleared first.
-                filePath.IsReadOnly = False
-                filePath.Delete()
+                file.IsReadOnly = False
+                file.Delete()
 
                 ' Adds 50 ms per file, so clearing 200 files takes at least 10 seconds.
                 Threading.Thread.Sleep(50)
