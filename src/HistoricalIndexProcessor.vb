@@ -178,7 +178,7 @@ Public Class HistoricalIndexProcessor
         Next
 
         If args.CreateZip Then
-            Using ziper As New ZipFile
+            Using zipFile As New ZipFile
                 ' The archive name carries the current date as year, month and day digits, so a
                 ' second export on the same day uses the same name.
                 Dim zippedFileName As String = $"HistoricalIndexExport_{Now.ToString("yyyyMMdd")}.zip"
@@ -186,9 +186,9 @@ Public Class HistoricalIndexProcessor
                 ' excluded from it.
                 Dim unwantedFiles As List(Of String) = beginDir.GetFiles().Where(Function(fileInfo) fileInfo.Extension.Equals(".zip", StringComparison.OrdinalIgnoreCase)).Select(Function(fileInfo) fileInfo.Name).ToList()
 
-                ziper.AddDirectory(args.ExportPath, "Historical_Index")
-                ziper.RemoveEntries(unwantedFiles)
-                ziper.Save(Path.Combine(args.ExportPath, zippedFileName))
+                zipFile.AddDirectory(args.ExportPath, "Historical_Index")
+                zipFile.RemoveEntries(unwantedFiles)
+                zipFile.Save(Path.Combine(args.ExportPath, zippedFileName))
 
                 ' After zipping, the copied folders and top-level images are deleted, leaving only
                 ' the archive in the export folder.
@@ -219,7 +219,7 @@ Public Class HistoricalIndexProcessor
             ' Names are built from the listing id and the page padded to four digits. For example,
             ' listing 42, page 7 becomes "Temp42-0007.tif" here and "42-0007.tif" in the second
             ' pass.
-            Dim tempFileName As String = $"Temp{historicalIndexListingId}-{img.PageNumber.ToString().PadLeft("4", "0")}{fileInfo.Extension}"
+            Dim tempFileName As String = $"Temp{historicalIndexListingId}-{img.PageNumber.ToString().PadLeft(4, "0"c)}{fileInfo.Extension}"
             File.Move(fileInfo.FullName, Path.Combine(resourcePath, IMAGE_DIRECTORY, img.RelativePath, tempFileName))
             img.FileName = tempFileName
 
@@ -230,9 +230,9 @@ Public Class HistoricalIndexProcessor
 
         For Each img As HistoricalIndexImageEntity In images
             Dim fileInfo As FileInfo = New FileInfo(Path.Combine(resourcePath, IMAGE_DIRECTORY, img.RelativePath, img.FileName))
-            Dim originalFileName As String = $"{historicalIndexListingId}-{img.PageNumber.ToString().PadLeft("4", "0")}{fileInfo.Extension}"
-            File.Move(fileInfo.FullName, Path.Combine(resourcePath, IMAGE_DIRECTORY, img.RelativePath, originalFileName))
-            img.FileName = originalFileName
+            Dim finalFileName As String = $"{historicalIndexListingId}-{img.PageNumber.ToString().PadLeft(4, "0"c)}{fileInfo.Extension}"
+            File.Move(fileInfo.FullName, Path.Combine(resourcePath, IMAGE_DIRECTORY, img.RelativePath, finalFileName))
+            img.FileName = finalFileName
 
             _historicalIndexDal.Value.UpdateImage(img)
         Next
