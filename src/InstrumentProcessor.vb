@@ -100,12 +100,12 @@ Public Class InstrumentProcessor
         Else
             'Make sure department instruments are valid
             If feeStructureOptionRequired Then
-                For Each cDI In saveArgs.Instrument.DepartmentInstruments
-                    If Not cDI.FeeStructureID.HasValue Then
+                For Each departmentInstrument In saveArgs.Instrument.DepartmentInstruments
+                    If Not departmentInstrument.FeeStructureID.HasValue Then
                         ' Each department link missing a fee structure adds its own message, with
                         ' one department name lookup per such link.
-                        If cDI.DepartmentId.HasValue Then
-                            Dim departmentName As String = _departmentDal.Value.GetDepartmentName(cDI.DepartmentId.Value)
+                        If departmentInstrument.DepartmentId.HasValue Then
+                            Dim departmentName As String = _departmentDal.Value.GetDepartmentName(departmentInstrument.DepartmentId.Value)
                             response.Add(New ValidationItem($"{departmentName} requires a fee structure.", ErrorSeverity.BlockSave, 0))
                         Else
                             response.Add(New ValidationItem("Instrument does not have a department", ErrorSeverity.BlockSave, 0))
@@ -118,11 +118,11 @@ Public Class InstrumentProcessor
         ' The code-required option is read only when the code is blank; a code that is present is
         ' checked for duplicates instead.
         If String.IsNullOrWhiteSpace(saveArgs.Instrument.Code) Then
-            Dim instrumentRequired As String = _optionsDal.Value.GetOptionValue(New OptionCriteria("req_inst_code"))
-            Dim instrumentRequiredOptionRequired = instrumentRequired.Equals("yes", StringComparison.OrdinalIgnoreCase) OrElse
-                    instrumentRequired.Equals("true")
+            Dim lookupValue As String = _optionsDal.Value.GetOptionValue(New OptionCriteria("req_inst_code"))
+            Dim optionRequired = lookupValue.Equals("yes", StringComparison.OrdinalIgnoreCase) OrElse
+                    lookupValue.Equals("true")
 
-            If instrumentRequiredOptionRequired Then
+            If optionRequired Then
                 response.Add(New ValidationItem("Please enter an instrument code.", ErrorSeverity.BlockSave, 0))
             End If
         Else
