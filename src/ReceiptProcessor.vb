@@ -385,9 +385,7 @@ Public Class ReceiptProcessor
         ' Inputs are exported by code. Only codes that the given structures use are collected,
         ' then those inputs are read.
         Dim feeInputCodes As List(Of String) = _receiptDal.GetFeeInputCodesForFeeStructures(feeStructureIds)
-        Dim feeInputs As List(Of FeeInputExport) = _receiptDal.GetFeeInputsForExport(feeInputCodes)
-
-        Return feeInputs
+        Return _receiptDal.GetFeeInputsForExport(feeInputCodes)
 
     End Function
 
@@ -682,12 +680,12 @@ Public Class ReceiptProcessor
             End If
 
             '' SAVE EACH FEE ITEM IN THE FEE STRUCTURE
-            For Each FeeItem In feeStructure.FeeItems
+            For Each feeItem In feeStructure.FeeItems
                 ' Items are saved with validation off. _ValidateFeeStructure checks only that at
                 ' least one item exists, so item names, formulas and accounts are not checked on
                 ' this path. Items with FeeItemId 0 are added and the rest are updated. Items not
                 ' in FeeItems are left as they are.
-                SaveFeeItem(FeeItem, False)
+                SaveFeeItem(feeItem, False)
             Next
 
         End If
@@ -762,7 +760,7 @@ Public Class ReceiptProcessor
             _receiptDal.AddReceiptAdjustment(adjustment)
 
             '' GLOBAL UPDATE OF RECEIPT NUMBER
-            _optionsDal.SetOption(New OptionCriteria() With {.OptionKey = "next_receipt_number", .OptionValue = (CInt(adjustment.ReceiptNumber) + 1)})
+            _optionsDal.SetOption(New OptionCriteria() With {.OptionKey = "next_receipt_number", .OptionValue = (adjustment.ReceiptNumber + 1)})
 
             '' ADDING EVENT LOG
             Dim e As New EventLogArgs With
