@@ -206,11 +206,11 @@ Public Class ReportsProcessor
 
             Dim assessorDocumentIds = assessorNumbers.Select(Function(assessorNumber) assessorNumber.DocumentId).ToList
 
-            Dim DocumentWithAN = From listedResult In reportData
+            Dim documentsWithAssessorNumbers = From listedResult In reportData
                                  Where assessorDocumentIds.Contains(listedResult.DocumentId)
 
             If assessorNumbers.Any Then
-                For Each listedResult In DocumentWithAN
+                For Each listedResult In documentsWithAssessorNumbers
                     ' One grouped entry exists per DocumentId, so SingleOrDefault finds at most
                     ' one.
                     Dim matchingAssessor = groupedAssessorNumberData.SingleOrDefault(Function(assessor) assessor.DocumentId = listedResult.DocumentId)
@@ -350,17 +350,16 @@ Public Class ReportsProcessor
     ''' </summary>
     Public Function GetFeeAndReceptioniReportParties(criteria As DocuProCommon.Criteria.PartyCriteria) As List(Of DocuProCommon.POCO.Party)
         Dim parties = _partyDal.Value.GetPartiesByDocumentId(criteria)
-        Dim reportData = (From result In parties
-                          Select New DocuProCommon.POCO.Party With {
-                          .AddressLine1 = result.AddressLine1,
-                          .AddressLine2 = result.AddressLine2,
-                          .City = result.City,
-                          .DocumentId = result.DocumentId,
-                          .PartyInformation = _FormatPartyInformation(criteria.Deliminate, criteria.DeliminateChar, result),
-                          .PartyName = If(criteria.Deliminate, _FormatDelimitedName(criteria.DeliminateChar, result.PartyName), result.PartyName),
-                          .State = result.State,
-                          .ZipCode = result.ZipCode}).ToList
-        Return reportData
+        Return (From result In parties
+                Select New DocuProCommon.POCO.Party With {
+                .AddressLine1 = result.AddressLine1,
+                .AddressLine2 = result.AddressLine2,
+                .City = result.City,
+                .DocumentId = result.DocumentId,
+                .PartyInformation = _FormatPartyInformation(criteria.Deliminate, criteria.DeliminateChar, result),
+                .PartyName = If(criteria.Deliminate, _FormatDelimitedName(criteria.DeliminateChar, result.PartyName), result.PartyName),
+                .State = result.State,
+                .ZipCode = result.ZipCode}).ToList
     End Function
 
     ''' <summary>
@@ -399,11 +398,11 @@ Public Class ReportsProcessor
                                        .DocID = grantor.DocumentId,
                                        .PartyName = grantor.PartyName,
                                        .PartyID = grantor.PartyID}).OrderBy(Function(x) x.PartyID).ToList
-            reportData.Grantees = (From grantor In grantees
+            reportData.Grantees = (From grantee In grantees
                                    Select New PartySubreportItem With {
-                                       .DocID = grantor.DocumentId,
-                                       .PartyName = grantor.PartyName,
-                                       .PartyID = grantor.PartyID}).OrderBy(Function(x) x.PartyID).ToList
+                                       .DocID = grantee.DocumentId,
+                                       .PartyName = grantee.PartyName,
+                                       .PartyID = grantee.PartyID}).OrderBy(Function(x) x.PartyID).ToList
 
             reportData.RelatedToDocuments = _relatedDocumentsDal.Value.GetRelatedToDocumentsByDocumentId(documentIds)
             reportData.RelatedFromDocuments = _relatedDocumentsDal.Value.GetRelatedFromDocumentsByDocumentId(documentIds)
@@ -441,11 +440,11 @@ Public Class ReportsProcessor
                                        .DocID = grantor.DocumentId,
                                        .PartyName = grantor.PartyName,
                                        .PartyID = grantor.PartyID}).OrderBy(Function(x) x.PartyID).ToList
-            reportData.Grantees = (From grantor In grantees
+            reportData.Grantees = (From grantee In grantees
                                    Select New PartySubreportItem With {
-                                       .DocID = grantor.DocumentId,
-                                       .PartyName = grantor.PartyName,
-                                       .PartyID = grantor.PartyID}).OrderBy(Function(x) x.PartyID).ToList
+                                       .DocID = grantee.DocumentId,
+                                       .PartyName = grantee.PartyName,
+                                       .PartyID = grantee.PartyID}).OrderBy(Function(x) x.PartyID).ToList
 
             ' Legals
             reportData.Legals = New List(Of DocuProCommon.POCO.Legal)
@@ -495,11 +494,9 @@ Public Class ReportsProcessor
     ''' </summary>
     Public Function GetReceiptReportDataByReceiptNumber(receiptNumber As String) As DocuProCommon.Reports.DesignerObjects.ReceiptDesignerDataItem
 
-        Dim ReceiptId As Integer = _receiptDal.Value.GetReceiptIDFromNumber(receiptNumber)
+        Dim receiptId As Integer = _receiptDal.Value.GetReceiptIDFromNumber(receiptNumber)
 
-        Dim reportData = GetReceiptReportData(ReceiptId)
-
-        Return reportData
+        Return GetReceiptReportData(receiptId)
 
     End Function
 
@@ -822,7 +819,6 @@ Public Class ReportsProcessor
     ''' ids up with SingleOrDefault.
     ''' </summary>
     Private Function _RollupAndFormatFeeAndReceptionReportExtendedInformationFields(extendedInformationFields As List(Of CustomFieldResult), lineLength As Integer) As List(Of ByDocumentReportAddditionalFieldData)
-        Dim formattedExtendedInformationFields As List(Of ByDocumentReportAddditionalFieldData)
         Dim strappedText As String
         Dim chunkA As String
         Dim chunkB As String
@@ -842,10 +838,10 @@ Public Class ReportsProcessor
             Dim extendedInformationFieldsForThisDocument = (From field In extendedInformationFields
                                                             Where field.DocumentId = documentId).ToList
             'make new empty data object
-            Dim reportAddititionalFieldData As New ByDocumentReportAddditionalFieldData
+            Dim additionalFieldData As New ByDocumentReportAddditionalFieldData
 
             'assign document id member to this object.
-            reportAddititionalFieldData.DocumentId = documentId
+            additionalFieldData.DocumentId = documentId
 
             chunkA = String.Empty
             chunkB = String.Empty
@@ -883,15 +879,14 @@ Public Class ReportsProcessor
 
 
             'assign field data
-            reportAddititionalFieldData.FieldValue = String.Format("{{\rtf\ansi\deff0\deflang1033{{\fonttbl{{\f0\fnil\fcharset0 Tahoma;}}}}\fs16 {0}}}", chunkB)
+            additionalFieldData.FieldValue = String.Format("{{\rtf\ansi\deff0\deflang1033{{\fonttbl{{\f0\fnil\fcharset0 Tahoma;}}}}\fs16 {0}}}", chunkB)
 
             'add to results
-            combinedResults.Add(reportAddititionalFieldData)
+            combinedResults.Add(additionalFieldData)
         Next
 
         'return final output
-        formattedExtendedInformationFields = combinedResults
-        Return formattedExtendedInformationFields
+        Return combinedResults
     End Function
 
     Private Sub _LoadPaymentsForReceiptReport(reportData As DocuProCommon.Reports.DesignerObjects.ReceiptDesignerDataItem, receiptData As DocuProCommon.POCO.ReceiptDataItem)
