@@ -133,7 +133,7 @@ Partial Public Class DataIntegrationProcessor
 
                 Dim baseFileName = String.Empty
                 If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Analyze Then
-                    baseFileName = images_analyze_docsfound_in_data_file_file_name_file_name
+                    baseFileName = images_analyze_docsfound_in_data_file_file_name
                 Else
                     If args.IsValidating Then
                         baseFileName = images_attach_validate_docsfound_in_data_file_file_name

@@ -443,7 +443,7 @@ Namespace Processors
                 ' Every file in one run shares StartTime, so AppendAllLines collects all numbers
                 ' in one file per outcome. HH is the 24-hour clock, so 13:05:09 gives "130509"
                 ' and 01:05:09 gives "010509".
-                outputFileName = $"{If(existsInDocumentPro, data_validate_docs_found_file_name, data_analyze_docsnotfound_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
+                outputFileName = $"{If(existsInDocumentPro, data_analyze_docsfound_file_name, data_analyze_docsnotfound_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Update Or _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateMapped Then
                 If isValidating Then
                     ' A document counts as updated only if it exists and had no conversion error.

@@ -20,7 +20,7 @@ Namespace Processors
 				   (_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewOrUpdateExistingDocumentsAtEnd AndAlso results.Documents.Any(Function(item) item.DataTypeValidationError)) Then
 					SavedFileName = String.Empty
 					If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.ValidateAllDocuments Then
-						SavedFileName = $"{data_validate_docs_found_file_name}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
+						SavedFileName = $"{data_analyze_docsfound_file_name}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewOrUpdateExistingDocumentsAtEnd Then
 						SavedFileName = $"{If(args.IsValidating, data_validate_docs_not_created_file_name, data_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateImportFileValuesInDocuments OrElse

@@ -98,7 +98,7 @@ Partial Public Class DataIntegrationProcessor
             Dim fileName As String = String.Empty
 
             If (Me._wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Analyze) Then
-                fileName = images_analyze_docsfound_in_data_file_file_name_file_name
+                fileName = images_analyze_docsfound_in_data_file_file_name
             ElseIf (Me._wizardData.Step1Choice <> DataIntegrationWizardStep1Choice.ImagesAndBox AndAlso Me._wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create) Then
                 If (isValidating) Then
                     fileName = images_create_validate_docsfound_in_data_file_file_name

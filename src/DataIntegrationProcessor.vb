@@ -25,7 +25,7 @@ Namespace Processors
         ''' </summary>
         Private Const sql_server_min_int_value As Long = -2147483648L
         Private Const sql_server_max_int_value As Long = 2147483647L
-        Private Const data_validate_docs_found_file_name As String = "data_analyze_docsfound"
+        Private Const data_analyze_docsfound_file_name As String = "data_analyze_docsfound"
         Private Const data_analyze_docsnotfound_file_name As String = "data_analyze_docsnotfound"
         Private Const data_validate_docs_updated_file_name As String = "data_update_validate_docsupdated"
         Private Const data_validate_docs_not_updated_file_name As String = "data_update_validate_docsnotupdated"
@@ -41,7 +41,7 @@ Namespace Processors
         Private Const data_validate_docs_not_created_file_name As String = "data_create_validate_docsnotcreated"
         Private Const data_docs_created_file_name As String = "data_create_docscreated"
         Private Const data_docs_not_created_file_name As String = "data_create_docsnotcreated"
-        Private Const data_anlyze_docs_with_no_images_in_source_file_name As String = "data_analyze_docs_with_no_images_in_source"
+        Private Const data_analyze_docs_with_no_images_in_source_file_name As String = "data_analyze_docs_with_no_images_in_source"
         Private Const data_create_docs_with_no_images_in_source_file_name As String = "data_create_docs_with_no_images_in_source"
         Private Const data_create_validate_docs_with_no_images_in_source_file_name As String = "data_create_validate_docs_with_no_images_in_source"
         Private Const data_update_docs_with_no_images_in_source_file_name As String = "data_update_docs_with_no_images_in_source"
@@ -50,8 +50,8 @@ Namespace Processors
         Private Const data_create_docs_with_images_in_source_file_name As String = "data_create_docs_with_images_in_source"
         Private Const data_create_validate_docs_with_images_in_source_file_name As String = "data_create_validate_docs_with_images_in_source"
         Private Const data_update_docs_with_images_in_source_file_name As String = "data_update_docs_with_images_in_source"
-        Private Const data_update_validate_docs_with_images_in_source As String = "data_update_validate_docs_with_images_in_source"
-        Private Const images_analyze_docsfound_in_data_file_file_name_file_name As String = "images_analyze_docsfound_in_data_file"
+        Private Const data_update_validate_docs_with_images_in_source_file_name As String = "data_update_validate_docs_with_images_in_source"
+        Private Const images_analyze_docsfound_in_data_file_file_name As String = "images_analyze_docsfound_in_data_file"
         Private Const images_attach_validate_docsfound_in_data_file_file_name As String = "images_attach_validate_docsfound_in_data_file"
         Private Const images_attach_docsfound_in_data_file_file_name As String = "images_attach_docsfound_in_data_file"
         Private Const images_create_validate_docsfound_in_data_file_file_name As String = "images_create_validate_docsfound_in_data_file"
