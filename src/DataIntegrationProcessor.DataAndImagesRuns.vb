@@ -73,7 +73,7 @@ Partial Public Class DataIntegrationProcessor
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Job)>
-    Private Sub _AnlyzeImagesAndData(args As DataIntegrationWizardDataArgs)
+    Private Sub _AnalyzeImagesAndData(args As DataIntegrationWizardDataArgs)
         Dim dataFileResults As POCO.DataIntegrationWorkerReadFileResults = Me._ReadDataFile(args.IsValidating)
         Dim imageResults As New POCO.DataIntegrationWizard.ImageResults
 

@@ -149,9 +149,9 @@ Partial Public Class DataIntegrationProcessor
                 Dim _logDocsOutputFile As String = String.Format("images_analyze_docsnotfound_in_document_pro_{0}.txt", Me.StartTime.ToString("yyyyMMddHHmmss"))
                 Dim _logDocsOutputPath As String = Path.Combine(Me._wizardData.SharedSettings.OutputFileFolder, _logDocsOutputFile)
 
-                Dim _logDocNotpFound As List(Of String) = New List(Of String)()
-                _logDocNotpFound.Add(documentNumber)
-                File.AppendAllLines(_logDocsOutputPath, _logDocNotpFound)
+                Dim _logDocNotFound As List(Of String) = New List(Of String)()
+                _logDocNotFound.Add(documentNumber)
+                File.AppendAllLines(_logDocsOutputPath, _logDocNotFound)
             End If
 
             Return
@@ -198,9 +198,9 @@ Partial Public Class DataIntegrationProcessor
             Dim _logDocsOutputFile As String = String.Format("{0}_{1}.txt", fileName, Me.StartTime.ToString("yyyyMMddHHmmss"))
             Dim _logDocsOutputPath As String = Path.Combine(Me._wizardData.SharedSettings.OutputFileFolder, _logDocsOutputFile)
 
-            Dim _logDocNotpFound As List(Of String) = New List(Of String)()
-            _logDocNotpFound.Add(documentNumber)
-            File.AppendAllLines(_logDocsOutputPath, _logDocNotpFound)
+            Dim _logDocNotFound As List(Of String) = New List(Of String)()
+            _logDocNotFound.Add(documentNumber)
+            File.AppendAllLines(_logDocsOutputPath, _logDocNotFound)
             Return
         End If
 
@@ -272,7 +272,7 @@ Partial Public Class DataIntegrationProcessor
             ' the first listed page above previousPage - 1, which is nonzero for positive pages.
             ' Taking element (0) needs newPages to hold a page above previousPage - 1, as it does
             ' once the current page has been added.
-            Dim newIndex As Integer = If(newPages.Any(Function(item) item = previousPage - 1), newPages.Where(Function(item2) item2 > previousPage - 1).ToList()(0), 0)
+            Dim newIndex As Integer = If(newPages.Any(Function(item) item = previousPage - 1), newPages.Where(Function(item) item > previousPage - 1).ToList()(0), 0)
 
 
             ' For an existing document, a gap can be filled by a page already stored in the
@@ -312,16 +312,16 @@ Partial Public Class DataIntegrationProcessor
         Next
 
 
-        Dim isDocument As Boolean
+        Dim documentExists As Boolean
         Dim isFileNameValid As Boolean
 
         Dim pageNumber As String = String.Empty
         ' Hidden files are skipped and raise no progress event.
-        Dim list As List(Of FileInfo) = directory.GetFiles().Where(Function(file) Not file.Attributes.HasFlag(FileAttributes.Hidden)).ToList()
+        Dim visibleFiles As List(Of FileInfo) = directory.GetFiles().Where(Function(file) Not file.Attributes.HasFlag(FileAttributes.Hidden)).ToList()
         ' Files are ordered by name length, then by name as text, so unpadded page numbers reach
         ' the out-of-order check in numeric order. For example, a name ending in 2 sorts before one
         ' ending in 10.
-        Dim ordered = list.OrderBy(Function(file) file.Name.Length).ThenBy(Function(file) file.Name).ToList()
+        Dim ordered = visibleFiles.OrderBy(Function(file) file.Name.Length).ThenBy(Function(file) file.Name).ToList()
         For Each tiffFile As FileInfo In ordered
             If IsCancelling Then
                 Return
@@ -341,7 +341,7 @@ Partial Public Class DataIntegrationProcessor
 
                 If (isFileNameValid) Then
                     Dim foundDocInDocumentPro As DataIntegrationWizard.DocumentWithPagesListing
-                    Dim foundDocInDocumentProDocNumber As Integer?
+                    Dim foundDocInDocumentProDocumentId As Integer?
                     Dim foundDocNotInDocumentPro As DataIntegrationWizard.DocumentWithPagesListing
                     Dim existingPages As List(Of Integer)
 
@@ -351,18 +351,18 @@ Partial Public Class DataIntegrationProcessor
                         ' The database is queried for every valid file, even when the document is
                         ' already listed. The listing found above decides whether a new one is
                         ' created.
-                        isDocument = _documentDal.Value.DoesDocumentExist(documentNumber, _wizardData.SharedSettings.DepartmentId)
+                        documentExists = _documentDal.Value.DoesDocumentExist(documentNumber, _wizardData.SharedSettings.DepartmentId)
 
-                        If (isDocument) Then
+                        If (documentExists) Then
                             _HandleDocumentFromImageFoundInDocumentPro(results, pageNumber, documentNumber, isValidating, foundDocInDocumentPro)
                             existingPages = foundDocInDocumentPro.PagesOLD
-                            foundDocInDocumentProDocNumber = foundDocInDocumentPro.DocumentId
+                            foundDocInDocumentProDocumentId = foundDocInDocumentPro.DocumentId
                         Else
                             _HandleDocumentFromImageNotFoundInDocumentPro(results, pageNumber, documentNumber, foundDocNotInDocumentPro)
                             existingPages = foundDocNotInDocumentPro.PagesOLD
                             ' Id 0 makes _IsPageNumberOutOfSync skip the database, so any gap in
                             ' the listed pages counts as out of order.
-                            foundDocInDocumentProDocNumber = 0
+                            foundDocInDocumentProDocumentId = 0
                         End If
                     ElseIf (_wizardData.Step1Choice = DataIntegrationWizardStep1Choice.ImagesAndBox) Then
                         ' With ImagesAndBox, dataResults must be supplied so that existingPages is
@@ -384,7 +384,7 @@ Partial Public Class DataIntegrationProcessor
                         End If
                     End If
 
-                    _HandleNonSequentialCheckOLD(pageNumber, documentNumber, foundDocInDocumentProDocNumber, existingPages, results.NonSequentialPages)
+                    _HandleNonSequentialCheckOLD(pageNumber, documentNumber, foundDocInDocumentProDocumentId, existingPages, results.NonSequentialPages)
                 End If
 
                 _SetTifFileDetails(results, tiffFile)

@@ -156,7 +156,7 @@ Namespace Processors
             If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewDocumentsWithImages OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.AttachImagesToExistingDocuments Then
                 _CreateNewOrAttachToExistingFromDataAndAttachImages(args)
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.AnalyzeImagesOnlyWithData Then
-                _AnlyzeImagesAndData(args)
+                _AnalyzeImagesAndData(args)
             End If
         End Sub
 
