@@ -217,7 +217,7 @@ Namespace Processors
                             eventLog.UserId = 1
                             eventLog.EventDateTime = Now()
                             eventLog.Details = If(_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create, $"Document {documentNumber} was created via DIW utility.", $"Document {documentNumber} was modified via DIW utility.")
-                            eventLog.ItemType = 2
+                            eventLog.ItemType = EventItemTypes.Document
                             eventLog.Workstation = _GetMachineName()
                             Dim legalEntities As New List(Of LegalEntity)
                             If includeLegal Then
@@ -264,20 +264,20 @@ Namespace Processors
                             'when updating documents, if we process a document, and it has either a grantee and\or grantor
                             'we know that the existing parties have been deleted, and we will be adding \ updating any
                             'parties just processed from the data file
-                            Dim partDal As PartyDal = New PartyDal(_connectionString)
+                            Dim partyDal As PartyDal = New PartyDal(_connectionString)
                             If includeGrantorParty Then
                                 grantor.DocumentId = documentId
                                 ' As on the first row, the party takes the current count. E.g. a count
                                 ' of 1 gives SortOrder 1 and leaves 2.
                                 grantor.SortOrder = documentSorts.GrantorsCount
                                 documentSorts.GrantorsCount += 1
-                                partDal.AddPartyEntity(grantor)
+                                partyDal.AddPartyEntity(grantor)
                             End If
                             If includeGranteeParty Then
                                 grantee.DocumentId = documentId
                                 grantee.SortOrder = documentSorts.GranteesCount
                                 documentSorts.GranteesCount += 1
-                                partDal.AddPartyEntity(grantee)
+                                partyDal.AddPartyEntity(grantee)
                             End If
                         End If
 
@@ -335,7 +335,7 @@ Namespace Processors
                         Dim documentNumber As String = documentData(documentNumberField.FieldIndex).Trim()
                         'Since the line in the file only contains parts of a document, we need to check
                         'to see if we already processed a 'document' in the datafile.
-                        Dim docExistSimilar As Boolean = results.Documents.Any(Function(d) d.DocumentNumber = documentNumber)
+                        Dim documentAlreadyProcessed As Boolean = results.Documents.Any(Function(d) d.DocumentNumber = documentNumber)
                         ' Sort orders are fetched again for every row. ByRef changes made during
                         ' processing do not carry over to the next row.
                         Dim documentSortOrders As DocumentSortOrders = _GetSortOrders(documentNumber)
@@ -350,13 +350,12 @@ Namespace Processors
                             'with the same number in the database, so we much include more info
                             'such as instrument and book \ page \ volcert.  We will look up the docid
                             'during the processing of the document
-                            Dim docExistsInPro As Long = _documentDal.Value.GetDocumentIdByNumberAndDepartment(documentNumber, _wizardData.SharedSettings.DepartmentId)
-                            documentId = docExistsInPro
+                            documentId = _documentDal.Value.GetDocumentIdByNumberAndDepartment(documentNumber, _wizardData.SharedSettings.DepartmentId)
                         End If
                         Dim documentExistsInSystemOrSource As Boolean = documentId > 0
 
                         'We need to create an document object when it doesn't exist. 
-                        If docExistSimilar = False Then
+                        If documentAlreadyProcessed = False Then
                             Dim documentPoco As New DataIntegrationWizardDocument(documentNumber, documentExistsInSystemOrSource)
                             'by default, the document will be created if it doesn't exist, so we set that here
                             'if it is an analysis it will get updated on the backend
@@ -377,12 +376,12 @@ Namespace Processors
                         'The same thing also applies to Delete, but we are completely deleting the parent documoent
                         If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Analyze Then
                             _ValidateDataFieldValues(results, documentData, documentNumber)
-                            Dim returnVal As Boolean = _AnalyzeOrValidateData(results, documentData, documentNumber, isValidating, docExistSimilar)
+                            Dim conversionError As Boolean = _AnalyzeOrValidateData(results, documentData, documentNumber, isValidating, documentAlreadyProcessed)
                             ' Each number is written once, on its first row, to the found or
                             ' not-found list.
-                            If Not docExistSimilar Then
+                            If Not documentAlreadyProcessed Then
                                 'Now we are going to append the onto the output file, we will take docnumber and put it into DOCS_FOUND file.
-                                Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, returnVal)
+                                Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, conversionError)
                                 Dim outputFilePath As String = IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, outputFileName)
                                 Dim outputDocEntries As New List(Of String)
                                 outputDocEntries.Add(documentNumber)
@@ -392,10 +391,10 @@ Namespace Processors
                             ' An existing document is processed only when this run created it from an
                             ' earlier row; a number already in the database is not created again.
                             If Not documentExistsInSystemOrSource OrElse (documentExistsInSystemOrSource AndAlso results.Documents.Any(Function(d) d.DocumentNumber = documentNumber AndAlso d.WasOrWillBeAdded)) Then
-                                Dim returnVal As Boolean = _ProcessDocumentAndDataFromDataFile(line, results, docExistSimilar, documentSortOrders)
-                                If Not docExistSimilar Then
+                                Dim conversionError As Boolean = _ProcessDocumentAndDataFromDataFile(line, results, documentAlreadyProcessed, documentSortOrders)
+                                If Not documentAlreadyProcessed Then
                                     'Now we are going to append the onto the output file, we will take docnumber and put it into DOCS_FOUND file.
-                                    Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, returnVal)
+                                    Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, conversionError)
                                     Dim outputFilePath As String = IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, outputFileName)
                                     Dim outputDocEntries As New List(Of String)
                                     outputDocEntries.Add(documentNumber)
@@ -403,22 +402,22 @@ Namespace Processors
                                 End If
                             End If
                         ElseIf ((_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Update OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateMapped) AndAlso documentExistsInSystemOrSource AndAlso Not isValidating) OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete AndAlso Not isValidating Then
-                            Dim returnVal As Boolean = _ProcessDocumentAndDataFromDataFile(line, results, docExistSimilar, documentSortOrders)
+                            Dim conversionError As Boolean = _ProcessDocumentAndDataFromDataFile(line, results, documentAlreadyProcessed, documentSortOrders)
                             ' Delete writes no outcome list. Its results are kept on the document
                             ' objects.
-                            If Not docExistSimilar AndAlso Not _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete Then
+                            If Not documentAlreadyProcessed AndAlso Not _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete Then
                                 'Now we are going to append the onto the output file, we will take docnumber and put it into DOCS_FOUND file.
-                                Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, returnVal)
+                                Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, conversionError)
                                 Dim outputFilePath As String = IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, outputFileName)
                                 Dim outputDocEntries As New List(Of String)
                                 outputDocEntries.Add(documentNumber)
                                 IO.File.AppendAllLines(outputFilePath, outputDocEntries)
                             End If
                         ElseIf isValidating Then
-                            Dim returnVal As Boolean = _AnalyzeOrValidateData(results, documentData, documentNumber, isValidating, docExistSimilar)
-                            If Not docExistSimilar AndAlso Not _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete Then
+                            Dim conversionError As Boolean = _AnalyzeOrValidateData(results, documentData, documentNumber, isValidating, documentAlreadyProcessed)
+                            If Not documentAlreadyProcessed AndAlso Not _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Delete Then
                                 'Now we are going to append the onto the output file, we will take docnumber and put it into DOCS_FOUND file.
-                                Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, returnVal)
+                                Dim outputFileName As String = _SetDataOutputFileName(documentExistsInSystemOrSource, isValidating, conversionError)
                                 Dim outputFilePath As String = IO.Path.Combine(_wizardData.SharedSettings.OutputFileFolder, outputFileName)
                                 Dim outputDocEntries As New List(Of String)
                                 outputDocEntries.Add(documentNumber)

@@ -359,7 +359,7 @@ Namespace Processors
             entryLog.UserId = 1
             entryLog.EventDateTime = Now()
             entryLog.Details = "Document was converted into Document Pro."
-            entryLog.ItemType = 2
+            entryLog.ItemType = EventItemTypes.Document
             entryLog.Workstation = _GetMachineName()
 
             Dim documentInstrument As New DocuProCommon.Entities.DocumentInstrumentEntity
