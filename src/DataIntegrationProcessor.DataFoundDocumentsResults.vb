@@ -57,7 +57,7 @@ Namespace Processors
 						sb.AppendLine($"Number of images {If(args.IsValidating, "that will be ", String.Empty)}deleted from disk: {results.Documents.Sum(Function(doc) doc.ImagesDeletedFromDisk.Count).ToString("N0")}")
 						' Delete errors are reported only on a real run. Validation output never
 						' has this line.
-						If Not args.IsValidating Then sb.AppendLine($"Number of images that could not be deleted from disk due to errors: {results.Documents.Sum(Function(doc2) doc2.ImagesErrorWhileDeleting.Count).ToString("N0")}")
+						If Not args.IsValidating Then sb.AppendLine($"Number of images that could not be deleted from disk due to errors: {results.Documents.Sum(Function(doc) doc.ImagesErrorWhileDeleting.Count).ToString("N0")}")
 					End If
 					sb.AppendLine()
 					If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.DeleteAllDocumentsInImportFile Then

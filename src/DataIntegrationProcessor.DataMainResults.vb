@@ -182,7 +182,7 @@ Partial Public Class DataIntegrationProcessor
                 output.AppendLine($"Number of images {If(args.IsValidating, "that will be ", String.Empty)}deleted from disk: {results.Documents.Sum(Function(doc) doc.ImagesDeletedFromDisk.Count).ToString("N0")}")
                 ' The disk-error line is left out on validating runs.
                 If args.IsValidating = False Then
-                    output.AppendLine($"Number of images that could not be deleted from disk due to errors: {results.Documents.Sum(Function(doc2) doc2.ImagesErrorWhileDeleting.Count).ToString("N0")}")
+                    output.AppendLine($"Number of images that could not be deleted from disk due to errors: {results.Documents.Sum(Function(doc) doc.ImagesErrorWhileDeleting.Count).ToString("N0")}")
                 End If
             End If
 

@@ -31,7 +31,7 @@ Partial Public Class DataIntegrationProcessor
 
             Dim fileName As String = String.Empty
             If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.AnalyzeDocsNotFound Then
-                fileName = $"{data_analyze_docsnotfound_file_name }_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
+                fileName = $"{data_analyze_docsnotfound_file_name}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.Create Then
                 fileName = String.Format("{0}_{1}.txt", If(args.IsValidating, data_validate_docs_created_file_name, data_docs_created_file_name), StartTime.ToString("yyyyMMddHHmmss"))
             ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.OverwriteUpdate OrElse _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.OverwriteUpdateIgnoreParcelIds Then
