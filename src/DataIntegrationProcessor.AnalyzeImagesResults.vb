@@ -36,8 +36,8 @@ Partial Public Class DataIntegrationProcessor
             Dim sourceFileName = fileInfo.Name
             ' There is at most one listing per file name, compared without case. SingleOrDefault
             ' throws if two listings ever share a name.
-            Dim duplicateErrorExists = results.DuplicateSourceFiles.SingleOrDefault(Function(x) x.FileName.EqualsIgnoreCase(sourceFileName))
-            If duplicateErrorExists Is Nothing Then
+            Dim existingDuplicate = results.DuplicateSourceFiles.SingleOrDefault(Function(x) x.FileName.EqualsIgnoreCase(sourceFileName))
+            If existingDuplicate Is Nothing Then
                 ' On the second sighting, both the earlier location and this one are recorded.
                 ' Later sightings add only their own path. LocationsFound.Count therefore equals
                 ' the total number of copies, for example 3 for three folders holding the same
@@ -49,7 +49,7 @@ Partial Public Class DataIntegrationProcessor
                 results.DuplicateSourceFiles.SingleOrDefault(Function(x) x.FileName.EqualsIgnoreCase(sourceFileName)).LocationsFound.Add(
                     fileInfo.FullName)
             Else
-                duplicateErrorExists.LocationsFound.Add(fileInfo.FullName)
+                existingDuplicate.LocationsFound.Add(fileInfo.FullName)
             End If
         End If
     End Sub

@@ -61,7 +61,7 @@ Namespace Processors
 					End If
 					sb.AppendLine()
 					If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.DeleteAllDocumentsInImportFile Then
-						Dim pagesNotFoundOnDisk, pagesNoDeletedDueToErrors As String
+						Dim pageNotFoundOnDisk, pageNotDeletedDueToError As String
 						' Only documents marked WasOrWillBeDeleted are listed. The section
 						' headings appear only when a document has pages of that kind.
 						For Each doc In results.Documents.Where(Function(d) d.WasOrWillBeDeleted).ToList()
@@ -69,15 +69,15 @@ Namespace Processors
 							If doc.ImagesNotFoundOnDisk.Any Then
 								sb.AppendLine("    Pages Not Found On Disk:")
 								sb.AppendLine()
-								For Each pagesNotFoundOnDisk In doc.ImagesNotFoundOnDisk
-									sb.AppendLine($"        {pagesNotFoundOnDisk}")
+								For Each pageNotFoundOnDisk In doc.ImagesNotFoundOnDisk
+									sb.AppendLine($"        {pageNotFoundOnDisk}")
 								Next
 							End If
 							If doc.ImagesErrorWhileDeleting.Any Then
 								sb.AppendLine("    Pages Not Deleted From Disk Due To Error Deleting:")
 								sb.AppendLine()
-								For Each pagesNoDeletedDueToErrors In doc.ImagesErrorWhileDeleting
-									sb.AppendLine($"        {pagesNoDeletedDueToErrors}")
+								For Each pageNotDeletedDueToError In doc.ImagesErrorWhileDeleting
+									sb.AppendLine($"        {pageNotDeletedDueToError}")
 								Next
 							End If
 						Next

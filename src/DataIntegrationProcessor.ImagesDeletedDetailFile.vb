@@ -34,7 +34,7 @@ Partial Public Class DataIntegrationProcessor
         ' The lazy pattern strips each markup tag on its own, which keeps the text between tags in
         ' the plain-text report.
         Dim reviewText = System.Text.RegularExpressions.Regex.Replace(
-            GetFormattedReviewText(baseTitle, secondaryTitle, connectionText, True), "<.*?>", [String].Empty)
+            GetFormattedReviewText(baseTitle, secondaryTitle, connectionText, True), "<.*?>", String.Empty)
         sb.AppendLine(reviewText)
 
         ' Documents with no existing pages are left out of both the counts and the listing.

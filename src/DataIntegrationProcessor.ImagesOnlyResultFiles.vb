@@ -36,12 +36,12 @@ Namespace Processors
                 ' It doesn't match across line breaks, so a tag split over two lines stays in the
                 ' text.
                 Dim _formatedReviewText = Regex.Replace(GetFormattedReviewText(baseTitle, secondaryTitle, connectionText, True), "<.*?>", String.Empty)
-                Dim _allProcessedImages As New List(Of String)
-                _allProcessedImages.AddRange(_imagesOnlyCreateNewResults.ExistingDocuments)
+                Dim _imagesNotAdded As New List(Of String)
+                _imagesNotAdded.AddRange(_imagesOnlyCreateNewResults.ExistingDocuments)
                 ' One document can have several entries in NonSequentialPages. Taking one entry
                 ' per DocumentNumber counts that document only once.
-                _allProcessedImages.AddRange(_imagesOnlyCreateNewResults.NonSequentialPages.DistinctBy(Function(item) item.DocumentNumber).Select(Function(item) item.DocumentNumber).ToList)
-                _allProcessedImages.AddRange(_imagesOnlyCreateNewResults.ImagesWithInvalidFileNameFormats)
+                _imagesNotAdded.AddRange(_imagesOnlyCreateNewResults.NonSequentialPages.DistinctBy(Function(item) item.DocumentNumber).Select(Function(item) item.DocumentNumber).ToList)
+                _imagesNotAdded.AddRange(_imagesOnlyCreateNewResults.ImagesWithInvalidFileNameFormats)
                 _outputText.AppendLine(_formatedReviewText)
                 ' "N0" adds culture-specific group separators and no decimals, so 12345 is written
                 ' as "12,345" under en-US.
@@ -52,7 +52,7 @@ Namespace Processors
                 ' one of them counts once, so this total can be lower than the sum of the indented
                 ' lines.
                 _outputText.AppendLine($"Number of images {If(validationOnly, "that would not generate documents (or be added to documents)", "that did not generate documents and were not added to documents")}: " &
-                                       $"{_allProcessedImages.Distinct.Count.ToString("N0")}")
+                                       $"{_imagesNotAdded.Distinct.Count.ToString("N0")}")
                 _outputText.AppendLine($"  Number of documents that already exist: {_imagesOnlyCreateNewResults.ExistingDocuments.Distinct.Count.ToString("N0")}")
                 ' These two lines count entries rather than distinct documents, unlike the line
                 ' above them.
