@@ -20,7 +20,7 @@ Namespace Processors
 				   (_wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewOrUpdateExistingDocumentsAtEnd AndAlso results.Documents.Any(Function(item) item.DataTypeValidationError)) Then
 					SavedFileName = String.Empty
 					If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.ValidateAllDocuments Then
-						SavedFileName = $"{data_validate_docs_found_file_name}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
+						SavedFileName = $"{data_analyze_docsfound_file_name}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.CreateNewOrUpdateExistingDocumentsAtEnd Then
 						SavedFileName = $"{If(args.IsValidating, data_validate_docs_not_created_file_name, data_docs_not_created_file_name)}_{StartTime.ToString("yyyyMMddHHmmss")}.txt"
 					ElseIf _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.UpdateImportFileValuesInDocuments OrElse
@@ -57,11 +57,11 @@ Namespace Processors
 						sb.AppendLine($"Number of images {If(args.IsValidating, "that will be ", String.Empty)}deleted from disk: {results.Documents.Sum(Function(doc) doc.ImagesDeletedFromDisk.Count).ToString("N0")}")
 						' Delete errors are reported only on a real run. Validation output never
 						' has this line.
-						If Not args.IsValidating Then sb.AppendLine($"Number of images that could not be deleted from disk due to errors: {results.Documents.Sum(Function(doc2) doc2.ImagesErrorWhileDeleting.Count).ToString("N0")}")
+						If Not args.IsValidating Then sb.AppendLine($"Number of images that could not be deleted from disk due to errors: {results.Documents.Sum(Function(doc) doc.ImagesErrorWhileDeleting.Count).ToString("N0")}")
 					End If
 					sb.AppendLine()
 					If _wizardData.Step2Choice = DataIntegrationWizardStep2Choice.DeleteAllDocumentsInImportFile Then
-						Dim pagesNotFoundOnDisk, pagesNoDeletedDueToErrors As String
+						Dim pageNotFoundOnDisk, pageNotDeletedDueToError As String
 						' Only documents marked WasOrWillBeDeleted are listed. The section
 						' headings appear only when a document has pages of that kind.
 						For Each doc In results.Documents.Where(Function(d) d.WasOrWillBeDeleted).ToList()
@@ -69,15 +69,15 @@ Namespace Processors
 							If doc.ImagesNotFoundOnDisk.Any Then
 								sb.AppendLine("    Pages Not Found On Disk:")
 								sb.AppendLine()
-								For Each pagesNotFoundOnDisk In doc.ImagesNotFoundOnDisk
-									sb.AppendLine($"        {pagesNotFoundOnDisk}")
+								For Each pageNotFoundOnDisk In doc.ImagesNotFoundOnDisk
+									sb.AppendLine($"        {pageNotFoundOnDisk}")
 								Next
 							End If
 							If doc.ImagesErrorWhileDeleting.Any Then
 								sb.AppendLine("    Pages Not Deleted From Disk Due To Error Deleting:")
 								sb.AppendLine()
-								For Each pagesNoDeletedDueToErrors In doc.ImagesErrorWhileDeleting
-									sb.AppendLine($"        {pagesNoDeletedDueToErrors}")
+								For Each pageNotDeletedDueToError In doc.ImagesErrorWhileDeleting
+									sb.AppendLine($"        {pageNotDeletedDueToError}")
 								Next
 							End If
 						Next
