@@ -122,10 +122,10 @@ Public Class ERecordingProcessor
     Public Function DeleteEVendor(eVendorID As Integer) As List(Of ValidationItem)
         ' True when the vendor appears on any package, which blocks the delete. An empty returned
         ' list means the vendor was deleted.
-        Dim deletedByUser = _eRecordingDal.Value.IsVendorUsedInAnyPackages(eVendorID)
+        Dim isUsed = _eRecordingDal.Value.IsVendorUsedInAnyPackages(eVendorID)
         Dim validationItems = New List(Of ValidationItem)
 
-        If deletedByUser Then
+        If isUsed Then
             validationItems.Add(New ValidationItem("This eVendor has been used in one or more ePackages and cannot be deleted.", ErrorSeverity.Blocker))
         End If
 
@@ -320,7 +320,7 @@ Public Class ERecordingProcessor
                             errorMsg = String.Format("Exception occurred converting {0} from .pdf to .tiff.", image.FullName)
                             totalErrors.AppendLine(errorMsg)
                             errorBuilder.Clear()
-                            errorBuilder.AppendLine((String.Format(errorMsg)))
+                            errorBuilder.AppendLine(String.Format(errorMsg))
                             errorBuilder.AppendLine()
                             File.AppendAllText(Path.Combine(errorFolder, errorFileName), errorBuilder.ToString())
                         End Try
@@ -495,12 +495,11 @@ Public Class ERecordingProcessor
             ' read back from the saved file.
             img.Save(imageName, New TiffEncoder(), Nothing)
             'If the image is color (not group 4), convert it to black and white with dynamic threshold command
-            Dim imageType As Object = TiffDecoder.GetTiffTag(259, imageName, 0).Data
             ' Tag 259 is the TIFF Compression tag and 4 is CCITT Group 4. Any other value sends
             ' the page through conversion and marks the file as having colour, even when the page
             ' is already 1-bit.
-            Dim imageTypeInt As Integer = Convert.ToInt32(imageType)
-            If imageTypeInt <> 4 Then
+            Dim compression As Integer = Convert.ToInt32(TiffDecoder.GetTiffTag(TiffTagID.Compression, imageName, 0).Data)
+            If compression <> 4 Then
                 hasColor = True
                 ' Pages already at 1 bit per pixel skip thresholding but are still re-encoded as
                 ' Group 4 below.
@@ -531,12 +530,12 @@ Public Class ERecordingProcessor
         If hasColor = True Then
             Dim imageNameColor As String = fileInfo.FullName.Replace(fileInfo.Extension, "") + "_color" + fileInfo.Extension
             File.Move(fileInfo.FullName, imageNameColor)
-            Dim selectedFileTwo As String = String.Format("{0}_color{1}", fileInfo.Name.Replace(fileInfo.Extension, String.Empty), fileInfo.Extension)
+            Dim colorArchiveName As String = String.Format("{0}_color{1}", fileInfo.Name.Replace(fileInfo.Extension, String.Empty), fileInfo.Extension)
             Dim count As Integer = 1
             ' Archive names never overwrite an existing file: "deed_color.tif", then
             ' "deed_color_1.tif", "deed_color_2.tif".
-            Do While File.Exists(Path.Combine(archivePath, selectedFileTwo))
-                selectedFileTwo = String.Format("{0}{1}_{2}{3}", fileInfo.Name.Replace(fileInfo.Extension, String.Empty), "_color", count, fileInfo.Extension)
+            Do While File.Exists(Path.Combine(archivePath, colorArchiveName))
+                colorArchiveName = String.Format("{0}{1}_{2}{3}", fileInfo.Name.Replace(fileInfo.Extension, String.Empty), "_color", count, fileInfo.Extension)
                 count = count + 1
             Loop
             ' This can run before the caller has created the archive folder, for example for the
@@ -544,7 +543,7 @@ Public Class ERecordingProcessor
             If Not Directory.Exists(archivePath) Then
                 Directory.CreateDirectory(archivePath)
             End If
-            File.Move(imageNameColor, Path.Combine(archivePath, selectedFileTwo))
+            File.Move(imageNameColor, Path.Combine(archivePath, colorArchiveName))
         End If
 
         'Convert all image resolutions to 300x300
