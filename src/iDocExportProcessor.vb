@@ -26,7 +26,7 @@ Public Class iDocExportProcessor
     ''' been assigned by either constructor.
     ''' </summary>
     Private _optionsDal As Lazy(Of OptionsDal)
-    Private _iDocSyncDal As Lazy(Of iDocExportDal)
+    Private _iDocExportDal As Lazy(Of iDocExportDal)
 
     Private _currentLogFileName As String
     ''' <summary>
@@ -79,7 +79,7 @@ Public Class iDocExportProcessor
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Exclude)>
     Public Function DoesCustomerHaveiDocSyncHistory(ByVal customerId As Integer) As Boolean
         WriteToDebugLog("Entering DoesCustomerHaveiDocSyncHistory", _debugMode)
-        Return _iDocSyncDal.Value.DoesCustomerHaveiDocSyncHistory(customerId)
+        Return _iDocExportDal.Value.DoesCustomerHaveiDocSyncHistory(customerId)
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.FileSystem)>
@@ -90,17 +90,17 @@ Public Class iDocExportProcessor
 
         Dim timeOfExport As Date
         Dim iDocExportResult As New iDocExportResults
-        Dim error_message As String = String.Empty
+        Dim resourcePath As String = String.Empty
         Dim newChangedDocumentIds As New List(Of Integer)
         Dim exportedCount As Integer
 
         Try
             WriteToDebugLog("Getting & Setting Resource Path", criteria.DebugMode)
-            ' From here on error_message carries the resource_path option value. It is passed to
-            ' the document query and to _CopyImages as the image root.
-            error_message = _optionsDal.Value.GetOptionValue(New OptionCriteria() With {.OptionKey = "resource_path"})
+            ' The resource_path option value is passed to the document query and to _CopyImages
+            ' as the image root.
+            resourcePath = _optionsDal.Value.GetOptionValue(New OptionCriteria() With {.OptionKey = "resource_path"})
 
-            If String.IsNullOrWhiteSpace(error_message) Then
+            If String.IsNullOrWhiteSpace(resourcePath) Then
                 iDocExportResult.Errors.Add(String.Format("{0}: Unable to export: Resource path is not set in DocuPro.", Me.CurrentDateTime.ToString()))
             End If
             WriteToDebugLog("Done Setting Resource Path", criteria.DebugMode)
@@ -117,7 +117,7 @@ Public Class iDocExportProcessor
                 timeOfExport = Me.CurrentDateTime
                 iDocExportResult.LastSyncTime = Me.CurrentDateTime.ToString("M/d/yyyy h:mm:ss tt")
                 WriteToDebugLog("Getting document IDs to Export", criteria.DebugMode)
-                newChangedDocumentIds = _iDocSyncDal.Value.GetNewAndChangedDocumentIdsForiDocExport(criteria)
+                newChangedDocumentIds = _iDocExportDal.Value.GetNewAndChangedDocumentIdsForiDocExport(criteria)
 
                 WriteToDebugLog("Done Getting document IDs to Export", criteria.DebugMode)
             Catch ex As Exception
@@ -159,7 +159,7 @@ Public Class iDocExportProcessor
                             documentIdList.RemoveRange(0, idsProcessThisLoop.Count)
 
                             WriteToDebugLog("Getting document results from IDs", criteria.DebugMode)
-                            documents = _iDocSyncDal.Value.GetDocumentsForiDocSync(idsProcessThisLoop, error_message)
+                            documents = _iDocExportDal.Value.GetDocumentsForiDocSync(idsProcessThisLoop, resourcePath)
                             WriteToDebugLog("Done Getting document results from IDs", criteria.DebugMode)
                         Catch ex As Exception
                             WriteToDebugLog(String.Format("Error: {0}", ex.ToString()), criteria.DebugMode)
@@ -175,7 +175,7 @@ Public Class iDocExportProcessor
 
                             If Not iDocExportResult.Errors.Any() Then
                                 'if successful, now copy the images as well.
-                                _CopyImages(criteria, documents, error_message, iDocExportResult)
+                                _CopyImages(criteria, documents, resourcePath, iDocExportResult)
                             End If
                         Else
                             WriteToDebugLog("Quitting - errors encountered above", criteria.DebugMode)
@@ -355,9 +355,9 @@ Public Class iDocExportProcessor
         ' Id 0 marks a new notification: it is inserted and the new id returned. Any other id is
         ' updated in place and returned unchanged.
         If notification.Id = 0 Then
-            newId = _iDocSyncDal.Value.AddIDocSyncNotification(notification)
+            newId = _iDocExportDal.Value.AddIDocSyncNotification(notification)
         Else
-            _iDocSyncDal.Value.UpdateIDocSyncNotification(notification)
+            _iDocExportDal.Value.UpdateIDocSyncNotification(notification)
         End If
 
         WriteToDebugLog("Leaving SaveIDocSyncNotification", _debugMode)
@@ -411,12 +411,12 @@ Public Class iDocExportProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Surface)>
     Private Sub _InitializeDals()
-        _iDocSyncDal = New Lazy(Of iDocExportDal)(Function() _LoadiDocSyncDal())
+        _iDocExportDal = New Lazy(Of iDocExportDal)(Function() _LoadiDocExportDal())
         _optionsDal = New Lazy(Of OptionsDal)(Function() _LoadOptionsDal())
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Surface)>
-    Private Function _LoadiDocSyncDal() As iDocExportDal
+    Private Function _LoadiDocExportDal() As iDocExportDal
         ' A blank connection string selects the DAL's parameterless constructor.
         If String.IsNullOrWhiteSpace(_connectionString) Then
             Return New iDocExportDal()
@@ -551,8 +551,7 @@ Public Class iDocExportProcessor
 
         WriteToDebugLog("Validating FTP Settings", criteria.DebugMode)
         ' Every missing setting is reported at once, and no zip is built unless all are present.
-        Dim validationErrors As List(Of String) = _ValidateFTPSettings(criteria)
-        exceptions.AddRange(validationErrors)
+        exceptions.AddRange(_ValidateFTPSettings(criteria))
 
         If Not exceptions.Any() Then
             WriteToDebugLog("Done validating FTP settings: Settings OK", criteria.DebugMode)
@@ -791,9 +790,7 @@ Public Class iDocExportProcessor
             ' step stops this batch at its first document.
             If Not exportResult.Errors.Any() Then
 
-                Dim resultOfCreateDocument As Boolean = _HandleDocumentCreation(document, exportResult, DocumentExportPath)
-
-                If resultOfCreateDocument Then
+                If _HandleDocumentCreation(document, exportResult, DocumentExportPath) Then
                     documentsProcessedSuccessfully = documentsProcessedSuccessfully + 1
                 End If
 
@@ -1118,11 +1115,11 @@ Public Class iDocExportProcessor
 
         ' The DAL call sits outside the Try, so its exceptions propagate to the caller rather than
         ' becoming entries in Errors.
-        Dim gov_Lots As GovernmentLots = _iDocSyncDal.Value.GetGovernmentLotsForExport(maxTwpDigits, use_trs_prefix, use_trs_suffix, maxRgeDigits)
+        Dim governmentLots As GovernmentLots = _iDocExportDal.Value.GetGovernmentLotsForExport(maxTwpDigits, use_trs_prefix, use_trs_suffix, maxRgeDigits)
 
         Try
             Using writer As StreamWriter = IO.File.CreateText(govLotExportFilePath)
-                writer.Write(gov_Lots.ToXml())
+                writer.Write(governmentLots.ToXml())
             End Using
         Catch exNotSupported As NotSupportedException
             Dim errorMessage As String = String.Format("Unable to Export 'gov_lots.xml' file: The export path cannot be found (IE it is on a mapped drive that is not accessible). {0}", exNotSupported.ToString())
@@ -1173,7 +1170,7 @@ Public Class iDocExportProcessor
 
         ' This query runs outside the Try, so its exceptions propagate to the caller rather than
         ' becoming entries in Errors.
-        Dim iDocExportInstrument As iDocExportInstruments = _iDocSyncDal.Value.GetInstrumentsForiDocExport
+        Dim iDocExportInstrument As iDocExportInstruments = _iDocExportDal.Value.GetInstrumentsForiDocExport
 
         Try
             Using writer As StreamWriter = IO.File.CreateText(instrumentExportPath)
@@ -1231,7 +1228,7 @@ Public Class iDocExportProcessor
 
         ' With no last sync time, Nothing is passed through to the removal query unchanged. Like
         ' the other DAL calls, this one runs outside the Try.
-        Dim removals As iDocExportRemovals = _iDocSyncDal.Value.GetRemovalsForiDocExport(lastSyncDateTime)
+        Dim removals As iDocExportRemovals = _iDocExportDal.Value.GetRemovalsForiDocExport(lastSyncDateTime)
 
         Try
             Using writer As StreamWriter = IO.File.CreateText(removalExportPath)
