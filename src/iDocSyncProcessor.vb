@@ -491,9 +491,6 @@ Public Class iDocSyncProcessor
                             End Try
                         End If
                     End If
-
-                    If (iDocExportCriteria.FTPExport) Then
-                    End If
                 End If
             Next
         Next
@@ -505,13 +502,12 @@ Public Class iDocSyncProcessor
         Dim listOfProcessingErrors As New List(Of String)
         Dim baseExportFolder As New DirectoryInfo(iDocExportCriteria.BaseExportFolder)
         Dim zipFileName As String
-        Dim fileToZipPath As String
+        Dim zipFilePath As String
         Dim responseMessage As String
 
         WriteEventLog("Validating FTP Settings", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
         ' Validation reports every missing setting at once, and no zip is made if any is missing.
-        Dim errors = _ValidateFTPSettings(iDocExportCriteria)
-        listOfProcessingErrors.AddRange(errors)
+        listOfProcessingErrors.AddRange(_ValidateFTPSettings(iDocExportCriteria))
         If Not listOfProcessingErrors.Any() Then
             WriteEventLog("Done validating FTP settings: Settings OK", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
             Try
@@ -520,7 +516,7 @@ Public Class iDocSyncProcessor
                 ' clock, so a 2:05:09 PM run gives "140509". Date and time come from two separate
                 ' clock reads.
                 zipFileName = String.Format("{0}Export_{1}_{2}.zip", iDocExportCriteria.SubsetToExport, (CurrentDateTime.Date.ToString("yyyyMMdd")), CurrentDateTime.ToString("HHmmss"))
-                fileToZipPath = Path.Combine(iDocExportCriteria.BaseExportFolder, zipFileName)
+                zipFilePath = Path.Combine(iDocExportCriteria.BaseExportFolder, zipFileName)
                 Using zipArchive As New ZipFile()
                     ' ArchiveSegmentSize is in millions of bytes. For example, 50 gives segments
                     ' of 50,000,000 bytes. DotNetZip then writes numbered .z01, .z02 ... segments
@@ -539,7 +535,7 @@ Public Class iDocSyncProcessor
 
                     ' AddDirectory lists the folder when it is called. The archive saved here into
                     ' that same folder is therefore not one of its own entries.
-                    zipArchive.Save(fileToZipPath)
+                    zipArchive.Save(zipFilePath)
                 End Using
                 WriteEventLog("Done creating Zip file for FTP", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
             Catch ex As Exception
@@ -586,9 +582,9 @@ Public Class iDocSyncProcessor
                             Threading.Thread.Sleep(TimeSpan.FromMinutes(15))
                         End If
                         Dim tempBaseDir As New DirectoryInfo(iDocExportCriteria.BaseExportFolder)
-                        Dim filesToZip As FileInfo() = tempBaseDir.GetFiles()
+                        Dim filesToSend As FileInfo() = tempBaseDir.GetFiles()
 
-                        For Each oFileInfo As FileInfo In filesToZip
+                        For Each oFileInfo As FileInfo In filesToSend
                             WriteEventLog("Attempting to transmit the file " & oFileInfo.Name & " via FTP.", EventLogEntryType.Information, iDocExportCriteria.EnableLogging)
                             Dim exportFactory As AExternalFactory
 
@@ -723,8 +719,7 @@ Public Class iDocSyncProcessor
 
             If Not exportResult.Errors.Any Then
                 ' A document is counted only when its file was fully written.
-                Dim tempResult As Boolean = _HandleDocumentCreation(iDoc, exportResult, filePath)
-                If tempResult Then
+                If _HandleDocumentCreation(iDoc, exportResult, filePath) Then
                     exportedDocumentsCount += 1
                 End If
             Else
