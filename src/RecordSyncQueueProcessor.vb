@@ -259,8 +259,8 @@ Namespace Processors
             If Not historicalIndexIdsForExport Is Nothing AndAlso historicalIndexIdsForExport.Any Then
 
                 Dim procListingIds As New List(Of Integer)
-                Dim batchSize As Integer = historicalIndexIdsForExport.Count
-                Dim batchCount As Integer = 0
+                Dim totalCount As Integer = historicalIndexIdsForExport.Count
+                Dim processedCount As Integer = 0
 
                 procListingIds.AddRange(historicalIndexIdsForExport)
 
@@ -269,10 +269,10 @@ Namespace Processors
                 ' Ids are taken in chunks of at most 1000. For example, 2,350 ids are fetched as
                 ' 1000, 1000 and 350. A failed chunk ends the loop, so later ids are skipped, but
                 ' listings already fetched are still queued below.
-                While batchCount < batchSize
+                While processedCount < totalCount
                     Try
                         Dim currentProcListings = procListingIds.Take(1000).ToList()
-                        batchCount += currentProcListings.Count
+                        processedCount += currentProcListings.Count
                         procListingIds.RemoveRange(0, currentProcListings.Count)
                         _listingsToExport.AddRange(_iDocExportDal.Value.GetHistoricalIndexListingsForIdocSync(currentProcListings, projectKey))
                     Catch ex As Exception
@@ -335,8 +335,8 @@ Namespace Processors
             If Not documentIdsForExport Is Nothing AndAlso documentIdsForExport.Any Then
 
                 Dim procDocIds As New List(Of Integer)
-                Dim batchSize As Integer = documentIdsForExport.Count
-                Dim batchCount As Integer = 0
+                Dim totalCount As Integer = documentIdsForExport.Count
+                Dim processedCount As Integer = 0
 
                 procDocIds.AddRange(documentIdsForExport)
 
@@ -345,10 +345,10 @@ Namespace Processors
                 ' Ids are fetched in chunks of at most 1000; 2,350 ids take three calls (1000,
                 ' 1000, 350). On the first failure the loop stops, and only documents already
                 ' fetched get queued.
-                While batchCount < batchSize
+                While processedCount < totalCount
                     Try
                         Dim currentProcDocs = procDocIds.Take(1000).ToList()
-                        batchCount += currentProcDocs.Count
+                        processedCount += currentProcDocs.Count
                         procDocIds.RemoveRange(0, currentProcDocs.Count)
                         _documentsToExport.AddRange(_iDocExportDal.Value.GetDocumentsForiDocSync(currentProcDocs, projectKey))
                     Catch ex As Exception
@@ -427,21 +427,21 @@ Namespace Processors
             ' The anonymous type uses Key fields, so two entries count as equal when both the
             ' listing id and the image id match. This yields one pass per listing, or per listing
             ' image, however many queue rows it has.
-            Dim groupedByType As IEnumerable(Of DocuProCommon.Entities.HistoricalIndexRecordSyncQueueEntity) = toProcess.DistinctBy(Function(x) New With {Key x.HistoricalIndexListingID, Key x.HistoricalIndexImageID})
+            Dim distinctRecords As IEnumerable(Of DocuProCommon.Entities.HistoricalIndexRecordSyncQueueEntity) = toProcess.DistinctBy(Function(x) New With {Key x.HistoricalIndexListingID, Key x.HistoricalIndexImageID})
 
-            For Each TyperecordSyncQueue In groupedByType
+            For Each distinctRecord In distinctRecords
 
                 Dim historicalIndexArgs As New HistoricalIndexSyncQueueProcessArgs
                 Dim currentSyncRecord As New DocuProCommon.Entities.HistoricalIndexRecordSyncQueueEntity
                 Dim sortedSyncRecordEntities As List(Of DocuProCommon.Entities.HistoricalIndexRecordSyncQueueEntity)
 
-                If TyperecordSyncQueue.HistoricalIndexImageID.HasValue Then
+                If distinctRecord.HistoricalIndexImageID.HasValue Then
                     ' Collects every queue entry for this exact listing image, newest first.
-                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.HistoricalIndexListingID = TyperecordSyncQueue.HistoricalIndexListingID AndAlso syncItem.HistoricalIndexImageID.HasValue AndAlso syncItem.HistoricalIndexImageID.Value = TyperecordSyncQueue.HistoricalIndexImageID.Value Order By syncItem.DateTimeStamp Descending).ToList
+                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.HistoricalIndexListingID = distinctRecord.HistoricalIndexListingID AndAlso syncItem.HistoricalIndexImageID.HasValue AndAlso syncItem.HistoricalIndexImageID.Value = distinctRecord.HistoricalIndexImageID.Value Order By syncItem.DateTimeStamp Descending).ToList
                 Else
                     ' Collects only the listing's own entries, those without an image id, newest
                     ' first, so its image entries are not mixed in.
-                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.HistoricalIndexListingID = TyperecordSyncQueue.HistoricalIndexListingID AndAlso Not syncItem.HistoricalIndexImageID.HasValue Order By syncItem.DateTimeStamp Descending).ToList
+                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.HistoricalIndexListingID = distinctRecord.HistoricalIndexListingID AndAlso Not syncItem.HistoricalIndexImageID.HasValue Order By syncItem.DateTimeStamp Descending).ToList
                 End If
 
                 ' A queued entry with ActionID 3 or 1 takes priority over any newer entry for the
@@ -542,20 +542,20 @@ Namespace Processors
             Dim toProcess As List(Of DocuProCommon.Entities.RecordSyncQueueEntity) = _recordSyncQueueDal.Value.GetListOfSyncDocumentQueueItems
             ' One pass per distinct DocumentID/ImageID pair. Entries with no ImageID stand for the
             ' document itself and group apart from its images.
-            Dim groupedByType As IEnumerable(Of DocuProCommon.Entities.RecordSyncQueueEntity) = toProcess.DistinctBy(Function(x) New With {Key x.DocumentID, Key x.ImageID})
+            Dim distinctRecords As IEnumerable(Of DocuProCommon.Entities.RecordSyncQueueEntity) = toProcess.DistinctBy(Function(x) New With {Key x.DocumentID, Key x.ImageID})
 
-            For Each TyperecordSyncQueue In groupedByType
+            For Each distinctRecord In distinctRecords
 
                 Dim docArgs As New RecordSyncQueueProcessArgs
                 Dim currentSyncRecord As New DocuProCommon.Entities.RecordSyncQueueEntity
                 Dim sortedSyncRecordEntities As List(Of DocuProCommon.Entities.RecordSyncQueueEntity)
 
-                If TyperecordSyncQueue.ImageID.HasValue Then
+                If distinctRecord.ImageID.HasValue Then
                     ' Collects every entry for this exact document image, newest first.
-                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.DocumentID = TyperecordSyncQueue.DocumentID AndAlso syncItem.ImageID.HasValue AndAlso syncItem.ImageID.Value = TyperecordSyncQueue.ImageID.Value Order By syncItem.DateTimeStamp Descending).ToList
+                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.DocumentID = distinctRecord.DocumentID AndAlso syncItem.ImageID.HasValue AndAlso syncItem.ImageID.Value = distinctRecord.ImageID.Value Order By syncItem.DateTimeStamp Descending).ToList
                 Else
                     ' Collects only the document's own entries (no ImageID), newest first.
-                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.DocumentID = TyperecordSyncQueue.DocumentID AndAlso Not syncItem.ImageID.HasValue Order By syncItem.DateTimeStamp Descending).ToList
+                    sortedSyncRecordEntities = (From syncItem In toProcess Where syncItem.DocumentID = distinctRecord.DocumentID AndAlso Not syncItem.ImageID.HasValue Order By syncItem.DateTimeStamp Descending).ToList
                 End If
 
                 ' A queued entry with ActionID 3 or 1 beats any newer entry for the same
