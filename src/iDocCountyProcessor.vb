@@ -23,7 +23,7 @@ Public Class iDocCountyProcessor
     ''' <summary>
     ''' Created on first use of Value, so the constructors never build a DAL.
     ''' </summary>
-    Private iDocCountyDal As Lazy(Of iDocCountyDal)
+    Private _iDocCountyDal As Lazy(Of iDocCountyDal)
     Private ReadOnly _connectionString As String
 
     <ExcludeFromCodeCoverage()>
@@ -34,7 +34,7 @@ Public Class iDocCountyProcessor
 
     <ExcludeFromCodeCoverage()>
     Private Sub _InitializeDals()
-        iDocCountyDal = New Lazy(Of iDocCountyDal)(Function() _LoadiDocCountyDal())
+        _iDocCountyDal = New Lazy(Of iDocCountyDal)(Function() _LoadiDocCountyDal())
     End Sub
 
     <ExcludeFromCodeCoverage()>
@@ -51,10 +51,10 @@ Public Class iDocCountyProcessor
     Public Function GetDocument(ByVal documentProDocumentId As Integer, ByVal documentNumber As String, ByVal departmentName As String) As DocumentEntity
         ' Matching by the records system's id comes first; number and department are used only
         ' when that finds nothing.
-        Dim iDocCountyDocument = iDocCountyDal.Value.GetDocumentByDocumentProID(documentProDocumentId)
+        Dim iDocCountyDocument = _iDocCountyDal.Value.GetDocumentByDocumentProID(documentProDocumentId)
 
         If iDocCountyDocument Is Nothing Then
-            iDocCountyDocument = iDocCountyDal.Value.GetDocument(documentNumber, departmentName)
+            iDocCountyDocument = _iDocCountyDal.Value.GetDocument(documentNumber, departmentName)
         End If
 
         Return iDocCountyDocument
@@ -65,18 +65,18 @@ Public Class iDocCountyProcessor
 
         ' With no last alert date, the DAL is not called and an empty list is returned.
         If lastAlertDate.HasValue = True Then
-            iDocCountyDocuments = iDocCountyDal.Value.GetDocumentsForDocumentAlerts(lastAlertDate.Value)
+            iDocCountyDocuments = _iDocCountyDal.Value.GetDocumentsForDocumentAlerts(lastAlertDate.Value)
         End If
 
         Return iDocCountyDocuments
     End Function
 
     Public Function GetDocumentId(ByVal documentNumber As String, ByVal departmentName As String, ByVal documentProDocumentId As Integer) As Integer
-        Dim iDocCountyDocumentId = iDocCountyDal.Value.GetDocumentIdByDocumentProID(documentProDocumentId)
+        Dim iDocCountyDocumentId = _iDocCountyDal.Value.GetDocumentIdByDocumentProID(documentProDocumentId)
 
         ' Zero means no match by the records system's id.
         If iDocCountyDocumentId = 0 Then
-            iDocCountyDocumentId = iDocCountyDal.Value.GetDocumentId(documentNumber, departmentName)
+            iDocCountyDocumentId = _iDocCountyDal.Value.GetDocumentId(documentNumber, departmentName)
         End If
 
         Return iDocCountyDocumentId
@@ -84,26 +84,26 @@ Public Class iDocCountyProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Function GetDocumentImages(ByVal iDocDocumentID As Integer) As List(Of ImageEntity)
-        Return iDocCountyDal.Value.GetDocumentImages(iDocDocumentID)
+        Return _iDocCountyDal.Value.GetDocumentImages(iDocDocumentID)
     End Function
 
     Public Function GetHistoricalIndexListing(ByVal documentProListingId As Integer, ByVal parentId As Integer?, ByVal name As String) As HistoricalIndexEntity
-        Dim iDocCountyHIListing = iDocCountyDal.Value.GetHistoricalIndexListingByDocumentProListingId(documentProListingId)
+        Dim iDocCountyHIListing = _iDocCountyDal.Value.GetHistoricalIndexListingByDocumentProListingId(documentProListingId)
 
         If iDocCountyHIListing Is Nothing Then
-            iDocCountyHIListing = iDocCountyDal.Value.GetHistoricalIndexListing(parentId, name)
+            iDocCountyHIListing = _iDocCountyDal.Value.GetHistoricalIndexListing(parentId, name)
         End If
 
         Return iDocCountyHIListing
     End Function
 
     Public Function GetHistoricalIndexListingId(ByVal documentProListingId As Integer, ByVal parentId As Integer?, ByVal name As String) As Integer
-        Dim iDocCountyHIListingId = iDocCountyDal.Value.GetHistoricalIndexListingIdByDocumentProID(documentProListingId)
+        Dim iDocCountyHIListingId = _iDocCountyDal.Value.GetHistoricalIndexListingIdByDocumentProID(documentProListingId)
 
         If iDocCountyHIListingId = 0 Then
             ' The argument order here is name then parentId, the reverse of
             ' GetHistoricalIndexListing.
-            iDocCountyHIListingId = iDocCountyDal.Value.GetHistoricalIndexListingId(name, parentId)
+            iDocCountyHIListingId = _iDocCountyDal.Value.GetHistoricalIndexListingId(name, parentId)
         End If
 
         Return iDocCountyHIListingId
@@ -111,47 +111,47 @@ Public Class iDocCountyProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Function GetImage(ByVal iDocDocumentId As Integer, ByVal relativePath As String, ByVal filename As String, ByVal pageNumber As Integer) As ImageEntity
-        Return iDocCountyDal.Value.GetImage(iDocDocumentId, relativePath, filename, pageNumber)
+        Return _iDocCountyDal.Value.GetImage(iDocDocumentId, relativePath, filename, pageNumber)
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Function GetHistoricalIndexImage(ByVal historicalIndexId As Integer, ByVal relativePath As String, ByVal filename As String) As HistoricalIndexImageEntity
-        Return iDocCountyDal.Value.GetHistoricalIndexImage(historicalIndexId, relativePath, filename)
+        Return _iDocCountyDal.Value.GetHistoricalIndexImage(historicalIndexId, relativePath, filename)
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub InsertDocument(ByVal iDocDocument As DocumentEntity)
-        iDocCountyDal.Value.InsertDocument(iDocDocument)
+        _iDocCountyDal.Value.InsertDocument(iDocDocument)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub InsertHistoricalIndexListing(ByVal iDocHIListing As HistoricalIndexEntity)
-        iDocCountyDal.Value.InsertHistoricalIndexListing(iDocHIListing)
+        _iDocCountyDal.Value.InsertHistoricalIndexListing(iDocHIListing)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub InsertImage(ByVal iDocImage As ImageEntity)
-        iDocCountyDal.Value.InsertImage(iDocImage)
+        _iDocCountyDal.Value.InsertImage(iDocImage)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub InsertHistoricalIndexImage(ByVal historicalIndexImageEntity As HistoricalIndexImageEntity)
-        iDocCountyDal.Value.InsertHistoricalIndexImage(historicalIndexImageEntity)
+        _iDocCountyDal.Value.InsertHistoricalIndexImage(historicalIndexImageEntity)
     End Sub
 
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Function RemoveDocumentAndRelatedRecords(ByVal iDocDocumentID As Integer) As String
-        Return iDocCountyDal.Value.RemoveDocumentAndRelatedRecords(iDocDocumentID)
+        Return _iDocCountyDal.Value.RemoveDocumentAndRelatedRecords(iDocDocumentID)
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub RemoveImageRecord(ByVal imageId As Integer)
-        iDocCountyDal.Value.RemoveImageRecord(imageId)
+        _iDocCountyDal.Value.RemoveImageRecord(imageId)
     End Sub
 
     Public Sub SetOption(ByVal optionKey As String, ByVal optionValue As String)
-        iDocCountyDal.Value.SetOption(optionKey, optionValue)
+        _iDocCountyDal.Value.SetOption(optionKey, optionValue)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
@@ -159,9 +159,9 @@ Public Class iDocCountyProcessor
         ' The counts and error message of the returned response cover only images removed by the
         ' loop below.
         Dim response As New UpdateIDMParentObjectResponse()
-        iDocCountyDal.Value.UpdateDocument(iDocDocument)
+        _iDocCountyDal.Value.UpdateDocument(iDocDocument)
 
-        Dim iDocImages = iDocCountyDal.Value.GetDocumentImages(iDocDocument.DocumentId)
+        Dim iDocImages = _iDocCountyDal.Value.GetDocumentImages(iDocDocument.DocumentId)
         For Each iDocImage In iDocImages
             ' A match needs the same file name, compared case-sensitively, and the same page. A
             ' stored image without a page number matches none, and more than one matching
@@ -171,7 +171,7 @@ Public Class iDocCountyProcessor
             If docuProImage Is Nothing Then
                 ' The record is removed before the file, so a failed file delete does not bring
                 ' the record back.
-                iDocCountyDal.Value.RemoveImageRecord(iDocImage.ImageId)
+                _iDocCountyDal.Value.RemoveImageRecord(iDocImage.ImageId)
                 response.ImagesRemoved += 1
 
                 ' For example, "D:\county", "books\b12" and "p1.tif" give
@@ -196,16 +196,16 @@ Public Class iDocCountyProcessor
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Function UpdateHistoricalListing(ByVal hiEntity As HistoricalIndexEntity, ByVal images As List(Of HistoricalIndexImage), ByVal countyImagePath As String) As UpdateIDMParentObjectResponse
         Dim response As New UpdateIDMParentObjectResponse()
-        iDocCountyDal.Value.UpdateHistoricalListing(hiEntity)
+        _iDocCountyDal.Value.UpdateHistoricalListing(hiEntity)
 
         ' Same rule as UpdateDocument: stored images with no matching incoming file name and page
         ' are dropped, record first, then file.
-        Dim iDocImages = iDocCountyDal.Value.GeHistoricalIndextImages(hiEntity.HistoricalIndexId)
+        Dim iDocImages = _iDocCountyDal.Value.GeHistoricalIndextImages(hiEntity.HistoricalIndexId)
         For Each iDocImage In iDocImages
             Dim docuProImage = images.SingleOrDefault(Function(image) image.Filename.Equals(iDocImage.Filename) AndAlso CInt(image.Page) = iDocImage.PageNumber)
 
             If docuProImage Is Nothing Then
-                iDocCountyDal.Value.RemoveHistoricalIndexImageRecord(iDocImage.HistoricalIndexImageId)
+                _iDocCountyDal.Value.RemoveHistoricalIndexImageRecord(iDocImage.HistoricalIndexImageId)
                 response.ImagesRemoved += 1
 
                 Dim fullFilePath = System.IO.Path.Combine(countyImagePath, iDocImage.RelativePath, iDocImage.Filename)
@@ -226,12 +226,12 @@ Public Class iDocCountyProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub UpdateHistoricalIndexImage(ByVal historicalIndexImageEntity As HistoricalIndexImageEntity)
-        iDocCountyDal.Value.UpdateHistoricalIndexImage(historicalIndexImageEntity)
+        _iDocCountyDal.Value.UpdateHistoricalIndexImage(historicalIndexImageEntity)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.DalWrapper)>
     Public Sub UpdateImage(ByVal existingImage As ImageEntity)
-        iDocCountyDal.Value.UpdateImage(existingImage)
+        _iDocCountyDal.Value.UpdateImage(existingImage)
     End Sub
 End Class
 End Namespace

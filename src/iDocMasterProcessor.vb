@@ -11,7 +11,7 @@ Namespace Processors
 ''' </summary>
 Public Class iDocMasterProcessor
 #Region "Class Variables"
-    Private iDocMasterDal As Lazy(Of iDocMasterDal)
+    Private _iDocMasterDal As Lazy(Of iDocMasterDal)
     Private ReadOnly _connectionString As String
 
     Private Const county_db_user_id As String = "DocuProServer"
@@ -36,7 +36,7 @@ Public Class iDocMasterProcessor
     '  ---------------------- Supporting Methods --------------------------
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ProcessorDalAssignmentNotNecessary)>
     Private Sub _InitializeDals()
-        iDocMasterDal = New Lazy(Of iDocMasterDal)(Function() _LoadiDocMasterDal())
+        _iDocMasterDal = New Lazy(Of iDocMasterDal)(Function() _LoadiDocMasterDal())
     End Sub
 
     ''' <summary>
@@ -55,12 +55,12 @@ Public Class iDocMasterProcessor
 
 #Region "Public Methods"
     Public Sub AddDocumentAlertHistory(documentAlert As DocumentAlertHistoryEntity)
-        iDocMasterDal.Value.AddDocumentAlertHistory(documentAlert)
+        _iDocMasterDal.Value.AddDocumentAlertHistory(documentAlert)
     End Sub
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.SimpleGetOrDelete)>
     Public Function GetCustomerId(countyKey As String) As Integer
-        Return iDocMasterDal.Value.GetCustomerId(countyKey)
+        Return _iDocMasterDal.Value.GetCustomerId(countyKey)
     End Function
 
     ''' <summary>
@@ -69,7 +69,7 @@ Public Class iDocMasterProcessor
     ''' </summary>
     Public Function GetCountyConnectionString(countyKey As String) As String
         Dim connectionString = String.Empty
-        Dim connInfo = iDocMasterDal.Value.GetCountyConnectionInfo(countyKey)
+        Dim connInfo = _iDocMasterDal.Value.GetCountyConnectionInfo(countyKey)
         If Not connInfo Is Nothing Then
             ' Server and database come from the registry for each county. The login is always SQL
             ' authentication with the fixed account in the constants above, never Windows
@@ -88,30 +88,30 @@ Public Class iDocMasterProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.SimpleGetOrDelete)>
     Public Function GetCountyImagePath(countyKey As String) As String
-        Return iDocMasterDal.Value.GetCountyImagePath(countyKey)
+        Return _iDocMasterDal.Value.GetCountyImagePath(countyKey)
     End Function
 
     Public Function GetAllDocAlertCounties() As List(Of CountyEntity)
-        Return iDocMasterDal.Value.GetAllDocAlertCounties()
+        Return _iDocMasterDal.Value.GetAllDocAlertCounties()
     End Function
 
     Public Function GetDocumentAlertSettings() As List(Of DocuProCommon.POCO.iDocMaster.DocumentAlert)
-        Return iDocMasterDal.Value.GetDocumentAlertSettings()
+        Return _iDocMasterDal.Value.GetDocumentAlertSettings()
     End Function
 
     Public Function GetUserById(userId As Integer) As UserEntity
-        Return iDocMasterDal.Value.GetUserById(userId)
+        Return _iDocMasterDal.Value.GetUserById(userId)
     End Function
 
     ''' <summary>
     ''' The nullable return allows Nothing to be passed back for a county.
     ''' </summary>
     Public Function GetLastDocAlertDate(countyKey As String) As Date?
-        Return iDocMasterDal.Value.GetLastDocAlertDate(countyKey)
+        Return _iDocMasterDal.Value.GetLastDocAlertDate(countyKey)
     End Function
 
     Public Sub SetLastDocAlertDate(countyKey As String, lastDate As Date)
-        iDocMasterDal.Value.SetLastDocAlertDate(countyKey, lastDate)
+        _iDocMasterDal.Value.SetLastDocAlertDate(countyKey, lastDate)
     End Sub
 
 #End Region
