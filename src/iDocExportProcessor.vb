@@ -697,9 +697,9 @@ Public Class iDocExportProcessor
                                         _WriteToFullLog(String.Empty, exportResults)
                                         _WriteToCurrentExportLog(String.Empty, exportResults)
 
-                                        Dim message2 = String.Format("{0}: Send Success Response From FTP Server: {1}", Me.CurrentDateTime.ToString(), successfullySent)
-                                        _WriteToFullLog(message2, exportResults)
-                                        _WriteToCurrentExportLog(message2, exportResults)
+                                        Dim sendResultMessage = String.Format("{0}: Send Success Response From FTP Server: {1}", Me.CurrentDateTime.ToString(), successfullySent)
+                                        _WriteToFullLog(sendResultMessage, exportResults)
+                                        _WriteToCurrentExportLog(sendResultMessage, exportResults)
 
                                         If ftpSendResult.ErrorMessages IsNot Nothing Then
                                             logMsg = String.Format("{0}: FTP Errors Collection Count: {1}", Me.CurrentDateTime.ToString(), ftpSendResult.ErrorMessages.Count)

@@ -902,25 +902,25 @@ Public Class iDocSyncProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.ProcessorToDal)>
     Private Function _ValidateFTPSettings(iDocExportCriteria As iDocExportCriteria) As List(Of String)
-        Dim FTPCredentialValidationErrors As New List(Of String)
+        Dim validationErrors As New List(Of String)
 
         If (String.IsNullOrWhiteSpace(iDocExportCriteria.FTPHost)) Then
-            FTPCredentialValidationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP Host is not set.")
+            validationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP Host is not set.")
         End If
 
         If (String.IsNullOrWhiteSpace(iDocExportCriteria.FTPUsername)) Then
-            FTPCredentialValidationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP username is not set.")
+            validationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP username is not set.")
         End If
 
         If (String.IsNullOrWhiteSpace(iDocExportCriteria.FTPPassword)) Then
-            FTPCredentialValidationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP password is not set.")
+            validationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP password is not set.")
         End If
 
         If (iDocExportCriteria.FTPPort = 0) Then
-            FTPCredentialValidationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP Port is not set.")
+            validationErrors.Add($"{CurrentDateTime.ToString()}: Unable to transmit files: FTP Port is not set.")
         End If
 
-        Return FTPCredentialValidationErrors
+        Return validationErrors
     End Function
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Driver)>
