@@ -2,7 +2,7 @@ Imports Atalasoft.Annotate
 Imports Atalasoft.Imaging
 Imports Atalasoft.Imaging.Codec
 
-' Annotation data in a TIFF tag (XMP or Wang alike) is, in this replacement, UTF-8 text of its own, one annotation a line:
+' Annotation data in a TIFF tag (XMP or Wang alike) is, in this stand-in, UTF-8 text of its own, one annotation a line:
 '     Kind|X|Y|Width|Height|Fill|CreationTime|Text
 ' Kind: Rectangle, Text or HotSpot. X, Y, Width, Height: pixels (invariant numbers). Fill: the brush colour as ARGB
 ' hex (FF000000 is black), empty for none. CreationTime: yyyy-MM-ddTHH:mm:ss. Text: the rest of the line (Text only).

@@ -1,6 +1,6 @@
 Imports Atalasoft.Imaging.Codec
 
-' A small replacement for the parts of the Atalasoft imaging library (DotImage, DotAnnotate) that the
+' STUB: a small replacement for the parts of the Atalasoft imaging library (DotImage, DotAnnotate) that the
 ' processors call, and for the PDF-to-TIFF converter class they name (PdfToTiff.vb). An image is a System.Drawing
 ' bitmap (24 bits, so that it can be drawn on) with its resolution and the pixel format it stands for; TIFF pages are
 ' decoded and encoded with BitMiracle.LibTiff.NET (Group 4, LZW, none), since libgdiplus writes neither Group 4 nor

@@ -1,4 +1,4 @@
-' The PDF-to-TIFF converter class the processors name, under both its names (see Imaging.vb). Rendering PDF
+' STUB (see Imaging.vb): the PDF-to-TIFF converter class the processors name, under both its names. Rendering PDF
 ' pages is a renderer's work: it hands on to Ghostscript (the "gs" program, Debian's ghostscript package).
 Namespace IxroliaAtalasoft
     Public Class IxroliaAtalasoft

@@ -1,4 +1,4 @@
-' A small replacement for the event aggregator of Prism 4 (Microsoft.Practices.Prism.Events), which no
+' STUB: a small replacement for the event aggregator of Prism 4 (Microsoft.Practices.Prism.Events), which no
 ' package serves. One shared instance per event type; Publish calls every subscriber on the publisher's thread,
 ' in the order they subscribed. Subscribers are held by strong references (Prism 4 holds weak ones by default),
 ' so a subscriber stays alive until it unsubscribes.
