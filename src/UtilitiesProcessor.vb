@@ -142,9 +142,9 @@ Public Class UtilitiesProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Constructor)>
     Public Function DoesDatabaseHaveRecordSyncQueueTables() As Boolean
-        Dim python As New Configuration()
-        python.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-        Dim migrator As DbMigrator = New DbMigrator(python)
+        Dim configuration As New Configuration()
+        configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
+        Dim migrator As DbMigrator = New DbMigrator(configuration)
         Dim migrations As IEnumerable(Of String) = migrator.GetDatabaseMigrations()
 
         Return migrations.Any(Function(item) item.Equals(record_sync_queue_migration, StringComparison.OrdinalIgnoreCase))
@@ -195,15 +195,14 @@ Public Class UtilitiesProcessor
         Dim criteria As New OptionCriteria With
             {
             .OptionKey = optionKey}
-        Dim result = GetOption(criteria)
-        Return result
+        Return GetOption(criteria)
     End Function
 
     Public Function GetFirstNameFromFullNameString(fullName As String, nameFormat As NameFormats) As String
         Dim firstName = String.Empty
         If Not fullName Is Nothing Then
             Dim names = fullName.Trim().Split(" ")
-            If nameFormat = nameFormat.Normal Then
+            If nameFormat = NameFormats.Normal Then
                 If names.Length > 1 Then
                     firstName = names(1).TrimEnd(",").Trim()
                 End If
@@ -225,7 +224,7 @@ Public Class UtilitiesProcessor
         Dim middleName = String.Empty
         If Not fullName Is Nothing Then
             Dim names = fullName.Trim().Split(" ")
-            If nameFormat = nameFormat.Normal Then
+            If nameFormat = NameFormats.Normal Then
                 If names.Length > 2 Then
                     middleName = names(2).TrimEnd(",").Trim()
                 End If
@@ -239,7 +238,7 @@ Public Class UtilitiesProcessor
         Dim lastName = String.Empty
         If Not fullName Is Nothing Then
             Dim names = fullName.Trim().Split(" ")
-            If nameFormat = nameFormat.Normal Then
+            If nameFormat = NameFormats.Normal Then
                 If names.Length > 0 Then
                     lastName = names(0).TrimEnd(",").Trim()
                 End If
@@ -306,9 +305,9 @@ Public Class UtilitiesProcessor
             Try
                 Dim secondsFromEpoch As Integer = BitConverter.ToInt32(dataBuffer, 0)
                 secondsFromEpoch = Net.IPAddress.NetworkToHostOrder(secondsFromEpoch)
-                Dim dblSecondsFromEpoch As UInteger = Convert.ToUInt64(secondsFromEpoch.ToString("X"), 16)
+                Dim unsignedSecondsFromEpoch As UInteger = Convert.ToUInt64(secondsFromEpoch.ToString("X"), 16)
                 newTime = Date.Parse("1900-01-01 00:00:00")
-                newTime = newTime.AddSeconds(CLng(dblSecondsFromEpoch))
+                newTime = newTime.AddSeconds(CLng(unsignedSecondsFromEpoch))
             Catch ex As Exception
                 GetNetworkTime()
             End Try
@@ -321,7 +320,7 @@ Public Class UtilitiesProcessor
         Dim suffix = String.Empty
         If Not fullName Is Nothing Then
             Dim names = fullName.Trim().Split(" ")
-            If nameFormat = nameFormat.Normal Then
+            If nameFormat = NameFormats.Normal Then
                 If names.Length > 3 Then
                     suffix = names(3).TrimEnd(",").Trim()
                 End If
@@ -461,11 +460,11 @@ Public Class UtilitiesProcessor
     End Function
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Framework)>
     Public Function GetPendingDBUpdatesList() As List(Of DBUpdate)
-        Dim python As New Configuration()
+        Dim configuration As New Configuration()
         Dim retVal As New List(Of DBUpdate)
 
-        python.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-        Dim migrator As DbMigrator = New DbMigrator(python)
+        configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
+        Dim migrator As DbMigrator = New DbMigrator(configuration)
 
         Dim migrations As IEnumerable(Of String) = migrator.GetPendingMigrations()
         For Each item As String In migrations
@@ -476,14 +475,14 @@ Public Class UtilitiesProcessor
                 migrationToCall = migrationToCall.Replace("_", String.Empty)
             End If
             Dim assembly = System.Reflection.Assembly.LoadWithPartialName("DocuproDataAccess")
-            Dim intitialType As Type
-            intitialType = assembly.[GetType](migrationToCall)
-            If intitialType IsNot Nothing Then
-                Dim initial = Activator.CreateInstance(assembly.[GetType](migrationToCall))
-                Dim descriptionProperty = initial.[GetType]().GetProperty("UpdateDescriptions")
+            Dim migrationType As Type
+            migrationType = assembly.[GetType](migrationToCall)
+            If migrationType IsNot Nothing Then
+                Dim migration = Activator.CreateInstance(assembly.[GetType](migrationToCall))
+                Dim descriptionProperty = migration.[GetType]().GetProperty("UpdateDescriptions")
 
                 If descriptionProperty IsNot Nothing Then
-                    retVal.AddRange(descriptionProperty.GetValue(initial, Nothing))
+                    retVal.AddRange(descriptionProperty.GetValue(migration, Nothing))
                 End If
             End If
         Next
@@ -491,9 +490,9 @@ Public Class UtilitiesProcessor
     End Function
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Framework)>
     Public Function GetPendingMigrationsCount() As Integer
-        Dim python As New Configuration()
-        python.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-        Dim migrator As New DbMigrator(python)
+        Dim configuration As New Configuration()
+        configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
+        Dim migrator As New DbMigrator(configuration)
         Dim migrations As IEnumerable(Of String) = migrator.GetPendingMigrations()
         Return migrations.Count
     End Function
@@ -518,14 +517,14 @@ Public Class UtilitiesProcessor
 
         Dim result As String = String.Empty
         Dim previous As Integer = -1
-        Dim relevant_scan As Boolean
+        Dim inRange As Boolean
         For Each page As Integer In pages
             If page = previous + 1 Then
-                relevant_scan = True
+                inRange = True
             Else
-                If relevant_scan Then
+                If inRange Then
                     result = result + "-" + CStr(previous)
-                    relevant_scan = False
+                    inRange = False
                     result = result + ", " + CStr(page)
                 Else
                     result = result + ", " + CStr(page)
@@ -534,7 +533,7 @@ Public Class UtilitiesProcessor
             previous = page
         Next
 
-        If relevant_scan Then result = result + "-" + CStr(previous)
+        If inRange Then result = result + "-" + CStr(previous)
         If result IsNot Nothing AndAlso result.StartsWith(", ") Then
             result = result.Substring(2)
         End If
@@ -617,22 +616,22 @@ Public Class UtilitiesProcessor
         Dim pos As Integer
 
         For Each item As String In printRange.Split(",")
-            Dim value1 As String = String.Empty
-            Dim value2 As String = String.Empty
+            Dim firstPage As String = String.Empty
+            Dim lastPage As String = String.Empty
             If item.Contains("-") Then
                 pos = item.IndexOf("-", StringComparison.Ordinal)
-                If pos > 0 Then value1 = item.Substring(0, pos)
-                If pos < item.Length - 1 Then value2 = item.Substring(pos + 1)
+                If pos > 0 Then firstPage = item.Substring(0, pos)
+                If pos < item.Length - 1 Then lastPage = item.Substring(pos + 1)
 
-                If Val(value1) < 1 Then
-                    value1 = 1
+                If Val(firstPage) < 1 Then
+                    firstPage = 1
                 End If
-                If Val(value2) > maxPages Then
-                    value2 = maxPages
+                If Val(lastPage) > maxPages Then
+                    lastPage = maxPages
                 End If
-                If Val(value1) <= Val(value2) Then
+                If Val(firstPage) <= Val(lastPage) Then
                     '** Add page range to the list
-                    For ctr As Integer = CType(Val(value1), Integer) To CType(Val(value2), Integer)
+                    For ctr As Integer = CType(Val(firstPage), Integer) To CType(Val(lastPage), Integer)
                         If Not pages.Contains(ctr) Then
                             pages.Add(ctr)
                         End If
@@ -668,7 +667,7 @@ Public Class UtilitiesProcessor
         Dim displayString = String.Empty
 
         Dim previous As Integer = -1
-        Dim relevantPage As Boolean
+        Dim inRange As Boolean
 
         results.PagesToPrint = New List(Of Integer)
 
@@ -681,11 +680,11 @@ Public Class UtilitiesProcessor
             If page > maxPages Then Continue For
 
             If page = previous + 1 Then
-                relevantPage = True
+                inRange = True
             Else
-                If relevantPage Then
+                If inRange Then
                     displayString = displayString & "-" & CStr(previous)
-                    relevantPage = False
+                    inRange = False
                     displayString = displayString & ", " & CStr(page)
                 Else
                     displayString = displayString & ", " & CStr(page)
@@ -694,7 +693,7 @@ Public Class UtilitiesProcessor
             results.PagesToPrint.Add(page)
             previous = page
         Next
-        If relevantPage Then
+        If inRange Then
             displayString = displayString & "-" & CStr(If(previous <= maxPages, previous, maxPages))
         End If
         If displayString IsNot Nothing AndAlso displayString.StartsWith(", ") Then
@@ -707,9 +706,9 @@ Public Class UtilitiesProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Constructor)>
     Public Sub PerformDatabaseMigrations()
-        Dim python As New Configuration()
-        python.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-        Dim migrator As DbMigrator = New DbMigrator(python)
+        Dim configuration As New Configuration()
+        configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
+        Dim migrator As DbMigrator = New DbMigrator(configuration)
         migrator.Update()
     End Sub
 
@@ -773,9 +772,9 @@ Public Class UtilitiesProcessor
 
     <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Constructor)>
     Public Sub UpdateDatabase(targetMigration As String)
-        Dim python As New Configuration()
-        python.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-        Dim migrator As DbMigrator = New DbMigrator(python)
+        Dim configuration As New Configuration()
+        configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
+        Dim migrator As DbMigrator = New DbMigrator(configuration)
         migrator.Update(targetMigration)
     End Sub
     Public Sub UpdateDocuProServerInfo(args As DPServerInfoArgs)
