@@ -60,20 +60,20 @@ Namespace Processors
         End Function
 
         Public Function DecryptString(encryptedString As String) As String
-            Dim pro As New DocuProSecUtil.Security
-            Dim decrpyted As String
+            Dim cipher As New DocuProSecUtil.Security
+            Dim decrypted As String
 
             Dim returnValue As String = String.Empty
 
             If Not String.IsNullOrWhiteSpace(encryptedString) Then
-                decrpyted = pro.Decrypt(encryptedString, ENCRYPTION_KEY)
+                decrypted = cipher.Decrypt(encryptedString, ENCRYPTION_KEY)
 
                 ' remove any character from the clear string if it is a control character
                 ' for example if the clear string contains some control characters at the beginning
                 ' of the real string, then these will not be in the encrypted string making
                 '  decryption impossible...
 
-                For Each character As Char In decrpyted
+                For Each character As Char In decrypted
                     If Not Char.IsControl(character) Then
 
                         returnValue &= character
@@ -234,13 +234,13 @@ Namespace Processors
 
         Public Function GetPendingDBUpdatesList() As List(Of DBUpdate)
             Dim configuration As New Configuration
-            Dim migratoir As DbMigrator
+            Dim migrator As DbMigrator
             Dim pendingUpdates As IEnumerable(Of String)
             Dim returnList As New List(Of DBUpdate)
 
             configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-            migratoir = New DbMigrator(configuration)
-            pendingUpdates = migratoir.GetPendingMigrations
+            migrator = New DbMigrator(configuration)
+            pendingUpdates = migrator.GetPendingMigrations
 
             For Each update As String In pendingUpdates
                 Dim idx As Integer = update.IndexOf("_")
@@ -274,14 +274,12 @@ Namespace Processors
             Dim configuration As New Configuration
             Dim migrator As DbMigrator
             Dim pendingUpdates As IEnumerable(Of String)
-            Dim count As Integer
 
             configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
             migrator = New DbMigrator(configuration)
             pendingUpdates = migrator.GetPendingMigrations
-            count = pendingUpdates.Count
 
-            Return count
+            Return pendingUpdates.Count
         End Function
 
         Public Function GetNumberOfMigrationsRan() As Integer
@@ -292,7 +290,6 @@ Namespace Processors
             Dim displayString As String = String.Empty
             Dim prevPage As Integer = -1
             Dim inRange As Boolean
-            Dim count As Integer
 
             For Each page As Integer In pages
                 'Is the current page the next consecutive page?
@@ -513,22 +510,22 @@ Namespace Processors
         Public Sub PerformDatabaseMigrations()
 
             Dim configuration As New Configuration
-            Dim migratoir As DbMigrator
+            Dim migrator As DbMigrator
 
             configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-            migratoir = New DbMigrator(configuration)
-            migratoir.Update()
+            migrator = New DbMigrator(configuration)
+            migrator.Update()
 
         End Sub
         Public Sub DowngradeDatabaseToTargetMigration(targetMigration As String)
 
             Dim configuration As New Configuration
-            Dim migratoir As DbMigrator
+            Dim migrator As DbMigrator
 
             configuration.TargetDatabase = New DbConnectionInfo(_connectionString, "System.Data.SqlClient")
-            migratoir = New DbMigrator(configuration)
+            migrator = New DbMigrator(configuration)
 
-            migratoir.Update(targetMigration)
+            migrator.Update(targetMigration)
 
         End Sub
 
@@ -620,9 +617,9 @@ Namespace Processors
                                        "Select * from Win32_Processor")
             Dim mCollection As System.Management.ManagementObjectCollection = mSearch.Get
 
-            For Each obji As System.Management.ManagementObject In mCollection
+            For Each processorObject As System.Management.ManagementObject In mCollection
 
-                returnValue = returnValue & String.Format("{0} - {1}, ", obji("Name"), obji("MaxClockSpeed"))
+                returnValue = returnValue & String.Format("{0} - {1}, ", processorObject("Name"), processorObject("MaxClockSpeed"))
 
             Next
 
