@@ -222,9 +222,7 @@ Namespace Processors
         End Function
         <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.PassThrough)>
         Public Function GetAuthenticatedCustomer(email As String, password As String) As CustomerEntity
-            Dim customer = _customerDal.Value.GetAuthenticatedCustomer(email, password)
-
-            Return customer
+            Return _customerDal.Value.GetAuthenticatedCustomer(email, password)
         End Function
         Private Function _ValidateCustomer(customer As Customer) As List(Of ValidationItem)
             Dim vil As New List(Of ValidationItem)
