@@ -352,17 +352,13 @@ Namespace Processors
         Public Function Hash(textToEncrypt As String) As String
             If Not String.IsNullOrEmpty(textToEncrypt) Then
 
-                Dim StrSource As String
-                Dim StrHash As String
                 Dim ByteHash As Byte()
                 Dim ByteSource As Byte()
                 Dim Md5ServiceProvider As New System.Security.Cryptography.MD5CryptoServiceProvider
                 Dim strb As New System.Text.StringBuilder
 
-                StrSource = textToEncrypt
-
                 'Obtain value in BYTE format
-                ByteSource = System.Text.Encoding.Default.GetBytes(StrSource)
+                ByteSource = System.Text.Encoding.Default.GetBytes(textToEncrypt)
                 ByteHash = Md5ServiceProvider.ComputeHash(ByteSource)
 
                 'Convert BYTE to HEX...
@@ -370,9 +366,7 @@ Namespace Processors
                     strb.Append(B.ToString("x2"))
                 Next
 
-                StrHash = strb.ToString
-
-                Return StrHash
+                Return strb.ToString
             Else
 
                 Return String.Empty
