@@ -553,7 +553,7 @@ Namespace Processors
             workstationArgs.CPU = _GetCPUInformation()
             workstationArgs.DocuProVersion = docuProVersion
             workstationArgs.IsInternetConnected = _IsInternetConnected().ToString
-            workstationArgs.Memory = String.Format("{0} MB", Math.Round(My.Computer.Info.TotalPhysicalMemory / 1024 ^ 2).ToString("N0"), 2).ToString()
+            workstationArgs.Memory = String.Format("{0} MB", Math.Round(My.Computer.Info.TotalPhysicalMemory / 1024 ^ 2).ToString("N0"))
             workstationArgs.OperatingSystem = String.Format("{0} {1}", My.Computer.Info.OSFullName.ToString, Environment.OSVersion.ServicePack.ToString()).Trim
             workstationArgs.WindowsUser = Environment.UserName
             workstationArgs.WorkstationName = Environment.MachineName

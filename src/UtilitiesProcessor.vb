@@ -797,7 +797,7 @@ Public Class UtilitiesProcessor
         args.CPU = _GetCPUInformation()
         args.DocuProVersion = docuProVersion
         args.IsInternetConnected = _IsInternetConnected().ToString()
-        args.Memory = String.Format("{0} MB", Math.Round(My.Computer.Info.TotalPhysicalMemory / (1024 * 1024)).ToString("N0"), 2).ToString()
+        args.Memory = String.Format("{0} MB", Math.Round(My.Computer.Info.TotalPhysicalMemory / (1024 * 1024)).ToString("N0"))
 
         args.OperatingSystem = $"{My.Computer.Info.OSFullName.ToString()} {Environment.OSVersion.ServicePack.ToString()}".Trim()
 
