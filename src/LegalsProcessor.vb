@@ -139,8 +139,8 @@ Namespace Processors
             End If
             ' Reads the Subdivisions collection carried on the item, not the database. Items from
             ' GetCityGridItems have it filled, so a caller must load subdivisions before deleting.
-            Dim citySubsLookinsIntact As Boolean = cityEditItem.Subdivisions.Any
-            If citySubsLookinsIntact Then
+            Dim cityHasSubdivisions As Boolean = cityEditItem.Subdivisions.Any
+            If cityHasSubdivisions Then
                 deleteMessages.Add(New ValidationItem("This city contains subdivisions.  Please remove them before deleting this city.", ErrorSeverity.Error, 0))
             End If
             If Not deleteMessages.Any Then
@@ -299,9 +299,7 @@ Namespace Processors
 
         <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.Imports)>
         Public Function GetCityId(cityName As String) As Integer
-            ' Val reads leading numeric characters and gives 0 when there are none. The Double
-            ' result is then narrowed to Integer.
-            Return Val(_legalsDal.GetCityId(cityName))
+            Return _legalsDal.GetCityId(cityName)
         End Function
 
         ''' <summary>
