@@ -135,8 +135,7 @@ Namespace Processors
                         ' The whole file is held in memory, and Base64 adds a third. A
                         ' 3,000,000-byte image becomes a 4,000,000-character string.
                         Dim bytes() As Byte = IO.File.ReadAllBytes(imagePath)
-                        Dim str As String = Convert.ToBase64String(bytes)
-                        data.ImageAsBase64String = str
+                        data.ImageAsBase64String = Convert.ToBase64String(bytes)
                         data.ImageFileInfo = New FileInfo(imagePath)
 
                         ' Only entries whose file was read are added, so every returned item has
@@ -161,8 +160,7 @@ Namespace Processors
                     imagePath = Path.Combine(resourcesPath, "images", img.RelativePath, img.Filename)
                     If File.Exists(imagePath) Then
                         Dim bytes() As Byte = IO.File.ReadAllBytes(imagePath)
-                        Dim str As String = Convert.ToBase64String(bytes)
-                        data.ImageAsBase64String = str
+                        data.ImageAsBase64String = Convert.ToBase64String(bytes)
                         data.ImageFileInfo = New FileInfo(imagePath)
 
                         imageInfoList.Add(data)
