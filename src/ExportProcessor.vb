@@ -13,23 +13,17 @@ Public Class ExportProcessor
     Private _exportDal As Lazy(Of ExportDal)
     Private _partyDal As Lazy(Of PartyDal)
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Public Sub New()
         _InitializeDals()
     End Sub
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Public Sub New(connectionString As String)
         _connectionString = connectionString
         _InitializeDals()
     End Sub
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Private Sub _InitializeDals()
         ' Each DAL is built on first use only.
@@ -37,8 +31,6 @@ Public Class ExportProcessor
         _partyDal = New Lazy(Of PartyDal)(Function() _LoadPartyDal())
     End Sub
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Private Function _LoadExportDal() As ExportDal
         ' A blank or whitespace connection string falls back to the DAL's parameterless
@@ -50,8 +42,6 @@ Public Class ExportProcessor
         End If
     End Function
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Private Function _LoadPartyDal() As PartyDal
         If String.IsNullOrWhiteSpace(_connectionString) Then
