@@ -76,27 +76,27 @@ Public Class ExportProcessor
             Dim match = grantorGranteeExports.SingleOrDefault(Function(item) item.DocumentId = grantor.DocumentId)
             ' Parties whose document has no export row are dropped.
             If match IsNot Nothing Then
-                Dim obj As New GrantorGranteeExport
-                obj.DocumentId = match.DocumentId
-                obj.DocumentNumber = match.DocumentNumber
-                obj.InstrumentName = match.InstrumentName
-                obj.RecordDateTime = match.RecordDateTime
-                obj.PartyName = grantor.PartyName
-                obj.PartyType = PartyTypes.Grantor.ToString
-                exports.Add(obj)
+                Dim exportRow As New GrantorGranteeExport
+                exportRow.DocumentId = match.DocumentId
+                exportRow.DocumentNumber = match.DocumentNumber
+                exportRow.InstrumentName = match.InstrumentName
+                exportRow.RecordDateTime = match.RecordDateTime
+                exportRow.PartyName = grantor.PartyName
+                exportRow.PartyType = PartyTypes.Grantor.ToString
+                exports.Add(exportRow)
             End If
         Next
         For Each grantee In listOfGrantees
             Dim match = grantorGranteeExports.SingleOrDefault(Function(item) item.DocumentId = grantee.DocumentId)
             If match IsNot Nothing Then
-                Dim obj As New GrantorGranteeExport
-                obj.DocumentId = match.DocumentId
-                obj.DocumentNumber = match.DocumentNumber
-                obj.InstrumentName = match.InstrumentName
-                obj.RecordDateTime = match.RecordDateTime
-                obj.PartyName = grantee.PartyName
-                obj.PartyType = PartyTypes.Grantee.ToString
-                exports.Add(obj)
+                Dim exportRow As New GrantorGranteeExport
+                exportRow.DocumentId = match.DocumentId
+                exportRow.DocumentNumber = match.DocumentNumber
+                exportRow.InstrumentName = match.InstrumentName
+                exportRow.RecordDateTime = match.RecordDateTime
+                exportRow.PartyName = grantee.PartyName
+                exportRow.PartyType = PartyTypes.Grantee.ToString
+                exports.Add(exportRow)
             End If
         Next
         ' LINQ ordering is stable, so rows with the same number and time keep grantors ahead of
