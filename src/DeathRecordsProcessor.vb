@@ -14,13 +14,13 @@ Namespace Processors
 
         <ExcludeFromCodeCoverage(ExcludeFromCodeCoverageReasons.MillionDollarMethods)>
         Public Function GetMaritalStatusTypes() As List(Of StandardComboBoxItem)
-            Dim lcb As New List(Of StandardComboBoxItem)
+            Dim maritalStatusItems As New List(Of StandardComboBoxItem)
             ' Enum.GetValues yields every member sorted by underlying value, so the list follows
             ' numeric order rather than declaration order.
-            For Each mt As MaritalStatus In [Enum].GetValues(GetType(MaritalStatus))
-                lcb.Add(New StandardComboBoxItem(mt, mt.GetEnumDescription()))
+            For Each status As MaritalStatus In [Enum].GetValues(GetType(MaritalStatus))
+                maritalStatusItems.Add(New StandardComboBoxItem(status, status.GetEnumDescription()))
             Next
-            Return lcb
+            Return maritalStatusItems
         End Function
 
     End Class
