@@ -52,10 +52,10 @@ Namespace Processors
         Public Sub RemoveFromWorkFlow(documentId As Integer)
             ' The same checkout test backs GetWorkFlowRemovalValidationItems, so any document that
             ' produces a warning there is left alone here.
-            Dim inWorkFlow = Not _documentDal.Value.IsDocumentCheckedOut(New DocuProCommon.Criteria.DocumentCheckoutCriteria With {.DocumentId = documentId})
+            Dim canRemove = Not _documentDal.Value.IsDocumentCheckedOut(New DocuProCommon.Criteria.DocumentCheckoutCriteria With {.DocumentId = documentId})
             ' For a checked-out document nothing is deleted and nothing is reported, so callers
             ' should run the validation first to tell the user.
-            If inWorkFlow Then _workflowDal.Value.DeletePendingEventLogs(documentId)
+            If canRemove Then _workflowDal.Value.DeletePendingEventLogs(documentId)
         End Sub
 
 
