@@ -13,23 +13,17 @@ Public Class ExportProcessor
     Private _exportDal As Lazy(Of ExportDal)
     Private _partyDal As Lazy(Of PartyDal)
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Public Sub New()
         _InitializeDals()
     End Sub
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Public Sub New(connectionString As String)
         _connectionString = connectionString
         _InitializeDals()
     End Sub
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Private Sub _InitializeDals()
         ' Each DAL is built on first use only.
@@ -37,8 +31,6 @@ Public Class ExportProcessor
         _partyDal = New Lazy(Of PartyDal)(Function() _LoadPartyDal())
     End Sub
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Private Function _LoadExportDal() As ExportDal
         ' A blank or whitespace connection string falls back to the DAL's parameterless
@@ -50,8 +42,6 @@ Public Class ExportProcessor
         End If
     End Function
 
-#Disable Warning BC42353
-#Enable Warning BC42353
     <Attributes.ExcludeFromCodeCoverage(Enums.ExcludeFromCodeCoverageReasons.TrivialFunctions)>
     Private Function _LoadPartyDal() As PartyDal
         If String.IsNullOrWhiteSpace(_connectionString) Then
@@ -86,27 +76,27 @@ Public Class ExportProcessor
             Dim match = grantorGranteeExports.SingleOrDefault(Function(item) item.DocumentId = grantor.DocumentId)
             ' Parties whose document has no export row are dropped.
             If match IsNot Nothing Then
-                Dim obj As New GrantorGranteeExport
-                obj.DocumentId = match.DocumentId
-                obj.DocumentNumber = match.DocumentNumber
-                obj.InstrumentName = match.InstrumentName
-                obj.RecordDateTime = match.RecordDateTime
-                obj.PartyName = grantor.PartyName
-                obj.PartyType = PartyTypes.Grantor.ToString
-                exports.Add(obj)
+                Dim exportRow As New GrantorGranteeExport
+                exportRow.DocumentId = match.DocumentId
+                exportRow.DocumentNumber = match.DocumentNumber
+                exportRow.InstrumentName = match.InstrumentName
+                exportRow.RecordDateTime = match.RecordDateTime
+                exportRow.PartyName = grantor.PartyName
+                exportRow.PartyType = PartyTypes.Grantor.ToString
+                exports.Add(exportRow)
             End If
         Next
         For Each grantee In listOfGrantees
             Dim match = grantorGranteeExports.SingleOrDefault(Function(item) item.DocumentId = grantee.DocumentId)
             If match IsNot Nothing Then
-                Dim obj As New GrantorGranteeExport
-                obj.DocumentId = match.DocumentId
-                obj.DocumentNumber = match.DocumentNumber
-                obj.InstrumentName = match.InstrumentName
-                obj.RecordDateTime = match.RecordDateTime
-                obj.PartyName = grantee.PartyName
-                obj.PartyType = PartyTypes.Grantee.ToString
-                exports.Add(obj)
+                Dim exportRow As New GrantorGranteeExport
+                exportRow.DocumentId = match.DocumentId
+                exportRow.DocumentNumber = match.DocumentNumber
+                exportRow.InstrumentName = match.InstrumentName
+                exportRow.RecordDateTime = match.RecordDateTime
+                exportRow.PartyName = grantee.PartyName
+                exportRow.PartyType = PartyTypes.Grantee.ToString
+                exports.Add(exportRow)
             End If
         Next
         ' LINQ ordering is stable, so rows with the same number and time keep grantors ahead of
